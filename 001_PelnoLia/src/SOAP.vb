@@ -7,7 +7,7 @@ Public Class SOAP
     Public dbconnectionmode
     Public Ghostpfad As String
     Public SOAPVersion As String
-    Public system_crypt_key As String = "<ENCRYPTED_SYSTEM_KEY>"
+    Public system_crypt_key As String = "7CA0E5E2B2D352D0B26069797B3809084A"
     Dim crypt As New GHCrypt99
 
     Public Sub New()
@@ -16,7 +16,7 @@ Public Class SOAP
         Try
 
             s = AppDomain.CurrentDomain.BaseDirectory()
-            i = s.Substring(0, s.Length - 1).LastIndexOf("\")
+            i = s.Substring(0, s.Length - 1).LastIndexOf(IO.Path.DirectorySeparatorChar)
             Ghostpfad = s.Substring(0, i)
 
         Catch ex As Exception
@@ -97,13 +97,14 @@ Public Class SOAP
         Return iavar
     End Function
 
-    Public Function getDS(ByVal sql As String, ByVal dsid As String) As DataSet
+    Public Function getDS(ByVal sql As String, ByVal dsid As String, ByVal ParamArray args() As Object) As DataSet
         Dim ds As New DataSet()
 
         Try
             Using cn As New OleDbConnection(connectionString)
                 cn.Open()
                 Using da As New OleDbDataAdapter(sql, cn)
+                    For Each a In args : da.SelectCommand.Parameters.AddWithValue("?", a) : Next
                     If da.Fill(ds, dsid) Then
                         Return ds
                     End If
@@ -152,9 +153,10 @@ Public Class SOAP
         End Try
     End Function
 
-    Public Sub execSQL(ByVal SQL As String, ByVal TaskID As String)
+    Public Sub execSQL(ByVal SQL As String, ByVal TaskID As String, ByVal ParamArray args() As Object)
         If dbconnectionmode = "udp" Then
             Try
+                SQL = bindSQL(SQL, args)
                 Dim udp As Object = New Tiny.UDP.TinyServer
                 udp.Protocol = Net.Sockets.ProtocolType.Udp
                 udp.ClientAddress = System.Net.IPAddress.Parse("127.0.0.1")
@@ -181,6 +183,7 @@ Public Class SOAP
                 Using cn As New OleDbConnection(connectionString)
                     cn.Open()
                     Using cmd As New OleDbCommand(SQL, cn)
+                        For Each a In args : cmd.Parameters.AddWithValue("?", If(a, DBNull.Value)) : Next
                         Try
                             cmd.ExecuteNonQuery()
                         Catch ex As Exception
@@ -194,6 +197,18 @@ Public Class SOAP
             End Try
         End If
     End Sub
+
+    ' A message carries the statement as text: the values go in as SQL literals in place of the ? marks.
+    Private Function bindSQL(ByVal SQL As String, ByVal args() As Object) As String
+        Dim p = -1
+        For Each a In args
+            Dim v As String = If(a Is Nothing, "NULL", If(TypeOf a Is String, "'" & sqlEsc(a) & "'", Convert.ToString(a, Globalization.CultureInfo.InvariantCulture)))
+            p = SQL.IndexOf("?", p + 1)
+            SQL = SQL.Remove(p, 1).Insert(p, v)
+            p += v.Length - 1
+        Next
+        Return SQL
+    End Function
 
     Public Sub wait()
         System.Threading.Thread.Sleep(500)
@@ -301,6 +316,27 @@ Public Class SOAP
         Return res
     End Function
 
+    Public Function getSVSTaskState(ByVal TaskID As String) As SVSTaskState
+        Dim res As New SVSTaskState
+        res.State = TaskStates2.TaskError
+        res.Progress = 0
+        res.ProgressText = ""
+        res.ErrorDescription = "no database connection"
+
+        Dim task As DataSet = getDS("select state,taskstate,progress,progresstext,errordescription from tasks where taskid=?", "tasks", TaskID)
+        If task IsNot Nothing Then
+            If task.Tables(0).Rows(0).ItemArray(0).ToString = "idle" Then
+                res.State = TaskStates2.TaskIdle
+            Else
+                res.State = task.Tables(0).Rows(0).ItemArray(1).ToString
+            End If
+            res.Progress = task.Tables(0).Rows(0).ItemArray(2).ToString
+            res.ProgressText = task.Tables(0).Rows(0).ItemArray(3).ToString
+            res.ErrorDescription = task.Tables(0).Rows(0).ItemArray(4).ToString
+        End If
+        Return res
+    End Function
+
     Public Function WeBeKu_Beschaeftigtenstand(ByVal Firma As Long, ByVal Beitragskontonummer As String, ByVal FAStNr As String, ByVal Stichtag As String, ByVal FinOnlineTeilnehmer As String, ByVal FinOnlineBenutzer As String, ByVal FinOnlinePin As String) As Long
         Dim beschEK() = {"warten", 0, Now(), "GKK Beschäftigtenstand holen (" & Beitragskontonummer & ")", "zur Taskliste hinzugefügt"}
         Return addTask(beschEK, "start_webeku_Beschaeftigtenstand;" & Firma & ";" & Beitragskontonummer & ";" & FAStNr & ";" & Stichtag & ";" & FinOnlineTeilnehmer & ";" & FinOnlineBenutzer & ";" & FinOnlinePin)
@@ -309,6 +345,11 @@ Public Class SOAP
     Public Function WeBeKu_Beitragskonto(ByVal Firma As Long, ByVal Beitragskontonummer As String, ByVal FAStNr As String, ByVal FinOnlineTeilnehmer As String, ByVal FinOnlineBenutzer As String, ByVal FinOnlinePin As String) As Long
         Dim beschEK() = {"warten", 0, Now(), "GKK Beitragskonto holen (" & Beitragskontonummer & ")", "zur Taskliste hinzugefügt"}
         Return addTask(beschEK, "start_webeku_Beitragskonto;" & Firma & ";" & Beitragskontonummer & ";" & FAStNr & ";" & FinOnlineTeilnehmer & ";" & FinOnlineBenutzer & ";" & FinOnlinePin)
+    End Function
+
+    Public Function WeBeKu_Beitragskonto2(ByVal Firma As Long, ByVal Beitragskontonummer As String, ByVal FAStNr As String, ByVal FinOnlineTeilnehmer As String, ByVal FinOnlineBenutzer As String, ByVal FinOnlinePin As String, ByVal Zeitraum As Integer, ByVal BuDatVon As String, ByVal BuDatBis As String, ByVal BeiZRVon As String, ByVal BeiZRBis As String) As Long
+        Dim beschEK() = {"warten", 0, Now(), "GKK Beitragskonto holen (" & Beitragskontonummer & ")", "zur Taskliste hinzugefügt"}
+        Return addTask(beschEK, "start_webeku_Beitragskonto;" & Firma & ";" & Beitragskontonummer & ";" & FAStNr & ";" & FinOnlineTeilnehmer & ";" & FinOnlineBenutzer & ";" & FinOnlinePin & ";" & Zeitraum & ";" & BuDatVon & ";" & BuDatBis & ";" & BeiZRVon & ";" & BeiZRBis)
     End Function
 
     Public Function LohnzettelAbfrage(ByVal FASteuerNummer As String, ByVal Jahr As Integer) As Long
@@ -437,6 +478,13 @@ Public Class SOAP
         Return addTask(beschEK, "start_finon_vollmacht;" & vmreq.FASteuerNummer & ";" & vmreq.Firma & ";" & vmreq.Geldvollmacht & ";" & vmreq.P90aBAO & ";" & vmreq.PerFirmenNr & ";" & vmreq.PersonenID & ";" & vmreq.Quote_Ab & ";" & vmreq.Quote_Bis & ";" & vmreq.Ruecklegung_Vollmachten & ";" & vmreq.Steuern & ";" & vmreq.Vollmacht_alleiniger_Vertreter & ";" & vmreq.ZustellAdresse & ";" & vmreq.ZustellAdrID & ";" & vmreq.Zustellvollmacht & ";" & vmreq.ZustMitarbeiterFirmenNr & ";" & vmreq.ZustMitarbeiterID_Bescheidzustellung & ";" & vmreq.Quote_zuruecknehmen & ";" & vmreq.ZustellAdrIDFinOn)
     End Function
 
+    Public Function VollmachtAendern4(ByVal vmreq As VollmachtRequest4) As Long
+        If vmreq.Firma = 0 Then vmreq.Firma = vmreq.PerFirmenNr
+
+        Dim beschEK() = {"warten", 0, Now(), "Vollmacht anfordern (" & vmreq.FASteuerNummer & ")", "zur Taskliste hinzugefügt"}
+        Return addTask(beschEK, "start_finon_vollmacht;" & vmreq.FASteuerNummer & ";" & vmreq.Firma & ";" & vmreq.Geldvollmacht & ";" & vmreq.P90aBAO & ";" & vmreq.PerFirmenNr & ";" & vmreq.PersonenID & ";" & vmreq.Quote_Ab & ";" & vmreq.Quote_Bis & ";" & vmreq.Ruecklegung_Vollmachten & ";" & vmreq.Steuern & ";" & vmreq.Vollmacht_alleiniger_Vertreter & ";" & vmreq.ZustellAdresse & ";" & vmreq.ZustellAdrID & ";" & vmreq.Zustellvollmacht & ";" & vmreq.ZustMitarbeiterFirmenNr & ";" & vmreq.ZustMitarbeiterID_Bescheidzustellung & ";" & vmreq.Quote_zuruecknehmen & ";" & vmreq.ZustellAdrIDFinOn & ";" & vmreq.ZustellAdrIDFinOnWiereg)
+    End Function
+
     Public Function VollmachtStatus(ByVal FASteuerNummer As String, ByVal Firma As Long) As Long
         Dim beschEK() = {"warten", 0, Now(), "Vollmachtstatus holen {" & FASteuerNummer & "}", "zur Taskliste hinzugefügt"}
         Return addTask(beschEK, "start_finon_vollmachtsstatus;" & FASteuerNummer & ";" & Firma)
@@ -557,6 +605,21 @@ Public Class SOAP
         Return res
     End Function
 
+    Public Function getVollmachtStatus4(ByVal TaskID) As VollmachtResponse4
+        Dim res As New VollmachtResponse4
+        Dim ds As DataSet = getDS("select zustelladridfinonWiereg,zustelladrWiereg,zustellWiereg from vollmachtstatus where taskid=?", "vollmachtstatus", CStr(TaskID))
+        Dim res3 As VollmachtResponse3 = getVollmachtStatus3(TaskID)
+        For Each f In GetType(VollmachtResponse3).GetFields
+            f.SetValue(res, f.GetValue(res3))
+        Next
+        If ds IsNot Nothing Then
+            res.ZustellAdrIDFinOnWiereg = nc2z(ds.Tables(0).Rows(0).ItemArray(0))
+            res.ZustellAdresseWiereg = ds.Tables(0).Rows(0).ItemArray(1).ToString
+            res.ZustellWiereg = ds.Tables(0).Rows(0).ItemArray(2).ToString
+        End If
+        Return res
+    End Function
+
     Public Function FinOnAbfrage(ByVal FASteuerNummer) As Long
         Dim anz As Double = Val(getSetting("finon_abgabenkonto_monate", "12"))
         Dim von As Date = DateAdd(DateInterval.Month, -anz, Now())
@@ -598,6 +661,22 @@ Public Class SOAP
     Public Function readSettings() As Long
         Dim beschEK() = {"warten", 0, Now(), "Einstellungen neu einlesen", "zur Taskliste hinzugefügt"}
         Return addTask(beschEK, "start_readsettings")
+    End Function
+
+    Public Function SVSCockpitStart(ByVal settings As SVSSettings) As Long
+        Dim beschEK() = {"idle", 0, Now(), "SVS-Cockpit Initialisierung", "zur Taskliste hinzugefügt"}
+        Dim newID As String = addTask(beschEK, "svs_cockpit_init;")
+        With settings
+            execSQL("insert into SVSTask (taskid,IDAutBenutzernameCrypt,IDAutPasswortCrypt,USPTeilnehmer,USPBenutzer,OrganisationsID,Jahr,AnzVorjahre,Quartal,BeitragsvorschreibungPDFaktuell,AntraegePDF,BeitragsvorschreibungenPDF,JahreskontenPDF,BescheinigungenPDF,ErfassteKlientenHolen,AnmeldeSVNRListe,KlientenAusschlussListe,NTCSBenutzer,FirmennummerMA,PersonenIDMA,BenutzerEMail,ZUS_MIT_FIRMENNR,ZUS_MITARBEITERID) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?)", "0",
+                    newID, .IDAutBenutzernameCrypt, .IDAutPasswortCrypt, .USPTeilnehmer, .USPBenutzer, .OrganisationsID, .Jahr, .AnzVorjahre, .Quartal, .BeitragsvorschreibungPDFaktuell, .AntraegePDF, .BeitragsvorschreibungenPDF, .JahreskontenPDF, .BescheinigungenPDF, .ErfassteKlientenHolen, .AnmeldeSVNRListe, .KlientenAusschlussListe, .NTCS_Benutzer, .FirmennummerMA, .PersonenIDMA, .BenutzerEMail, .ZUS_MIT_FIRMENNR, .ZUS_MITARBEITERID)
+            If .KlientenListe IsNot Nothing Then
+                For Each k In .KlientenListe
+                    execSQL("insert into SVSTaskKlienten (taskid,status,SVNR,PER_FIRMENNR,PER_PERSONENID,OrganisationsID) values(?,'open',?,?,?,?)", "0", newID, k.SVNR, k.PER_FIRMENNR, k.PER_PERSONENID, k.OrganisationsID)
+                Next
+            End If
+        End With
+        execSQL("update tasks set state='warten' where taskid=?", "0", newID)
+        Return newID
     End Function
 
     Public Function VMSpiegelAktualisieren() As Long

@@ -5,7 +5,6 @@ Imports UglyToad.PdfPig
 Imports UglyToad.PdfPig.Content
 
 Imports System.Linq
-Imports System.IO.File
 Imports HtmlAgilityPack
 Imports Newtonsoft.Json
 Imports System.Web.Security

@@ -16,7 +16,7 @@ Partial Public Class FinOn
         ' V1.0.124 Stapel bmd finon autoverbuchen
         'benötigte finon-steuerdaten in ghost.einstellungen
         '   finon_autoverbuchen
-        '   finon_bmd5_verzeichnis
+        '   finon_valnenex5_verzeichnis
 
         Finon_Autoverbuchen_exe = False
 
@@ -50,7 +50,7 @@ Partial Public Class FinOn
                 Exit Function
             End If
 
-            Dim bmd5Path = getPath(CStr(finon_bmd5_verzeichnis))
+            Dim bmd5Path = getPath(CStr(finon_valnenex5_verzeichnis))
             Dim bmdPath = bmd5Path & "\bin\"
             Dim stapelPath = bmd5Path & "\stapel\"
             Dim avbExe = bmdPath & "bmdwin.exe"
@@ -60,11 +60,11 @@ Partial Public Class FinOn
 
             Call setTaskStatus(TaskID, "läuft", "Autoverbuchen wird gestartet...", "run", "")
 
-            If fileexists(stapelPath & "BMDGhost.txt") = False Then
+            If fileexists(stapelPath & "VALNENEXGhost.txt") = False Then
                 Call doLogDbg("Autoverbuchen: fehlende Stapeldatei, Autoverbuchen wird nicht ausgeführt...", "AVBAbfrage", "Debug", False)
                 Call setTaskStatus(TaskID, "beendet", "Autoverbuchen ohne Durchführung (fehlender Stapel) abgeschlossen.", "success", "")                                ' Taskstatus setzen
             Else
-                Dim zeilen = fileLineCount(stapelPath & "BMDGhost.txt")
+                Dim zeilen = fileLineCount(stapelPath & "VALNENEXGhost.txt")
                 If zeilen < 1 Then
                     Call doLogDbg("Autoverbuchen: leere Stapeldatei, Autoverbuchen wird nicht ausgeführt...", "AVBAbfrage", "Debug", False)
                     Call setTaskStatus(TaskID, "beendet", "Autoverbuchen ohne Durchführung (leerer Stapel) abgeschlossen.", "success", "")                                ' Taskstatus setzen
@@ -73,17 +73,17 @@ Partial Public Class FinOn
                     ' SOAP interface.
                     If finon_autoverbuchen_methode Like "EXE" Then ' 1.0.124.8
 
-                        Call doLogDbg("Stapel verbuchen: " & avbExe & " /P#UTIL#/stapxtn,00000000," & stapelPath & "BMDGhost.txt", "AVBAbfrage", "Debug", False)
+                        Call doLogDbg("Stapel verbuchen: " & avbExe & " /P#UTIL#/stapxtn,00000000," & stapelPath & "VALNENEXGhost.txt", "AVBAbfrage", "Debug", False)
                         ' Success here depends only on what exeProcess returns.
-                        If exeProcess(avbExe, "/P#UTIL#/stapxtn,00000000," & stapelPath & "BMDGhost.txt") Then
+                        If exeProcess(avbExe, "/P#UTIL#/stapxtn,00000000," & stapelPath & "VALNENEXGhost.txt") Then
                             Call setTaskStatus(TaskID, "beendet", "Autoverbuchen abgeschlossen.", "success", "")                                ' Taskstatus setzen
                         Else
                             Call setTaskStatus(TaskID, "FEHLER!", "Fehler beim Aufruf der Stapelverarbeitung!", "stop", "")                                ' Taskstatus setzen
                         End If
                     Else
-                        Call doLogDbg("Stapel (" & zeilen.ToString & " Zeilen) verbuchen: " & stapelPath & "BMDGhost.txt", "AVBAbfrage", "Debug", False)
+                        Call doLogDbg("Stapel (" & zeilen.ToString & " Zeilen) verbuchen: " & stapelPath & "VALNENEXGhost.txt", "AVBAbfrage", "Debug", False)
                         If ntcs_login() Then
-                            Dim ntcsTaskId = ntcs_StartBMDStapel(CStr(stapelPath & "BMDGhost.txt"))
+                            Dim ntcsTaskId = ntcs_StartVALNENEXStapel(CStr(stapelPath & "VALNENEXGhost.txt"))
                             If Not ntcsTaskId Is Nothing Then
                                 Dim sekunden = 0
                                 ' The timeout grows with batch size. For example, 10 lines give 45

@@ -1,4 +1,3 @@
-Imports System.Net.HttpStatusCode
 Imports HtmlAgilityPack
 Imports mx.tom
 Partial Public Class FinOn
@@ -186,7 +185,7 @@ Partial Public Class FinOn
         '=================
         If Not inet.getURL(kontoUrl, "", "", "", "", "") Then
             'Fehler beim Aufruf.
-            If inet.httpStatusCode = Unauthorized Then output401Error(kontoUrl)
+            If inet.httpStatusCode = Net.HttpStatusCode.Unauthorized Then output401Error(kontoUrl)
 
             GHFX.doLogErr("Abfrage Fehler 1")
             TaskFX.updateTaskError(TaskID, 4)

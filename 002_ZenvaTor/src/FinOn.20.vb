@@ -421,7 +421,7 @@ Partial Public Class FinOn
                                 Else
                                     MitID = SOAP_NTCS.ntcs_createDokument(MSet,
                                                       PFad & flZPName,
-                                                      zu_zahlungsplan_aufgabe_dokkat)
+                                                      zu_zahlungsplan_aufgabe_dokkat, Now.Year)
                                 End If
                                 ' raHtml is only filled when the breakdown PDF was written.
                                 If raHtml <> "" Then
@@ -431,7 +431,7 @@ Partial Public Class FinOn
                                     Else
                                         MitID = SOAP_NTCS.ntcs_createDokument(RMSet,
                                                           PFad & flRaName,
-                                                          zu_zahlungsplan_aufgabe_dokkat)
+                                                          zu_zahlungsplan_aufgabe_dokkat, Now.Year)
                                     End If
                                 End If
                             End If

@@ -3,7 +3,7 @@ Imports HtmlAgilityPack
 
 Partial Public Class FinOn
 
-    Function finon_Abfrage_scanPage(ByVal StNr As Object, ByVal KlPfad As Object, ByVal bmd5_StapelDateiPfad As Object, Optional ByVal direct As Object = False, Optional ByVal bmd5_klient_autobuchen As Object = False) As Boolean
+    Function finon_Abfrage_scanPage(ByVal StNr As Object, Optional ByVal KlPfad As Object = "", Optional ByVal bmd5_StapelDateiPfad As Object = "", Optional ByVal direct As Object = False, Optional ByVal bmd5_klient_autobuchen As Object = False) As Boolean
         setTaskStatus(TaskID, "läuft", "Buchungszeilen einlesen...", "run", "")
 
         Dim retval As Boolean = False
@@ -124,7 +124,7 @@ Partial Public Class FinOn
                                 csv_Kl_Pfad = KlPfad & "\" & csv_Kl_Filen
                                 bmd5_Pfad = bmd5_StapelDateiPfad & "\" & csv_Kl_Filen
 
-                                addBMDStapel(bmd5_Pfad)
+                                addVALNENEXStapel(bmd5_Pfad)
 
                                 doLogDbg("Buchungsdatei: '" & csv_Kl_Pfad & "' zum Stapel hinzugef" & ChrW(252) & "gt!", "", "Debug", False)
                             Else

@@ -108,16 +108,19 @@ Partial Public Class FinOn
         Public ZustellAdrIDFinOnWiereg As Long 'Long
     End Class
 
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class VollmachtRequest3
         Inherits VollmachtRequest2
         'Datenfelder
         Public ZustellAdrIDFinOn As Long 'Long
     End Class
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class VollmachtRequest2
         Inherits VollmachtRequest
         'Datenfelder
         Public Quote_zuruecknehmen As Boolean
     End Class
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class VollmachtRequest
         'Datenfelder
         Public FASteuerNummer As String
@@ -138,6 +141,7 @@ Partial Public Class FinOn
         Public ZustMitarbeiterFirmenNr As Long 'Long
     End Class
 
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class VollmachtResponse
         'Datenfelder
         Public success As Boolean
@@ -157,12 +161,14 @@ Partial Public Class FinOn
         Public ZustellAdrID As Integer
         Public ZustellAdresse As String
     End Class
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class VollmachtResponse2
         Inherits VollmachtResponse
         'Datenfelder
         Public FinOnNachricht As String
     End Class
 
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class VollmachtResponse3
         Inherits VollmachtResponse2
         'Datenfelder

@@ -587,7 +587,7 @@ Partial Public Class FinOn
                 seite = "Ergänzungsersuchen"
         End Select
 
-        Call doLogErr("Der FinOn Benutzer {" & finon_Benutzer & "} hat keine Rechte zum Aufruf der Seite ´" & seite & "´ (Task: " & task & ")", "FinOn", False, "Debug")
+        Call doLogErr("Der FinOn Benutzer {" & finon_Benutzer & "} hat keine Rechte zum Aufruf der Seite ´" & seite & "´ (Task: " & task & ")", "FinOn[output401Error]", False, "Debug")
     End Sub
 
     Public Function getVMi(vmx)

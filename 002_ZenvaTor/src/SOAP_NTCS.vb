@@ -924,7 +924,7 @@ Retry:
         retryCounter += 1
         Try
             ' The package number sent to GetPackageInfo.
-            sRequest.VALNENEXPackageNumber = 203 'Ghost
+            sRequest.BMDPackageNumber = 203 'Ghost
             ' The flags are reset before the call, so any failure leaves the package marked
             ' unlicensed with a count of 0.
             GhostLic.IsPackageLicenced = False
@@ -1198,7 +1198,7 @@ LoginRetry:
 #End Region
 
 #Region "Create/Send"
-    Public Function ntcs_createAufgabe(betreff As String, HauptKategorie_Nr As Integer, prior As Integer, erinnerung As Integer, instArt As String, instLand As Integer, instNr As Integer, dok As String, DokKat As String, Optional DokBetreff As String = "", Optional Aufgabentext As String = "", Optional IstSVS As Boolean? = False) As Boolean
+    Public Function ntcs_createAufgabe(betreff As String, HauptKategorie_Nr As Integer, prior As Integer, Optional erinnerung As Integer = 0, Optional instArt As String = "", Optional instLand As Integer = 0, Optional instNr As Integer = 0, Optional dok As String = "", Optional DokKat As String = "", Optional DokBetreff As String = "", Optional Aufgabentext As String = "", Optional IstSVS As Boolean? = False) As Boolean
         '###################################################################################
         'SOAP FUNKTION :AUFGABE ERSTELLEN  im NTCS ##########################################
         NTCSnotAvailable = False

@@ -3,6 +3,7 @@ Module StringExtensions
 #Region "String Sub String fix (like TSQL)"
     ' substr fix when passing a startindex greater than string length : returns ""
 
+    <Runtime.CompilerServices.Extension()>
     Public Function SubStr(ByVal aString As String, ByVal startIndex As Integer) As String
         ' startIndex equal to Length goes on to Substring, which returns "".
         If startIndex > aString.Length Then
@@ -12,6 +13,7 @@ Module StringExtensions
         End If
     End Function
 
+    <Runtime.CompilerServices.Extension()>
     Public Function SubStr(ByVal aString As String, ByVal startIndex As Integer, ByVal length As Integer) As String
         ' A range running past the end gives "" rather than a shorter piece: "abcde" from 3 with
         ' length 3 gives "", not "de".

@@ -7,7 +7,7 @@ Imports UglyToad.PdfPig.DocumentLayoutAnalysis.TextExtractor
 Imports WEBEKUHelper
 Imports VALNENEXGhost
 
-Partial Module TaskFX
+Partial Public Module TaskFX
 
     Public Class TaskDetails
         Public TaskID As String
@@ -39,12 +39,14 @@ Partial Module TaskFX
         Public AnzahlDoc As Integer = 0
     End Class
 
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class TaskState
         Public State As TaskStates
         Public Progress As Integer
         Public ErrorCode As TaskErrors
     End Class
 
+    <System.Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
     Public Class TaskState2
         Inherits TaskState
         Public ErrorDescription As String

@@ -1,16 +1,35 @@
 Imports BMDGhost
 
 Partial Module TaskFX
+    ' Status callback of the WEBEKU helper for the start_webeku_* tasks. The closures m (Beitragskonto) and
+    ' n (Beschaeftigtenstand) hold its handling; the task's fx gives what they captured, and the handler
+    ' of the running task keeps its state (n.cc, the box task) from one status to the next.
+    Private WebEKUm As m, WebEKUn As n
+    Sub WebEKUupdateStatus2(ByVal firma As String, ByVal taskid As String, ByVal logPath As String, ByVal ts As WEBEKU.TaskStatus)
+        If Not ((WebEKUm IsNot Nothing AndAlso WebEKUm.bn = taskid) Or (WebEKUn IsNot Nothing AndAlso WebEKUn.ca = taskid)) Then
+            Dim a() As String = Split(getTaskDetails(taskid).FX & ";;;;;;;;;", ";")
+            WebEKUm = Nothing : WebEKUn = Nothing
+            If a(0) = "start_webeku_Beschaeftigtenstand" Then
+                WebEKUn = New n(Nothing) With {.bu = logPath, .bv = firma, .bw = taskid, .bz = a(3), .ca = taskid, .cb = a(2), .cd = CLng(firma), .ce = a(4), .cf = a(5), .cg = a(6), .ch = a(7)}
+            Else
+                WebEKUm = New m With {.bf = logPath, .bg = firma, .bh = taskid, .bk = a(3), .bl = New WEBEKU(Nothing), .bm = a(2), .bn = taskid, .bo = CLng(firma)}
+                WebEKUm.bl.Settings.BuDatVon = a(8) : WebEKUm.bl.Settings.BuDatBis = a(9)
+            End If
+        End If
+        If WebEKUn IsNot Nothing Then WebEKUn.cm(ts) Else WebEKUm.bs(ts)
+    End Sub
     Partial Friend NotInheritable Class m
         Public bf As String
         Public bg As String
         Public bh As String
         Public bj As Boolean
         Public bk As String
-        Public bl As BMDGhost.WEBEKU
+        Public bl As WEBEKU
         Public bm As String
         Public bn As String
         Public bo As Long
+        Public bp As Object
+        Public bq As TaskCompletionSource(Of Boolean)
         Friend Sub bs(ByVal progress As WEBEKU.TaskStatus)
             Dim timeStamp As String = DateTime.Now.ToString("HH:mm:ss.fff")
             If progress.Type <> WEBEKU.MessageTypes.Update Then
@@ -258,6 +277,14 @@ Partial Module TaskFX
         ErrorEdikte = 8
         ErrorFirmenbuch = 9
         ErrorFirmenbuchLogin = 10
+    End Enum
+    Public Enum TaskErrorCode
+        ParseError = TaskErrors.ErrorScriptParse
+        FinOnError = TaskErrors.ErrorFinOn
+    End Enum
+    Public Enum TaskError
+        Ignored_Error = TaskErrors.ErrorOther
+        Extractor_Function_Error = TaskErrors.ErrorScriptParse
     End Enum
 
 End Module

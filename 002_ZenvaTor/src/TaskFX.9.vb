@@ -272,7 +272,7 @@ rf_end:
     Public Function getBusyTaskID() As String
         getBusyTaskID = Nothing
         ' Returns Nothing when no task is busy, and the first ID when several are.
-        Dim t_ds As DataSet = dbGHOST.getDS("select taskid from tasks where(taskstate=" & TaskFX.TaskStates.TaskBusy & ");")
+        Dim t_ds As DataSet = dbGHOST.getDS("select taskid from tasks where(taskstate=" & TaskFX.TaskStates.TaskRunning & ");")
         If t_ds IsNot Nothing Then
             getBusyTaskID = t_ds.Tables(0).Rows(0).ItemArray(0).ToString
         End If

@@ -303,12 +303,12 @@ Partial Module TaskFX
         Return id
     End Function
 
-    Sub updateTaskError(ByVal TaskID As String, ByVal ErrorCode As Integer, Optional ByVal errordescription As String = "")
+    Sub updateTaskError(ByVal TaskID As String, Optional ByVal ErrorCode As Integer = TaskErrors.ErrorOther, Optional ByVal errordescription As String = "")
         Dim sqlzus = ""
         If Not errordescription = "" Then sqlzus = ",errordescription='" & remBrk(makesafestring(errordescription)) & "'"
         ' A nonzero code also marks the task as finished with an error. A zero code leaves
         ' taskstate alone, and an empty description leaves the stored text unchanged.
-        If Not ErrorCode = 0 Then sqlzus &= ",taskstate=" & CInt(TaskStates.beendetmitFehler)
+        If Not ErrorCode = 0 Then sqlzus &= ",taskstate=" & CInt(TaskStates.TaskError)
         dbGHOST.execSQL("update tasks set errorcode=" & ErrorCode & sqlzus & " where taskid='" & sqlEsc(TaskID) & "'")
     End Sub
 

@@ -69,10 +69,10 @@ Public Class frmFOAT
       Next
 
       lvsi(0).Text = rs.Item("Teilnehmer")
-      lvsi(1).Text = basix.show1stn(basix.decrypt(rs.Item("Benutzer")),3)
-      lvsi(2).Text = basix.show1stn(basix.decrypt(rs.Item("Pin")),3)
-      lvsi(3).Text = basix.show1stn(basix.decrypt(rs.Item("BenutzerWS")),3)
-      lvsi(4).Text = basix.show1stn(basix.decrypt(rs.Item("PinWS")),3)
+      lvsi(1).Text = basix.show1stn(decrypt(rs.Item("Benutzer")),3)
+      lvsi(2).Text = basix.show1stn(decrypt(rs.Item("Pin")),3)
+      lvsi(3).Text = basix.show1stn(decrypt(rs.Item("BenutzerWS")),3)
+      lvsi(4).Text = basix.show1stn(decrypt(rs.Item("PinWS")),3)
 
       lvi.SubItems.AddRange(lvsi)
 
@@ -140,7 +140,7 @@ Public Class frmFOAT
         If teiln = "" Or benu = "" Or pinText = "" Or benuWS = "" Or pinWSText = "" Then
           MsgBox("Alle Felder müssen Inhalte aufweisen!",vbExclamation + vbOKOnly,"Eintrag hinzufügen")
         Else
-          basix.dbGHOST.execSQL("insert into finonlogins (FirmenNr,Teilnehmer,Benutzer,Pin,BenutzerWS,PinWS) values(" + fn + ",'" + teiln.Replace("'", "''") + "','" + basix.encrypt(benu) + "','" + basix.encrypt(pinText) + "','" + basix.encrypt(benuWS) + "','" + basix.encrypt(pinWSText) + "');",True)
+          basix.dbGHOST.execSQL("insert into finonlogins (FirmenNr,Teilnehmer,Benutzer,Pin,BenutzerWS,PinWS) values(" + fn + ",'" + teiln.Replace("'", "''") + "','" + encrypt(benu) + "','" + encrypt(pinText) + "','" + encrypt(benuWS) + "','" + encrypt(pinWSText) + "');",True)
           refreshList()
           FirmenNr.Text = ""
           Teilnehmer.Text = ""

@@ -189,7 +189,7 @@ Module showForm
             End If
             .Text = "Edikte - letzte Bekanntmachung: " & dt
             Dim cmd As Object = basix.dbGHOST.sqlBMDGHOST.CreateCommand
-            cmd.CommandText = "select az,fn,sname,plz,ort,strasse,pdf,gebdat from edikte where(dt=" & basix.dt2ts(basix.cDate2(dt)) & ") order by sname"
+            cmd.CommandText = "select az,fn,sname,plz,ort,strasse,pdf,gebdat from edikte where(dt=" & basix.dt2ts(cDate2(dt)) & ") order by sname"
             Dim reader As Object = cmd.ExecuteReader
             Do While reader.Read
                 ' The row tag is the PDF path under dok_basispfad\edikte, built from the pdf

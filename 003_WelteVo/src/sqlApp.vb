@@ -142,7 +142,7 @@ Public Class sqlApp
         Return TaskExists
     End Function
 
-    Function addTask(ByRef items() As Object, fx) As Long
+    Function addTask(ByRef items() As Object, fx As String) As Long
         ' Two calls within one tick get the same task id.
         Dim stamp = Now.Ticks
 

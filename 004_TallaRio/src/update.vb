@@ -8,13 +8,7 @@ Public Class update
     ''' stay apart.
     ''' </summary>
     Public Function getASPExt()
-        Dim filename = Path.GetFileNameWithoutExtension(System.Reflection.Assembly.GetExecutingAssembly.Location)
-        Dim pos = InStr(filename, "_")
-        If pos > 0 Then
-            Return Mid(filename, pos)
-        Else
-            Return ""
-        End If
+        Return ghfx.getASPExt()
     End Function
 
     Public Sub doUpdate()
@@ -28,7 +22,7 @@ Public Class update
         Try
             ' Count 1 removes only the first "\Setup", e.g. "C:\App\Setup" becomes "C:\App".
             ' Target files go to this parent folder.
-            Ghostpfad = Replace(ghfx.getAppPath(), "\Setup", "", , , 1)
+            Ghostpfad = Replace(ghfx.getAppPath(), IO.Path.DirectorySeparatorChar & "Setup", "", , , 1)
 
             ' Overwrites the stored key with its decrypted form, so a second call in the same
             ' process would decrypt it again.
@@ -90,7 +84,8 @@ erreichbar:
             End While
             Try
                 ' Failures while ending the admin tool are only logged, and the update carries on.
-                Dim processes() As Process = System.Diagnostics.Process.GetProcessesByName("WelteVo" & getASPExt)
+                ' Under Mono the admin program's process is "mono"; its command line names WelteVo<ext>.exe.
+                Dim processes() As Process = System.Diagnostics.Process.GetProcesses().Where(Function(p) File.Exists("/proc/" & p.Id & "/cmdline") AndAlso File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("WelteVo" & getASPExt() & ".exe")).ToArray()
                 If processes.Length > 0 Then
                     doLogUpd("VALNENEXGhost Admin wird beendet...", "Update", False)
                     For Each proc As System.Diagnostics.Process In processes
@@ -202,7 +197,7 @@ notreichbar:
                 End If
                 ' Without setup.xml no status is sent.
                 If getXML() Then
-                    Dim updsrv As New TallaRio.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+                    Dim updsrv As New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
                     Dim customer As New VALNENEXGhostSupport.Customer
                     customer.AppID = xmlAppID
                     customer.AppVersion = xmlAppVersion
@@ -243,7 +238,7 @@ notreichbar:
                     doLogUpd("VALNENEXGhost Dienst konnte nicht gestartet werden!", "Update", False)
                     ' A failed restart is reported in a second call.
                     If getXML() Then
-                        Dim updsrv As New TallaRio.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+                        Dim updsrv As New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
                         Dim customer As New VALNENEXGhostSupport.Customer
                         customer.AppID = xmlAppID
                         customer.AppVersion = xmlAppVersion

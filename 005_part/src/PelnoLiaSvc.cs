@@ -5,7 +5,7 @@ using System.Web.Services;
 using System.Data;
 
 [WebServiceBinding(ConformsTo = WsiProfiles.BasicProfile1_1)]
-[WebService(Namespace = "http://vendor.example/bmdghost")]
+[WebService(Namespace = "http://service.example/bmdghost")]
 public class PelnoLiaSvc : WebService {
     private SOAP ghost;
 

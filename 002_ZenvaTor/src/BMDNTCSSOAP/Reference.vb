@@ -651,12 +651,12 @@ Namespace BMDNTCSSOAP
      System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.ComponentModel.DesignerCategoryAttribute("code"),  _
      System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://www.bmd.at/ghost")>  _
-    Partial Public Class TBMDGhostStartBMD55StapelRequest
+    Partial Public Class TBMDGhostStartVALNENEX55StapelRequest
         
         Private filenameField As String
         
         ''' <summary>
-        ''' FileIsLocatedAtBMD55Server defaults to False when not assigned.
+        ''' FileIsLocatedAtVALNENEX55Server defaults to False when not assigned.
         ''' </summary>
         Private fileIsLocatedAtBMD55ServerField As Boolean
         
@@ -671,7 +671,7 @@ Namespace BMDNTCSSOAP
         End Property
         
         '''<remarks/>
-        Public Property FileIsLocatedAtBMD55Server() As Boolean
+        Public Property FileIsLocatedAtVALNENEX55Server() As Boolean
             Get
                 Return Me.fileIsLocatedAtBMD55ServerField
             End Get

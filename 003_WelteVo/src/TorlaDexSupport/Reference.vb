@@ -4,7 +4,7 @@ Imports System.ComponentModel
 Imports System.Xml.Serialization
 Imports System.ServiceModel
 
-Namespace TorlaDexSupport
+Namespace VALNENEXGhostSupport
     
     ''' <summary>
     ''' Customer data sent to updateCheck and updateStatus. XmlSerializer writes the public
@@ -14,7 +14,7 @@ Namespace TorlaDexSupport
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
      System.SerializableAttribute(),  _
-     System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://support.example/soap/TorlaDexSupportService"),  _
+     System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://support.example/soap/VALNENEXGhostSupportService"),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class Customer
         Inherits Object
@@ -219,7 +219,7 @@ Namespace TorlaDexSupport
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
      System.SerializableAttribute(),  _
-     System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://support.example/soap/TorlaDexSupportService"),  _
+     System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://support.example/soap/VALNENEXGhostSupportService"),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class Supportdata
         Inherits Object
@@ -279,7 +279,7 @@ Namespace TorlaDexSupport
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.Xml", "4.8.9032.0"),  _
      System.SerializableAttribute(),  _
-     System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://support.example/soap/TorlaDexSupportService"),  _
+     System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://support.example/soap/VALNENEXGhostSupportService"),  _
      System.ComponentModel.DesignerCategoryAttribute("code")>  _
     Public Class status
         Inherits Object
@@ -393,9 +393,9 @@ Namespace TorlaDexSupport
     ''' </summary>
     <System.Diagnostics.DebuggerStepThroughAttribute(),  _
      System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")>  _
-    Public Class TorlaDexSupportServicePortTypeClient
-        Inherits System.ServiceModel.ClientBase(Of WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType)
-        Implements WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType
+    Public Class VALNENEXGhostSupportServicePortTypeClient
+        Inherits System.ServiceModel.ClientBase(Of ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType)
+        Implements ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType
         
         ''' <summary>
         ''' Takes binding and address from the single endpoint configured for this contract. Throws
@@ -436,7 +436,7 @@ Namespace TorlaDexSupport
         ''' message unchanged.
         ''' </summary>
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Public Function TorlaDexSupport_TorlaDexSupportServicePortType_updateCheck(ByVal request As WelteVo.TorlaDexSupport.updateCheckRequest) As WelteVo.TorlaDexSupport.updateCheckResponse Implements WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType.updateCheck
+        Public Function VALNENEXGhostSupport_VALNENEXGhostSupportServicePortType_updateCheck(ByVal request As ZenvaTor.VALNENEXGhostSupport.updateCheckRequest) As ZenvaTor.VALNENEXGhostSupport.updateCheckResponse Implements ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType.updateCheck
             Return MyBase.Channel.updateCheck(request)
         End Function
         
@@ -445,18 +445,18 @@ Namespace TorlaDexSupport
         ''' as a SOAP fault, a timeout or a lost connection surface as exceptions from this call,
         ''' not as a return value.
         ''' </summary>
-        Public Function updateCheck(ByVal soapObjects As WelteVo.TorlaDexSupport.Customer) As WelteVo.TorlaDexSupport.status
-            Dim inValue As WelteVo.TorlaDexSupport.updateCheckRequest = New WelteVo.TorlaDexSupport.updateCheckRequest()
+        Public Function updateCheck(ByVal soapObjects As ZenvaTor.VALNENEXGhostSupport.Customer) As ZenvaTor.VALNENEXGhostSupport.status
+            Dim inValue As ZenvaTor.VALNENEXGhostSupport.updateCheckRequest = New ZenvaTor.VALNENEXGhostSupport.updateCheckRequest()
             inValue.soapObjects = soapObjects
             ' Calling through the interface reaches the explicit member above, because that member
             ' has a different name on the class.
-            Dim retVal As WelteVo.TorlaDexSupport.updateCheckResponse = CType(Me,WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType).updateCheck(inValue)
+            Dim retVal As ZenvaTor.VALNENEXGhostSupport.updateCheckResponse = CType(Me,ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType).updateCheck(inValue)
             ' Brackets are needed because Return is a keyword.
             Return retVal.[return]
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Public Function TorlaDexSupport_TorlaDexSupportServicePortType_updateStatus(ByVal request As WelteVo.TorlaDexSupport.updateStatusRequest) As WelteVo.TorlaDexSupport.updateStatusResponse Implements WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType.updateStatus
+        Public Function VALNENEXGhostSupport_VALNENEXGhostSupportServicePortType_updateStatus(ByVal request As ZenvaTor.VALNENEXGhostSupport.updateStatusRequest) As ZenvaTor.VALNENEXGhostSupport.updateStatusResponse Implements ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType.updateStatus
             Return MyBase.Channel.updateStatus(request)
         End Function
         
@@ -464,15 +464,15 @@ Namespace TorlaDexSupport
         ''' Same wrap and unwrap as updateCheck. The Boolean is whatever the service returns, and
         ''' failures throw rather than yield False.
         ''' </summary>
-        Public Function updateStatus(ByVal soapObjects As WelteVo.TorlaDexSupport.Customer) As Boolean
-            Dim inValue As WelteVo.TorlaDexSupport.updateStatusRequest = New WelteVo.TorlaDexSupport.updateStatusRequest()
+        Public Function updateStatus(ByVal soapObjects As ZenvaTor.VALNENEXGhostSupport.Customer) As Boolean
+            Dim inValue As ZenvaTor.VALNENEXGhostSupport.updateStatusRequest = New ZenvaTor.VALNENEXGhostSupport.updateStatusRequest()
             inValue.soapObjects = soapObjects
-            Dim retVal As WelteVo.TorlaDexSupport.updateStatusResponse = CType(Me,WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType).updateStatus(inValue)
+            Dim retVal As ZenvaTor.VALNENEXGhostSupport.updateStatusResponse = CType(Me,ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType).updateStatus(inValue)
             Return retVal.[return]
         End Function
         
         <System.ComponentModel.EditorBrowsableAttribute(System.ComponentModel.EditorBrowsableState.Advanced)>  _
-        Public Function TorlaDexSupport_TorlaDexSupportServicePortType_transferLogs(ByVal request As WelteVo.TorlaDexSupport.transferLogsRequest) As WelteVo.TorlaDexSupport.transferLogsResponse Implements WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType.transferLogs
+        Public Function VALNENEXGhostSupport_VALNENEXGhostSupportServicePortType_transferLogs(ByVal request As ZenvaTor.VALNENEXGhostSupport.transferLogsRequest) As ZenvaTor.VALNENEXGhostSupport.transferLogsResponse Implements ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType.transferLogs
             Return MyBase.Channel.transferLogs(request)
         End Function
         
@@ -480,10 +480,10 @@ Namespace TorlaDexSupport
         ''' Sends Supportdata through the same wrapping. The call is synchronous and blocks the
         ''' calling thread until the reply arrives or a timeout occurs.
         ''' </summary>
-        Public Function transferLogs(ByVal soapObjects As WelteVo.TorlaDexSupport.Supportdata) As Boolean
-            Dim inValue As WelteVo.TorlaDexSupport.transferLogsRequest = New WelteVo.TorlaDexSupport.transferLogsRequest()
+        Public Function transferLogs(ByVal soapObjects As ZenvaTor.VALNENEXGhostSupport.Supportdata) As Boolean
+            Dim inValue As ZenvaTor.VALNENEXGhostSupport.transferLogsRequest = New ZenvaTor.VALNENEXGhostSupport.transferLogsRequest()
             inValue.soapObjects = soapObjects
-            Dim retVal As WelteVo.TorlaDexSupport.transferLogsResponse = CType(Me,WelteVo.TorlaDexSupport.TorlaDexSupportServicePortType).transferLogs(inValue)
+            Dim retVal As ZenvaTor.VALNENEXGhostSupport.transferLogsResponse = CType(Me,ZenvaTor.VALNENEXGhostSupport.VALNENEXGhostSupportServicePortType).transferLogs(inValue)
             Return retVal.[return]
         End Function
     End Class

@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 Imports ICSharpCode.SharpZipLib.Zip
 
 ' File, mail, zip, md5 and crypto helpers of module GHFX (002, 003 and 004 call them).
-Partial Module GHFX
+Partial Public Module GHFX
 
 #Region "Versionen"
     ''' <summary>
@@ -75,7 +75,7 @@ Partial Module GHFX
                 End Try
             End If
         Next
-        doLogErr("Keine Antwort auf Ping (" & sys_internet_ping & ")!", "PING")
+        doLogDbg("Keine Antwort auf Ping (" & sys_internet_ping & ")!", "PING")
         Return False
     End Function
 #End Region
@@ -521,7 +521,11 @@ Partial Module GHFX
 
     Public Function valnenexEncrypt(ByVal s As String) As String
         Dim r As Object = ""
-        crypt.crypt99(n2s(s), sys_NTCS_Kennwort, r, True)
+        Try
+            crypt.crypt99(n2s(s), sys_NTCS_Kennwort, r, True)
+        Catch ex As Exception
+            doLogErr("Exception:" & ex.Message, "valnenexEncrypt")
+        End Try
         Return r
     End Function
 #End Region

@@ -1,0 +1,53 @@
+Imports System.IO
+Imports Mono.Data.Sqlite
+Imports Xunit
+
+' The mail, download and update-check jobs against the stand-ins of stubs/StandIns, run in-process on test ports;
+' the settings point at them through the database as in a run.
+Public Class UpdateMailTests
+    Implements IDisposable
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "updmail" & Guid.NewGuid.ToString("N"))
+
+    Shared Sub New()
+        For Each s In New Object() {New StandIns.SmtpServer(12525), New StandIns.HttpsProxy(13128), New StandIns.SupportServer(11335)}
+            s.Start()
+        Next
+    End Sub
+
+    Public Sub New()
+        Directory.CreateDirectory(dir)
+        StandIns.Main.OutDir = dir
+        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb")), cmd = cn.CreateCommand()
+            cn.Open()
+            cmd.CommandText = File.ReadAllText(Path.Combine(getAppPath(), "bmdghost.sql"))
+            cmd.ExecuteNonQuery()
+        End Using
+        system_crypt_key = "TestKey4711"
+        dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
+        For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
+                "sys_smtp_port|12525", "sys_update_notifyadmin|admin@example.org", "sys_ghostinfo_email|info@example.org", "sys_internet_proxy_ssl|127.0.0.1:13128"}
+            dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
+        Next
+        Assert.True(dbGHOST.getMainSettings())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(dir, True)
+    End Sub
+
+    <Fact>
+    Public Sub StatusMailTask_MailArrivesAtTheSmtpServer()
+        start_GhostStatus("1")
+        Dim eml = File.ReadAllText(Directory.GetFiles(Path.Combine(dir, "mail")).Single())
+        Assert.Contains("To: info@example.org", eml)
+        Assert.Contains("Subject: Statusinfo", eml)
+    End Sub
+
+    <Fact>
+    Public Sub Internet_DownloadsOverHttpsThroughTheProxy()
+        Dim net As New Internet
+        Assert.True(net.getURL("https://update.update-portal.example/?appid=ZenvaTor&chk=25.6.1.1", , , Path.Combine(dir, "dl.zip")))
+        Assert.Equal("update_25.06.01.01.zip", net.getAttachment())
+        Assert.Equal("PK", File.ReadAllText(Path.Combine(dir, "dl.zip")).Substring(0, 2))
+    End Sub
+End Class

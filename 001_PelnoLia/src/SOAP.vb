@@ -240,7 +240,7 @@ Public Class SOAP
     End Function
 
     Public Function dt2str(ByVal dt)
-        Return "#" & Format(dt, "yyyy-MM-dd HH:mm:ss") & "#"
+        Return "#" & Format(CDate(dt), "yyyy-MM-dd HH:mm:ss") & "#"
     End Function
 
     Public Sub doLogDbg(ByVal lxt, Optional ByVal src = "SOAP")

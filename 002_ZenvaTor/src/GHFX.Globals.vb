@@ -148,6 +148,8 @@ Partial Module GHFX
         doLogErr("VALNENEXGhost wird beendet.", "System", True)
         enaTasks(False, False)
         stopGhost()
+        ' mono-service ends the service on SIGTERM: it runs OnStop and removes its lock file.
+        If GhostService IsNot Nothing Then Process.Start("kill", CStr(Process.GetCurrentProcess().Id))
     End Sub
 
     Public Sub GhostStop()

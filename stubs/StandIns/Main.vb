@@ -11,6 +11,7 @@ Public Module Main
         Call New HttpsProxy().Start()
         Call New SmtpServer().Start()
         Call New SupportServer().Start()
+        Call New NtcsServer().Start()
         Console.WriteLine("stand-ins running; files go to " & OutDir)
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub

@@ -233,7 +233,7 @@ Public Class PelnoLiaTests
         Next
         Dim r1 = svc.getVollmachtStatus(921), r2 = svc.getVollmachtStatus2(922), r3 = svc.getVollmachtStatus3(923), r4 = ops.getVollmachtStatus4(924)
         Assert.Equal(New Object() {True, "Muster", True, False, 2020, 3}, {r1.success, r1.Name, r1.Geldvollmacht, r1.Steuern, r1.Quote_Ab, r1.ZustellAdrID})
-        Assert.Equal("Zeile1" & vbCrLf & "Zeile'2", r2.FinOnNachricht)
+        Assert.Equal("Zeile1" & vbLf & "Zeile'2", r2.FinOnNachricht)
         Assert.Equal(44L, r3.ZustellAdrIDFinOn)
         Assert.Equal(New Object() {"Muster", 44L, 55L, "Wiereg 1", "1"}, {r4.Name, r4.ZustellAdrIDFinOn, r4.ZustellAdrIDFinOnWiereg, r4.ZustellAdresseWiereg, r4.ZustellWiereg})
         Assert.Equal(0L, h.sql("select count(*) from vollmachtstatus;"))

@@ -14,7 +14,13 @@ Public Class Gui
     Public Shared ReadOnly Dialogs As New List(Of String)
     Private Shared ReadOnly ready As New ManualResetEvent(False)
 
-    Shared Sub New()
+    Public Shared Sub Start()
+        SyncLock ready
+            If App Is Nothing Then startApp()
+        End SyncLock
+    End Sub
+
+    Private Shared Sub startApp()
         For Each f In Directory.GetFiles(Dir, "bmdghost.gdb*") : File.Delete(f) : Next
         Sql(File.ReadAllText(Path.Combine(Dir, "bmdghost.sql")) & "
 insert into settings (ekey,entry,crypt,type,info) values('sys_smtp_port','25',0,'s','SMPT Server Port');
@@ -41,12 +47,15 @@ insert into buchungen (fastnr,butag,flag) values('123456789','2024-01-01 00:00:0
     End Sub
 
     Private Shared Sub run()
-        App = Global.WelteVo.My.MyProject.Forms.frmApp
+        Dim a = Global.WelteVo.My.MyProject.Forms.frmApp
         Dim t As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler t.Tick, AddressOf answerDialogs
         t.Start()
-        AddHandler App.Shown, Sub() ready.Set()
-        Application.Run(App)
+        AddHandler a.Shown, Sub()
+                                App = a
+                                ready.Set()
+                            End Sub
+        Application.Run(a)
     End Sub
 
     Private Shared Sub answerDialogs(sender As Object, e As EventArgs)

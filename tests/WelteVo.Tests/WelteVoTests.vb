@@ -4,7 +4,12 @@ Imports WelteVo
 Imports Xunit
 
 Public Class WelteVoTests
-    Private ReadOnly app As frmApp = Gui.App
+    Private ReadOnly app As frmApp
+
+    Public Sub New()
+        Gui.Start()
+        app = Gui.App
+    End Sub
 
     Private Function count(sql As String) As Long
         Return CLng(Gui.Sql(sql))

@@ -50,4 +50,19 @@ Public Class UpdateMailTests
         Assert.Equal("update_25.06.01.01.zip", net.getAttachment())
         Assert.Equal("PK", File.ReadAllText(Path.Combine(dir, "dl.zip")).Substring(0, 2))
     End Sub
+
+    <Fact>
+    Public Sub UpdateCheck_DownloadsAndUnpacksTheOfferedPackage()
+        GhostLic.CustomerNumber = 4711 ' TEMP
+        sys_debug_fullstring = "ja,noNTCS"
+        dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
+        Dim setup = Path.Combine(getAppPath(), "Setup")
+        Try
+            start_Update_Check("1")
+            Assert.Equal("Update 25.6.1.1", File.ReadAllText(Path.Combine(setup, "update", "LIESMICH.txt")))
+            Assert.NotEmpty(Directory.GetFiles(Path.Combine(dir, "support"), "updateCheck_*.xml"))
+        Finally
+            If Directory.Exists(setup) Then Directory.Delete(setup, True)
+        End Try
+    End Sub
 End Class

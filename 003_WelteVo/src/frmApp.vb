@@ -5,7 +5,7 @@
 ''' </summary>
 Public Class frmApp
     ' The system key, encrypted with GHCrypt99.crypt99 for the assembly name WelteVo.
-    Const ENCRYPTED_SYSTEM_KEY As String = "<ENCRYPTED_SYSTEM_KEY>"
+    Const ENCRYPTED_SYSTEM_KEY As String = "7CF0E5E21373F3B0D113086172034A3A12"
     Private lastErrorID As Long = 0
 
     Private Sub frmApp_Load(sender As Object, e As EventArgs) Handles MyBase.Load

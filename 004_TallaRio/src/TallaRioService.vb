@@ -8,7 +8,7 @@ Public Class TallaRioService
     Inherits ServiceBase
 
     ' TallaRio's encrypted system key: GHCrypt99.crypt99(<project key>, "TallaRio"), as hex.
-    Public Const system_crypt_key_enc As String = "<ENCRYPTED_SYSTEM_KEY>"
+    Public Const system_crypt_key_enc As String = "7CE0A5E29233B3D0522029795B18710862"
 
     Public Shared Sub Main()
         ServiceBase.Run(New TallaRioService)

@@ -54,7 +54,7 @@ Public Class NtcsServer
         Dim env As XElement = XDocument.Load(ctx.Request.InputStream).Root
         Dim body As XElement = env.Element(SOAP + "Body"), call1 As XElement = body.Elements().First()
         Dim op As String = call1.Name.LocalName
-        Dim sid As String = CStr(env.Element(SOAP + "Header")?.Elements().First().Element("Value"))
+        Dim sid As String = CStr(env.Element(SOAP + "Header")?.Descendants("Value").FirstOrDefault())
         Dim ret As XElement
         If op <> "Login" AndAlso (sid Is Nothing OrElse Not sessions.ContainsKey(sid)) Then
             ctx.Response.StatusCode = 500

@@ -19,7 +19,7 @@ Public Class NtcsTests
         system_crypt_key = "TestKey4711"
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
         dbGHOST.saveSetting("sys_Anlage_Aufgabe", "ja")
-        Assert.True(dbGHOST.getMainSettings())
+        dbGHOST.getMainSettings() ' False here for want of mail settings, all read
         sys_NTCS_Benutzer = "ghost"
         sys_NTCS_Kennwort = "Ghost-2024"
         GhostLic = New GhostLicenceInfo

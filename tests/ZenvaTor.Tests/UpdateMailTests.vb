@@ -54,6 +54,7 @@ Public Class UpdateMailTests
     <Fact>
     Public Sub UpdateCheck_DownloadsAndUnpacksTheOfferedPackage()
         GhostLic.CustomerNumber = 4711 ' TEMP
+        Dim cc As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient ' TEMP
         sys_debug_fullstring = "ja,noNTCS"
         dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
         Dim setup = Path.Combine(getAppPath(), "Setup")

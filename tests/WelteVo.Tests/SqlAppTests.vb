@@ -34,7 +34,7 @@ Public Class SqlAppTests
 
     ' Runs SQL straight on SQLite, past the code under test.
     Private Function Raw(sql As String) As Object
-        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb")), cmd = cn.CreateCommand()
+        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb") & ";Journal Mode=WAL"), cmd = cn.CreateCommand()
             cn.Open()
             cmd.CommandText = sql
             Return cmd.ExecuteScalar()

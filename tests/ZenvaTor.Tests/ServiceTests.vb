@@ -10,7 +10,7 @@ Public Class ServiceTests
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "svc" & Guid.NewGuid.ToString("N"))
     Private ReadOnly lockFile As String = Path.Combine(dir, "ZenvaTor.lock")
     Private ReadOnly ntcsPort As Integer = FreePort(), msgPort As Integer = FreePort()
-    Private ReadOnly ntcs As New StandIns.NtcsServer(ntcsPort)
+    Private ReadOnly srv As New StandIns.NtcsServer(ntcsPort)
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(dir, "Soap", "bin"))
@@ -21,7 +21,7 @@ Public Class ServiceTests
         File.Copy(Path.Combine(dir, "Cassini.dll"), Path.Combine(dir, "Soap", "bin", "Cassini.dll"))
         Sql(File.ReadAllText(Path.Combine(dir, "bmdghost.sql")))
         StandIns.Main.OutDir = dir
-        ntcs.Start()
+        srv.Start()
     End Sub
 
     Friend Shared Function FreePort() As Integer
@@ -86,7 +86,7 @@ Public Class ServiceTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If File.Exists(lockFile) Then Process.Start("kill", "-KILL " & File.ReadAllText(lockFile).Trim()).WaitForExit()
-        ntcs.Stop()
+        srv.Stop()
         Directory.Delete(dir, True)
     End Sub
 
@@ -121,7 +121,7 @@ Public Class QueueJobTests
     Implements IDisposable
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "queue" & Guid.NewGuid.ToString("N"))
     Private ReadOnly port As Integer = ServiceTests.FreePort()
-    Private ReadOnly ntcs As New StandIns.NtcsServer(port)
+    Private ReadOnly srv As New StandIns.NtcsServer(port)
 
     Public Sub New()
         Directory.CreateDirectory(dir)
@@ -135,7 +135,7 @@ Public Class QueueJobTests
         Next
         Assert.True(dbGHOST.getMainSettings())
         GhostLic = New GhostLicenceInfo
-        ntcs.Start()
+        srv.Start()
         NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & port & "/soap/IBMDSOAPGhost"}
     End Sub
 
@@ -152,7 +152,7 @@ Public Class QueueJobTests
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ntcs.Stop()
+        srv.Stop()
         Directory.Delete(dir, True)
     End Sub
 

@@ -54,7 +54,7 @@ Public Class UpdateMailTests
     <Fact>
     Public Sub UpdateCheck_DownloadsAndUnpacksTheOfferedPackage()
         GhostLic.CustomerNumber = 4711 ' TEMP
-        Dim cc As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient ' TEMP
+        AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(o, e) If e.Exception.Message.Contains("endpoint") Then File.AppendAllText("/tmp/proxy/fce.txt", e.Exception.ToString() & Environment.StackTrace)
         sys_debug_fullstring = "ja,noNTCS"
         dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
         Dim setup = Path.Combine(getAppPath(), "Setup")

@@ -16,7 +16,8 @@ Public Class ZenvaTorService
         If Not startGhost() Then
             doStartLog("Start abgebrochen, siehe Debug-Log.", True)
             stopGhost()
-            Environment.Exit(1)
+            ' mono-service ends on an exception from OnStart and removes its lock file (Exit would leave it behind).
+            Throw New InvalidOperationException("Start abgebrochen")
         End If
     End Sub
 
@@ -67,8 +68,9 @@ Partial Module GHFX
     Public Sub stopGhost()
         timerActive = False
         If TimerTasks IsNot Nothing Then TimerTasks.Stop()
-        If udpListener IsNot Nothing Then udpListener.Close()
-        udpListener = Nothing
+        Dim u = udpListener
+        udpListener = Nothing ' first, so the receive loop ends quietly on the Close below
+        If u IsNot Nothing Then u.Close()
         If webServer IsNot Nothing Then webServer.Stop()
         webServer = Nothing
     End Sub

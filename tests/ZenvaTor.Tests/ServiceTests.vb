@@ -109,6 +109,16 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub Service_EndsItselfWhenReReadSettingsLackARequiredOne()
+        Install(True)
+        Assert.True(WaitFor(Function() Log("Start").Contains("gestartet."), 60))
+        Sql("update settings set entry='' where ekey='sys_smtp_server';")
+        Sql("insert into tasks (taskid,repeat,start,orgstart,fx,state,taskstate) values('1',0,'2020-01-01 00:00:00','2020-01-01 00:00:00','start_readsettings','warten',1);")
+        Assert.True(WaitFor(Function() Not File.Exists(lockFile) AndAlso Not Alive(), 30))
+        Assert.Contains("wird beendet", Log("Debug"))
+    End Sub
+
+    <Fact>
     Public Sub Service_RefusesToStartWithoutTheRequiredSettings()
         Install(False)
         Assert.True(WaitFor(Function() Log("Start").Contains("Start abgebrochen") AndAlso Not File.Exists(lockFile) AndAlso Not Alive(), 60))

@@ -54,12 +54,43 @@ Public Class UpdateMailTests
     <Fact>
     Public Sub UpdateCheck_DownloadsAndUnpacksTheOfferedPackage()
         GhostLic.CustomerNumber = 4711 ' TEMP
-        AddHandler AppDomain.CurrentDomain.FirstChanceException, Sub(o, e) If e.Exception.Message.Contains("endpoint") Then File.AppendAllText("/tmp/proxy/fce.txt", e.Exception.ToString() & Environment.StackTrace)
+        Try
+            Dim nn As New Internet
+            Dim c0 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            File.AppendAllText("/tmp/proxy/fce.txt", " c0 ok")
+            setTaskStatus("1", "läuft", "Prüfe", "run", "")
+            Dim c1 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            GhostCleanup()
+            Dim c2 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            Dim l As Object = encrypt(GhostLic.CustomerNumber)
+            Net.ServicePointManager.Expect100Continue = True
+            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
+            Dim c3 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            Dim st = c3.updateCheck(New VALNENEXGhostSupport.Customer With {.AppID = "x"})
+            File.AppendAllText("/tmp/proxy/fce.txt", st.Statuscode)
+            Dim c4 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            File.AppendAllText("/tmp/proxy/fce.txt", " c4 ok")
+            sys_debug_fullstring = "ja,noNTCS"
+            Dim c5 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            File.AppendAllText("/tmp/proxy/fce.txt", " c5 ok")
+            dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
+            Dim c6 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+            File.AppendAllText("/tmp/proxy/fce.txt", " c6 ok " & GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).GetType().FullName)
+        Catch ex As Exception
+            File.AppendAllText("/tmp/proxy/fce.txt", ex.ToString())
+        End Try
         sys_debug_fullstring = "ja,noNTCS"
         dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
         Dim setup = Path.Combine(getAppPath(), "Setup")
         Try
             start_Update_Check("1")
+            Try
+                Dim c9 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+                File.AppendAllText("/tmp/proxy/fce.txt", " after ok")
+            Catch ex As Exception
+                Dim w As Object = System.Configuration.ConfigurationManager.GetSection("system.serviceModel/client")
+                File.AppendAllText("/tmp/proxy/fce.txt", " after " & ex.Message & " |" & w.ElementInformation.Source & "| " & w.Endpoints.Count & " | " & AppDomain.CurrentDomain.GetData(".appPath") & "|" & AppDomain.CurrentDomain.GetData(".appVPath") & "|" & System.Web.HttpRuntime.AppDomainAppPath & "|" & System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration(Nothing).FilePath & "|" & System.Web.Hosting.HostingEnvironment.IsHosted)
+            End Try
             Assert.Equal("Update 25.6.1.1", File.ReadAllText(Path.Combine(setup, "update", "LIESMICH.txt")))
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(dir, "support"), "updateCheck_*.xml"))
         Finally

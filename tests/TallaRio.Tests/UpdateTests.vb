@@ -19,13 +19,7 @@ Public Class UpdateTests
     End Sub
 
     Private Function sql(cmdText As String) As Object
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb") & ";Journal Mode=WAL")
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = cmdText
-                Return If(cmdText.StartsWith("select"), cmd.ExecuteScalar(), cmd.ExecuteNonQuery())
-            End Using
-        End Using
+        Return ServiceInstall.Sql(dir, cmdText)
     End Function
 
     ' Runs a script through 004's sqlApp against the database in dir.
@@ -87,49 +81,13 @@ Public Class UpdateTests
         Assert.False(New sqlApp().connect())
     End Sub
 
-    ' The README's start command.
-    Private Sub startService(lockFile As String, exe As String)
-        Dim psi As New ProcessStartInfo("mono-service", "-l:" & lockFile & " -d:" & Path.GetDirectoryName(exe) & " " & exe)
-        psi.UseShellExecute = False
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        Process.Start(psi).WaitForExit()
-    End Sub
-
-    Private Function waitFor(cond As Func(Of Boolean), secs As Integer) As Boolean
-        Dim endWait = Now.AddSeconds(secs)
-        Do Until cond()
-            If Now > endWait Then Return False
-            Threading.Thread.Sleep(200)
-        Loop
-        Return True
-    End Function
-
-    Private Function freePort() As Integer
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        freePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-    End Function
-
     ' ZenvaTor runs as the README starts it; TallaRio, started as ZenvaTor's startUpdateSvc starts it, stops ZenvaTor,
     ' copies the new file over the install folder, runs the script, starts ZenvaTor again and stops itself.
     <Fact>
     Public Sub Update_StopsZenvaTor_AppliesFileAndScript_StartsZenvaTorAgain()
-        newInstall()
         Dim app = dir
         Dim setup = Path.Combine(app, "Setup")
-        Directory.CreateDirectory(Path.Combine(setup, "update"))
-        Directory.CreateDirectory(Path.Combine(app, "Soap", "bin"))
-        For Each f In Directory.GetFiles(bin)
-            File.Copy(f, Path.Combine(app, Path.GetFileName(f)))
-            File.Copy(f, Path.Combine(setup, Path.GetFileName(f)))
-        Next
-        File.Copy(Path.Combine(bin, "Cassini.dll"), Path.Combine(app, "Soap", "bin", "Cassini.dll"))
-        For Each s In {"sys_email_absender|ghost@localhost", "sys_smtp_user|ghost", "sys_smtp_server|127.0.0.1", "sys_update_notifyadmin|admin@localhost",
-                       "sys_soapservice_port|" & freePort(), "sys_message_port|" & freePort(), "sys_NTCS_SOAP_Service|127.0.0.1:" & freePort(),
-                       "sys_internet_ping|127.0.0.1", "sys_internetcheck|nein", "sys_autoupdate|nein"}
-            sql("insert into settings (ekey,entry,crypt) values('" & s.Replace("|", "','") & "',0);")
-        Next
+        Layout(bin, app)
         File.WriteAllText(Path.Combine(app, "readme.txt"), "alt")
         File.WriteAllText(Path.Combine(setup, "update", "readme.txt"), "neu")
         File.WriteAllText(Path.Combine(setup, "update", "001.sql"), "version:2;" & vbCrLf & "update settings set entry='2' where ekey='hide_sys_dbversion';" & vbCrLf)
@@ -137,23 +95,22 @@ Public Class UpdateTests
         Dim started = Function() Directory.GetFiles(Path.Combine(app, "log"), "Start_*.log").Sum(Function(f) File.ReadAllText(f).Split({" gestartet."}, StringSplitOptions.None).Length - 1)
         Dim zPid = 0
         Try
-            startService(zLock, Path.Combine(app, "ZenvaTor.exe"))
-            Assert.True(waitFor(Function() Directory.Exists(Path.Combine(app, "log")) AndAlso started() = 1, 60), "ZenvaTor did not start")
+            StartService(zLock, Path.Combine(app, "ZenvaTor.exe"))
+            Assert.True(WaitFor(Function() Directory.Exists(Path.Combine(app, "log")) AndAlso started() = 1, 60), "ZenvaTor did not start")
             zPid = CInt(File.ReadAllText(zLock))
 
-            startService(tLock, Path.Combine(setup, "TallaRio.exe"))
-            Assert.True(waitFor(Function() File.Exists(tLock), 10))
-            Assert.True(waitFor(Function() Not File.Exists(tLock), 150), "TallaRio did not stop itself")
+            StartService(tLock, Path.Combine(setup, "TallaRio.exe"))
+            Assert.True(WaitFor(Function() File.Exists(tLock), 10))
+            Assert.True(WaitFor(Function() Not File.Exists(tLock), 150), "TallaRio did not stop itself")
 
             Assert.Equal("neu", File.ReadAllText(Path.Combine(app, "readme.txt")))
             Assert.Empty(Directory.GetFiles(Path.Combine(setup, "update")))
             Assert.Equal("2", sql("select entry from settings where ekey='hide_sys_dbversion';"))
-            Assert.True(waitFor(Function() started() = 2, 30), "ZenvaTor was not started again")
+            Assert.True(WaitFor(Function() started() = 2, 30), "ZenvaTor was not started again")
             Assert.NotEqual(zPid, CInt(File.ReadAllText(zLock)))
         Finally
-            If File.Exists(zLock) Then zPid = CInt(File.ReadAllText(zLock))
-            If zPid > 0 AndAlso Directory.Exists("/proc/" & zPid) Then Process.Start("kill", "-TERM " & zPid).WaitForExit()
-            waitFor(Function() Not File.Exists(zLock), 30)
+            StopService(tLock)
+            StopService(zLock)
         End Try
     End Sub
 End Class

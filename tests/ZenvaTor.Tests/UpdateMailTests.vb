@@ -25,7 +25,8 @@ Public Class UpdateMailTests
         system_crypt_key = "TestKey4711"
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
         For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
-                "sys_smtp_port|12525", "sys_update_notifyadmin|admin@example.org", "sys_ghostinfo_email|info@example.org", "sys_internet_proxy_ssl|127.0.0.1:13128"}
+                "sys_smtp_port|12525", "sys_update_notifyadmin|admin@example.org", "sys_ghostinfo_email|info@example.org", "sys_internet_proxy_ssl|127.0.0.1:13128",
+                "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "hide_sys_dbversion|2"}
             dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
         Next
         Assert.True(dbGHOST.getMainSettings())
@@ -51,50 +52,51 @@ Public Class UpdateMailTests
         Assert.Equal("PK", File.ReadAllText(Path.Combine(dir, "dl.zip")).Substring(0, 2))
     End Sub
 
-    <Fact>
-    Public Sub UpdateCheck_DownloadsAndUnpacksTheOfferedPackage()
-        GhostLic.CustomerNumber = 4711 ' TEMP
+    ' Runs the standing update-check task against the support stand-in (customer: the admin e-mail) and the NTCS stand-in
+    ' (customer number); returns the task's output.
+    Private Function updateCheck(adminMail As String) As String
+        Dim port = ServiceTests.FreePort()
+        Dim ntcsSrv As New StandIns.NtcsServer(port)
+        ntcsSrv.Start()
+        NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & port & "/soap/IBMDSOAPGhost"}
+        ' Mono: System.Web, first used by that SOAP client, swaps in a configuration system that in a test domain (no
+        ' entry assembly) reads machine.config alone; the job's support client reads its endpoint from App.config.
+        GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
+            Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
+        GhostLic = New GhostLicenceInfo
+        dbGHOST.saveSetting("sys_update_notifyadmin", adminMail)
         Try
-            Dim nn As New Internet
-            Dim c0 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            File.AppendAllText("/tmp/proxy/fce.txt", " c0 ok")
-            setTaskStatus("1", "läuft", "Prüfe", "run", "")
-            Dim c1 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            GhostCleanup()
-            Dim c2 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            Dim l As Object = encrypt(GhostLic.CustomerNumber)
-            Net.ServicePointManager.Expect100Continue = True
-            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
-            Dim c3 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            Dim st = c3.updateCheck(New VALNENEXGhostSupport.Customer With {.AppID = "x"})
-            File.AppendAllText("/tmp/proxy/fce.txt", st.Statuscode)
-            Dim c4 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            File.AppendAllText("/tmp/proxy/fce.txt", " c4 ok")
-            sys_debug_fullstring = "ja,noNTCS"
-            Dim c5 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            File.AppendAllText("/tmp/proxy/fce.txt", " c5 ok")
-            dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
-            Dim c6 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-            File.AppendAllText("/tmp/proxy/fce.txt", " c6 ok " & GetType(System.Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).GetType().FullName)
-        Catch ex As Exception
-            File.AppendAllText("/tmp/proxy/fce.txt", ex.ToString())
+            Assert.True(ConnectNTCS(False))
+            Dim id = add2TaskList({"warten", 0, Now, "Programmaktualisierung", ""}, "start_update_check")
+            start_Update_Check(id)
+            Assert.Single(Directory.GetFiles(Path.Combine(dir, "support"), "updateCheck_*.xml"))
+            Return dbGHOST.getDS($"select ausgabe from tasks where taskid='{id}';").Tables(0).Rows(0)(0)
+        Finally
+            ntcsSrv.Stop()
         End Try
-        sys_debug_fullstring = "ja,noNTCS"
-        dbGHOST.saveSetting("hide_sys_filecleanup", Format(Now, "yyyyMMdd"))
+    End Function
+
+    <Fact>
+    Public Sub UpdateCheckTask_DownloadsAndUnpacksTheOfferedPackage()
         Dim setup = Path.Combine(getAppPath(), "Setup")
         Try
-            start_Update_Check("1")
-            Try
-                Dim c9 As Object = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
-                File.AppendAllText("/tmp/proxy/fce.txt", " after ok")
-            Catch ex As Exception
-                Dim w As Object = System.Configuration.ConfigurationManager.GetSection("system.serviceModel/client")
-                File.AppendAllText("/tmp/proxy/fce.txt", " after " & ex.Message & " |" & w.ElementInformation.Source & "| " & w.Endpoints.Count & " | " & AppDomain.CurrentDomain.GetData(".appPath") & "|" & AppDomain.CurrentDomain.GetData(".appVPath") & "|" & System.Web.HttpRuntime.AppDomainAppPath & "|" & System.Web.Configuration.WebConfigurationManager.OpenWebConfiguration(Nothing).FilePath & "|" & System.Web.Hosting.HostingEnvironment.IsHosted)
-            End Try
+            Assert.Equal("Updatepaket heruntergeladen.", updateCheck("admin@example.org"))
             Assert.Equal("Update 25.6.1.1", File.ReadAllText(Path.Combine(setup, "update", "LIESMICH.txt")))
-            Assert.NotEmpty(Directory.GetFiles(Path.Combine(dir, "support"), "updateCheck_*.xml"))
         Finally
             If Directory.Exists(setup) Then Directory.Delete(setup, True)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCheckTask_RunsTheEncryptedSqlOfStatus4()
+        StandIns.SupportServer.CheckKey = system_crypt_key
+        Assert.Equal("Datenbankupdate erhalten.", updateCheck("db@update-portal.example"))
+        Assert.Equal("3", dbGHOST.getSetting("hide_sys_dbversion"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateCheckTask_UploadsTheLogsOnStatus3()
+        Assert.Equal("Keine Aktualisierung verfügbar.", updateCheck("logs@update-portal.example"))
+        Assert.Single(Directory.GetFiles(Path.Combine(dir, "support"), "logs_47110_*.zip"))
     End Sub
 End Class

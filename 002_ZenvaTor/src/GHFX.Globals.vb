@@ -237,9 +237,7 @@ Partial Module GHFX
     End Function
 
     Public Function toHex(ByVal xin) As String
-        Dim t = Hex(xin)
-        If xin < 16 Then t = "0" & t
-        Return t
+        Return crypt.int2hex(xin)
     End Function
 
     Public Sub wait()

@@ -196,16 +196,9 @@ Partial Public Module GHFX
         File.Copy(src, dest, True)
     End Sub
 
-    ''' <summary>Deletes every file and sub-folder of the folder; the folder itself stays.</summary>
+    ''' <summary>Deletes every file of the folder and its sub-folders (CUSDF.cleanupOldFiles with delAll).</summary>
     Public Sub emptyDir(ByVal folder As String)
-        Try
-            Dim di As New DirectoryInfo(folder)
-            If Not di.Exists Then Return
-            For Each f In di.GetFiles() : f.Delete() : Next
-            For Each d In di.GetDirectories() : d.Delete(True) : Next
-        Catch ex As Exception
-            doLogErr("Exception:" & ex.Message & " (" & folder & ")", "emptyDir")
-        End Try
+        cleanupOldFiles(0, folder, "", True, "", True)
     End Sub
 
     ''' <summary>The trimmed path without a trailing separator (a drive root keeps its "\").</summary>
@@ -470,30 +463,14 @@ Partial Public Module GHFX
     End Function
 
     ' AES-256-CBC, key = SHA-256 of the key text, the 16-byte IV before the cipher text.
-    Private Function aesFor(ByVal key As String) As System.Security.Cryptography.Aes
-        Dim a = System.Security.Cryptography.Aes.Create()
-        Using sha = System.Security.Cryptography.SHA256.Create()
-            a.Key = sha.ComputeHash(Encoding.UTF8.GetBytes(key))
-        End Using
-        Return a
-    End Function
-
     Public Function AESDecryptBytes(ByVal data As Byte(), ByVal key As String) As String
-        Using a = aesFor(key)
+        Using a = System.Security.Cryptography.Aes.Create(), sha = System.Security.Cryptography.SHA256.Create()
+            a.Key = sha.ComputeHash(Encoding.UTF8.GetBytes(key))
             Dim iv(15) As Byte
             Array.Copy(data, iv, 16)
             a.IV = iv
             Using d = a.CreateDecryptor()
                 Return Encoding.UTF8.GetString(d.TransformFinalBlock(data, 16, data.Length - 16))
-            End Using
-        End Using
-    End Function
-
-    Public Function AESEncryptBytes(ByVal text As String, ByVal key As String) As Byte()
-        Using a = aesFor(key)
-            Using e = a.CreateEncryptor()
-                Dim b = Encoding.UTF8.GetBytes(text)
-                Return a.IV.Concat(e.TransformFinalBlock(b, 0, b.Length)).ToArray
             End Using
         End Using
     End Function

@@ -105,7 +105,7 @@ insert into buchungen (fastnr,butag,flag) values('123456789','2024-01-01 00:00:0
     End Function
 
     Public Shared Function Sql(cmdText As String) As Object
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(Dir, "bmdghost.gdb"))
+        Using con As New SqliteConnection("Data Source=" & Path.Combine(Dir, "bmdghost.gdb") & ";Journal Mode=WAL")
             con.Open()
             Using cmd = con.CreateCommand()
                 cmd.CommandText = cmdText

@@ -26,7 +26,7 @@ Public Class UpdateMailTests
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
         For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
                 "sys_smtp_port|12525", "sys_update_notifyadmin|admin@example.org", "sys_ghostinfo_email|info@example.org", "sys_internet_proxy_ssl|127.0.0.1:13128",
-                "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "hide_sys_dbversion|2"}
+                "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024"}
             dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
         Next
         Assert.True(dbGHOST.getMainSettings())
@@ -64,7 +64,7 @@ Public Class UpdateMailTests
         GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
             Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
         GhostLic = New GhostLicenceInfo
-        dbGHOST.saveSetting("sys_update_notifyadmin", adminMail)
+        sys_update_notifyadmin = adminMail
         Try
             Assert.True(ConnectNTCS(False))
             Dim id = add2TaskList({"warten", 0, Now, "Programmaktualisierung", ""}, "start_update_check")

@@ -202,7 +202,7 @@ Public Class SOAP
     Private Function bindSQL(ByVal SQL As String, ByVal args() As Object) As String
         Dim p = -1
         For Each a In args
-            Dim v As String = If(a Is Nothing, "NULL", If(TypeOf a Is String, "'" & sqlEsc(a) & "'", Convert.ToString(a, Globalization.CultureInfo.InvariantCulture)))
+            Dim v As String = If(a Is Nothing, "NULL", If(TypeOf a Is String, "'" & sqlEsc(a) & "'", If(TypeOf a Is Date, dt2str(a), Convert.ToString(a, Globalization.CultureInfo.InvariantCulture))))
             p = SQL.IndexOf("?", p + 1)
             SQL = SQL.Remove(p, 1).Insert(p, v)
             p += v.Length - 1

@@ -75,9 +75,9 @@ Public Class frmList
             End If
         Else
             If enaDblClick Then
-                ' Slashes and spaces are removed from the client number before the query, e.g.
-                ' "12/ 345" becomes "12345".
-                Dim klnr As Object = Replace(Replace(lv.SelectedItems(0).Text, "/", ""), " ", "")
+                ' The tax number (column Fa StNr) goes to the query without slash and spaces, e.g.
+                ' "12 345/6789" becomes "123456789".
+                Dim klnr As Object = Replace(Replace(lv.SelectedItems(0).SubItems(1).Text, "/", ""), " ", "")
                 If soap_enabled Then
                     taskID = GHOST.FinOnAbfrage(klnr)
                 Else
@@ -99,7 +99,7 @@ Public Class frmList
     End Sub
 
     Private Sub mnuAbgabenkonto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAbgabenkonto.Click
-        Dim klnr As Object = Replace(Replace(lv.SelectedItems(0).Text, "/", ""), " ", "")
+        Dim klnr As Object = Replace(Replace(lv.SelectedItems(0).SubItems(1).Text, "/", ""), " ", "")
         If soap_enabled Then
             taskID = GHOST.FinOnAbfrage(klnr)
         Else

@@ -280,6 +280,8 @@ Public Class frmSettings
             lastg = group
         Next
         i = 0
+        ' Under Mono a tab's ImageKey can only be set once the TabControl has its ImageList.
+        tc.ImageList = ImageList
         For Each prodg As String In mylist
             pre = prodg
             Select Case prodg

@@ -171,7 +171,24 @@ Public Class sqlApp
     ''' "&gt;", and "2.1" vs "2.1.5" gives "=".
     ''' </summary>
     Public Function VerCompare(ByVal myVer As String, ByVal cmpVer As String) As String
-        Return ghfx.VerCompare(myVer, cmpVer)
+        Dim varA() As String = Split(myVer, ".")
+        Dim varB() As String = Split(cmpVer, ".")
+        Dim lresult As String = "="
+        Dim iA, iB As Integer
+        For i As Integer = 0 To varA.Length - 1
+            iA = getInt(varA(i))
+            iB = 0
+            If varB.Length - 1 >= i Then
+                iB = getInt(varB(i))
+            End If
+            If iA > iB Then
+                Return ">"
+            End If
+            If iA < iB Then
+                Return "<"
+            End If
+        Next
+        Return lresult
     End Function
 
     Public Function execSQLFile(ByVal filename) As Integer

@@ -8,7 +8,13 @@ Public Class update
     ''' stay apart.
     ''' </summary>
     Public Function getASPExt()
-        Return ghfx.getASPExt()
+        Dim filename = Path.GetFileNameWithoutExtension(System.Reflection.Assembly.GetExecutingAssembly.Location)
+        Dim pos = InStr(filename, "_")
+        If pos > 0 Then
+            Return Mid(filename, pos)
+        Else
+            Return ""
+        End If
     End Function
 
     Public Sub doUpdate()

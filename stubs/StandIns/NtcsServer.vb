@@ -216,23 +216,10 @@ Public Class NtcsServer
         Return f
     End Function
 
-    ''' <summary>The hex form 002's GHCrypt99.decrypt99 reads: the checksum (xor of the bytes + 1), then the bytes at odd
-    ''' positions, then those at even ones, each xor the next key byte plus one; odd ones with their nibbles swapped,
-    ''' even ones with only the bits of &amp;H66 swapped between the nibbles.</summary>
+    ' The hex form 002's bmdecrypt reads, made with the product's own GHCrypt99.
     Private Shared Function crypt99(s As String, key As String) As String
-        Dim cp As Text.Encoding = Text.Encoding.GetEncoding(1252)
-        Dim p As Byte() = cp.GetBytes(s), k As Byte() = cp.GetBytes(key)
-        Dim sum As Integer = p.Aggregate(0, Function(a, b) a Xor b) + 1
-        Dim sb As New Text.StringBuilder(sum.ToString("X2"))
-        Dim i As Integer = 0
-        For Each first As Integer In {1, 0}
-            Dim m As Integer = If(first = 1, &HFF, &H66)
-            For j As Integer = first To p.Length - 1 Step 2
-                Dim t As Integer = ((k(i Mod k.Length) Xor p(j)) + 1) And &HFF
-                i += 1
-                sb.Append(((t And Not m And &HFF) Or (t And m And &HF0) >> 4 Or (t And m And &HF) << 4).ToString("X2"))
-            Next
-        Next
-        Return sb.ToString()
+        Dim r As Object = Nothing
+        Call New ZenvaTor.GHCrypt99().crypt99(s, key, r, True)
+        Return r
     End Function
 End Class

@@ -5,7 +5,8 @@ Imports System.Windows.Forms
 Imports Mono.Data.Sqlite
 
 ' The admin program, started once on a UI thread of its own on a database made from the shipped schema
-' (in the program folder, where it looks for it). Its message and input boxes are answered with Answer/Input.
+' (in the program folder, where it looks for it), with the web service served from the web root Soap/ beside it as
+' the service serves it (App.config names its port). Its message and input boxes are answered with Answer/Input.
 Public Class Gui
     Public Shared ReadOnly Dir As String = AppDomain.CurrentDomain.BaseDirectory
     Public Shared App As WelteVo.frmApp
@@ -38,7 +39,16 @@ insert into vollmachtsspiegel (dst,fastnr,vname,anschriftkurz,p90,saldo,saldoper
 insert into SVSProtokoll (dt,SVNR,NTCS_Benutzer,info) values(datetime('now','localtime'),'1234010180','adm','ok');
 insert into SVSDokumente (dt,SVNR,dokdt,doktyp,dokname,filename,archived) values(datetime('now','localtime'),'1234010180','01.01.2024','BV','Vorschreibung','x.pdf',datetime('now','localtime'));
 insert into errors (dt,source,description) values(datetime('now','localtime'),'Test','Fehler 1');
-insert into buchungen (fastnr,butag,flag) values('123456789','2024-01-01 00:00:00','vrb');")
+insert into buchungen (fastnr,butag,flag) values('123456789','2024-01-01 00:00:00','vrb');
+insert into settings (ekey,entry,crypt) values('sys_soapservice_mode','db',0);")
+        Dim root = Path.Combine(Dir, "Soap")
+        Directory.CreateDirectory(Path.Combine(root, "bin"))
+        For Each f In Directory.GetFiles(Dir)
+            Dim n = Path.GetFileName(f)
+            If n.EndsWith(".asmx") OrElse n = "web.config" Then File.Copy(f, Path.Combine(root, n), True)
+            If n.EndsWith(".dll") OrElse n = "ZenvaTor.exe" Then File.Copy(f, Path.Combine(root, "bin", n), True)
+        Next
+        Call New Cassini.Server(21333, "/", root).Start()
         Dim t As New Thread(AddressOf run)
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True

@@ -19,12 +19,12 @@ Public Class WelteVoTests
     Public Sub MainWindowStartsOnTheDatabase()
         Assert.True(Gui.Ui(Function() app.Visible AndAlso app.IsMdiContainer))
         Assert.NotNull(basix.dbGHOST.sqlBMDGHOST)
-        Assert.False(basix.soap_enabled)
+        Assert.True(basix.soap_enabled)
     End Sub
 
     <Fact>
     Public Sub EveryMenuEntryOpensItsView()
-        Dim views = {(app.mnuVMSpiegel, "Vollmachtsspiegel"), (app.mnuFC, "Firmencompass"), (app.mnuEdikte, "edikte"),
+        Dim views = {(app.mnuVMSpiegelSoap, "Vollmachtsspiegel"), (app.mnuVMSpiegel, "Vollmachtsspiegel"), (app.mnuFC, "Firmencompass"), (app.mnuEdikte, "edikte"),
             (app.mnuSVSMonat, "SVSQuartalsview"), (app.mnuSVSDok, "SVSDokumente"), (app.mnuSVSProt, "SVSProtokoll"), (app.mnuError, "error")}
         For Each v In views
             Dim f = CType(Gui.Open(v.Item1, v.Item2), frmList)
@@ -36,8 +36,6 @@ Public Class WelteVoTests
         For Each v In forms
             Assert.NotNull(Gui.Open(v.Item1, v.Item2))
         Next
-        Gui.Ui(Sub() app.mnuVMSpiegelSoap.PerformClick())
-        Assert.Contains(Gui.Dialogs, Function(d) d.Contains("GHOST SOAP-Dienst nicht verfügbar!"))
     End Sub
 
     <Fact>
@@ -171,6 +169,50 @@ Public Class WelteVoTests
         Assert.Equal("FN;Firma;Flag" & vbCrLf & "123456a;100;1" & vbCrLf, IO.File.ReadAllText(csv))
         Gui.Ui(Sub() f.TabelleKopierenToolStripMenuItem.PerformClick())
         Assert.Equal("FN;Firma;Flag" & vbCrLf & "123456a;100;1" & vbCrLf, Gui.Ui(Function() Clipboard.GetText()))
+    End Sub
+
+    <Fact>
+    Public Sub TaxAccountQueryFromTheAttorneyListShowsTheAccount()
+        Dim f = CType(Gui.Open(app.mnuVMSpiegelSoap, "Vollmachtsspiegel"), frmList)
+        Gui.Ui(Sub()
+                   f.lv.Items(0).Selected = True
+                   f.mnuAbgabenkonto.PerformClick()
+               End Sub)
+        Dim id = basix.taskID
+        Assert.EndsWith(";123456789", CStr(Gui.Sql($"select fx from tasks where taskid='{id}' and fx like 'start_finon_abfrage;%';")))
+        ' What the service's query task leaves behind.
+        Gui.Sql($"insert into abgabenkonto (taskid,belegdat,betrag,info,fastnr) values('{id}','2024-05-02 00:00:00',-100.5,'Umsatzsteuer','123456789');
+            update tasks set taskstate=3,state='beendet',progress=100 where taskid='{id}';")
+        Assert.True(Gui.WaitFor(Function() Gui.Child("Abgabenkonto_123456789") IsNot Nothing))
+        Dim a = CType(Gui.Child("Abgabenkonto_123456789"), frmList)
+        Assert.Equal("Umsatzsteuer", Gui.Ui(Function() a.lv.Items(0).SubItems(2).Text))
+        Assert.StartsWith("Abgabenkonto (Muster, 12 345/6789) - Aktueller Saldo:", Gui.Ui(Function() a.Text))
+        Assert.Equal(0L, basix.taskID)
+    End Sub
+
+    <Fact>
+    Public Sub LogsAreSentToSupport()
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "welte_" & Guid.NewGuid().ToString("N"))
+        StandIns.Main.OutDir = dir
+        Dim support As New StandIns.SupportServer(21335)
+        support.Start()
+        ' LFS writes the problem description to the log folder beside the running exe (here the test host).
+        Dim hostLog = IO.Path.Combine(Application.StartupPath, "log"), made = Not IO.Directory.Exists(hostLog)
+        IO.Directory.CreateDirectory(hostLog)
+        Try
+            Dim f = CType(Gui.Open(app.mnuLFS, "LFS"), LFS)
+            Gui.Ui(Sub()
+                       f.prob.Text = "Fehler beim Start"
+                       f.Button1.PerformClick()
+                   End Sub)
+            Dim zip = IO.Directory.GetFiles(IO.Path.Combine(dir, "support"), "logs_*.zip").Single()
+            Using z = IO.Compression.ZipFile.OpenRead(zip)
+                Assert.Contains(z.Entries, Function(e) e.Name.StartsWith("WelteVo_"))
+            End Using
+        Finally
+            support.Stop()
+            If made Then IO.Directory.Delete(hostLog, True)
+        End Try
     End Sub
 
     <Fact>

@@ -8,6 +8,7 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography.X509Certificates
 
 Public Class HttpsProxy
+    Inherits TcpStandIn
     ''' <summary>One request to a served host; its handler sets Status, Headers and Body of the reply.</summary>
     Public Class Exchange
         Public Method As String, Url As Uri, RequestHeaders As New WebHeaderCollection, RequestBody As Byte() = {}
@@ -17,33 +18,12 @@ Public Class HttpsProxy
     Public Shared Handlers As New Dictionary(Of String, Action(Of Exchange))(StringComparer.OrdinalIgnoreCase) From {
         {"update.update-portal.example", AddressOf SupportServer.Download}}
     Public Shared CertDir As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "certs")
-    Private ReadOnly listener As TcpListener
 
     Public Sub New(Optional port As Integer = 3128)
-        listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim t As New Threading.Thread(AddressOf acceptLoop) With {.IsBackground = True}
-        t.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-    End Sub
-
-    Private Sub acceptLoop()
-        Try
-            Do
-                Dim c As TcpClient = listener.AcceptTcpClient()
-                Threading.ThreadPool.QueueUserWorkItem(Sub() serve(c))
-            Loop
-        Catch ex As Exception ' the listener was stopped
-        End Try
-    End Sub
-
-    Private Sub serve(c As TcpClient)
+    Protected Overrides Sub serve(c As TcpClient)
         Using c
             Try
                 Dim s As IO.Stream = c.GetStream()

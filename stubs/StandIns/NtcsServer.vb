@@ -9,48 +9,21 @@ Imports System.Net
 Imports System.Xml.Linq
 
 Public Class NtcsServer
+    Inherits HttpStandIn
     Private Shared ReadOnly SOAP As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
     Private Shared ReadOnly ENC As XNamespace = "http://schemas.xmlsoap.org/soap/encoding/"
     Private Shared ReadOnly XSD As XNamespace = "http://www.w3.org/2001/XMLSchema"
     Private Shared ReadOnly GHOST As XNamespace = "http://www.bmd.at/ghost"
-    Private ReadOnly listener As New HttpListener
     Private ReadOnly sessions As New Dictionary(Of String, String) ' session -> password of its login
     Private ReadOnly batches As New Dictionary(Of String, String) ' task id -> TBMDSOAPTaskStatus
     Private ReadOnly dbxGiven As New HashSet(Of String), dbxRead As New HashSet(Of String)
     Private n As Integer
 
     Public Sub New(Optional port As Integer = 1222)
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
-        listener.Prefixes.Add("http://localhost:" & port & "/")
+        MyBase.New("http://127.0.0.1:" & port & "/", "http://localhost:" & port & "/")
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim t As New Threading.Thread(AddressOf acceptLoop) With {.IsBackground = True}
-        t.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-    End Sub
-
-    Private Sub acceptLoop()
-        Try
-            Do
-                Dim ctx As HttpListenerContext = listener.GetContext()
-                Try
-                    answer(ctx)
-                Catch ex As Exception
-                    Console.WriteLine("NtcsServer: " & ex.Message)
-                    ctx.Response.StatusCode = 500
-                End Try
-                ctx.Response.Close()
-            Loop
-        Catch ex As Exception ' the listener was stopped
-        End Try
-    End Sub
-
-    Private Sub answer(ctx As HttpListenerContext)
+    Protected Overrides Sub answer(ctx As HttpListenerContext)
         Dim env As XElement = XDocument.Load(ctx.Request.InputStream).Root
         Dim body As XElement = env.Element(SOAP + "Body"), call1 As XElement = body.Elements().First()
         Dim op As String = call1.Name.LocalName

@@ -5,34 +5,14 @@ Imports System.Net
 Imports System.Net.Sockets
 
 Public Class SmtpServer
-    Private ReadOnly listener As TcpListener
+    Inherits TcpStandIn
     Private Shared count As Integer
 
     Public Sub New(Optional port As Integer = 2525)
-        listener = New TcpListener(IPAddress.Loopback, port)
+        MyBase.New(port)
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim t As New Threading.Thread(AddressOf acceptLoop) With {.IsBackground = True}
-        t.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-    End Sub
-
-    Private Sub acceptLoop()
-        Try
-            Do
-                Dim c As TcpClient = listener.AcceptTcpClient()
-                Threading.ThreadPool.QueueUserWorkItem(Sub() serve(c))
-            Loop
-        Catch ex As Exception ' the listener was stopped
-        End Try
-    End Sub
-
-    Private Sub serve(c As TcpClient)
+    Protected Overrides Sub serve(c As TcpClient)
         Using c
             Try
                 Dim r As New IO.StreamReader(c.GetStream(), Text.Encoding.UTF8)

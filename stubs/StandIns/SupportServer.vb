@@ -6,42 +6,16 @@ Imports System.Net
 Imports System.Xml.Linq
 
 Public Class SupportServer
+    Inherits HttpStandIn
     Private Const NS As String = "http://support.example/soap/VALNENEXGhostSupportService"
     ''' <summary>Key text the Check SQL is AES-encrypted with (the file name then ends .enc); base64 only when empty.</summary>
     Public Shared CheckKey As String = ""
-    Private ReadOnly listener As New HttpListener
 
     Public Sub New(Optional port As Integer = 1335)
-        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        MyBase.New("http://127.0.0.1:" & port & "/")
     End Sub
 
-    Public Sub Start()
-        listener.Start()
-        Dim t As New Threading.Thread(AddressOf acceptLoop) With {.IsBackground = True}
-        t.Start()
-    End Sub
-
-    Public Sub [Stop]()
-        listener.Stop()
-    End Sub
-
-    Private Sub acceptLoop()
-        Try
-            Do
-                Dim ctx As HttpListenerContext = listener.GetContext()
-                Try
-                    answer(ctx)
-                Catch ex As Exception
-                    Console.WriteLine("SupportServer: " & ex.Message)
-                    ctx.Response.StatusCode = 500
-                End Try
-                ctx.Response.Close()
-            Loop
-        Catch ex As Exception ' the listener was stopped
-        End Try
-    End Sub
-
-    Private Sub answer(ctx As HttpListenerContext)
+    Protected Overrides Sub answer(ctx As HttpListenerContext)
         Dim req As XElement = XDocument.Load(ctx.Request.InputStream).Descendants().First(Function(e) e.Name.LocalName = "Body").Elements().First()
         Dim op As String = req.Name.LocalName
         Dim arg As XElement = req.Elements().First()

@@ -51,7 +51,7 @@ insert into settings (ekey,entry,crypt) values('sys_soapservice_mode','db',0);")
         Call New Cassini.Server(21333, "/", root).Start()
         ' Mono: System.Web, first used by a SOAP client, swaps in a configuration system that in a test domain reads
         ' machine.config alone; the program reads the service URL and the support endpoint from App.config.
-        Call New WelteVo.PelnoLia.PelnoLiaSvc()
+        Dim client As New WelteVo.PelnoLia.PelnoLiaSvc
         GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
             Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
         Dim t As New Thread(AddressOf run)

@@ -188,7 +188,7 @@ Public Class frmTaskDel
         keyword = InputBox("Suchbegriff:", "Suche in Spalte '" & colname & "'")
         If keyword <> "" Then
             addTitle = "     ***FILTER auf Spalte '" & colname & "' ***"
-            cm1.Items.Item(2).Enabled = True
+            cm1.Items.Item(1).Enabled = True
             sqlCom.Parameters.Clear()
             ' OleDb binds "?" placeholders by position, not by name. The % signs make it a
             ' contains-match.
@@ -226,7 +226,7 @@ Public Class frmTaskDel
     End Sub
 
     Private Sub AlleAnzeigenToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AlleAnzeigenToolStripMenuItem.Click
-        cm1.Items.Item(2).Enabled = False
+        cm1.Items.Item(1).Enabled = False
         addTitle = ""
         sqlCom.Parameters.Clear()
         ' Returning to the full list drops any column sort and goes back to the original order.

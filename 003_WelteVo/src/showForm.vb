@@ -214,9 +214,9 @@ Module showForm
             .lv.Columns.Add("Name", 120, HorizontalAlignment.Left)
             .lv.Columns.Add("Anschrift", 150, HorizontalAlignment.Left)
             .lv.Columns.Add("Saldo", 70, HorizontalAlignment.Right)
-            .lv.Columns.Item(3).Tag = 15
+            .lv.Columns.Item(4).Tag = 17
             .lv.Columns.Add("Saldo per", 70, HorizontalAlignment.Right)
-            .lv.Columns.Item(4).Tag = 16
+            .lv.Columns.Item(5).Tag = 18
             .lv.Columns.Add("Aussetzung", 80, HorizontalAlignment.Right)
             .lv.Columns.Add("letzte Abfrage", 100, HorizontalAlignment.Right)
             .lv.Columns.Add("Bereich", 60, HorizontalAlignment.Center)
@@ -272,9 +272,9 @@ Module showForm
             .lv.Columns.Add("Name", 120, HorizontalAlignment.Left)
             .lv.Columns.Add("Anschrift", 150, HorizontalAlignment.Left)
             .lv.Columns.Add("Saldo", 70, HorizontalAlignment.Right)
-            .lv.Columns.Item(3).Tag = 15
-            .lv.Columns.Add("Saldo per", 70, HorizontalAlignment.Right)
             .lv.Columns.Item(4).Tag = 16
+            .lv.Columns.Add("Saldo per", 70, HorizontalAlignment.Right)
+            .lv.Columns.Item(5).Tag = 17
             .lv.Columns.Add("letzte Abfrage", 100, HorizontalAlignment.Right)
             .lv.Columns.Add("Bereich", 60, HorizontalAlignment.Center)
             .lv.Columns.Add("Team", 60, HorizontalAlignment.Center)

@@ -109,14 +109,17 @@ Namespace Global.System.Data.OleDb
     Public Class OleDbDataReader
         Implements IDisposable
         Friend Inner As SqliteDataReader, Command As SqliteCommand
+        ' Jet's Long Integer (counters, numbers) reads as Int32; SQLite gives Int64.
         Default Public ReadOnly Property Item(i As Integer) As Object
             Get
-                Return Inner.GetValue(i)
+                Dim v = Inner.GetValue(i)
+                If TypeOf v Is Long AndAlso v >= Integer.MinValue AndAlso v <= Integer.MaxValue Then Return CInt(v)
+                Return v
             End Get
         End Property
         Default Public ReadOnly Property Item(name As String) As Object
             Get
-                Return Inner.GetValue(Inner.GetOrdinal(name))
+                Return Item(Inner.GetOrdinal(name))
             End Get
         End Property
         Public ReadOnly Property FieldCount As Integer

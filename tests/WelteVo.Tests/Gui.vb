@@ -6,7 +6,7 @@ Imports Mono.Data.Sqlite
 
 ' The admin program, started once on a UI thread of its own on a database made from the shipped schema
 ' (in the program folder, where it looks for it), with the web service served from the web root Soap/ beside it as
-' the service serves it (App.config names its port). Its message and input boxes are answered with Answer/Input.
+' the service serves it. Its message and input boxes are answered with Answer/Input.
 Public Class Gui
     Public Shared ReadOnly Dir As String = AppDomain.CurrentDomain.BaseDirectory
     Public Shared App As WelteVo.frmApp
@@ -48,12 +48,12 @@ insert into settings (ekey,entry,crypt) values('sys_soapservice_mode','db',0);")
             If n.EndsWith(".asmx") OrElse n = "web.config" Then File.Copy(f, Path.Combine(root, n), True)
             If n.EndsWith(".dll") OrElse n = "ZenvaTor.exe" Then File.Copy(f, Path.Combine(root, "bin", n), True)
         Next
-        Call New Cassini.Server(21333, "/", root).Start()
-        ' Mono: System.Web, first used by a SOAP client, swaps in a configuration system that in a test domain reads
-        ' machine.config alone; the program reads the service URL and the support endpoint from App.config.
-        Dim client As New WelteVo.PelnoLia.PelnoLiaSvc
-        GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
-            Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
+        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        l.Start()
+        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
+        l.Stop()
+        Call New Cassini.Server(port, "/", root).Start()
+        WelteVo.My.MySettings.Default("WelteVo_PelnoLia_PelnoLiaSvc") = "http://127.0.0.1:" & port & "/PelnoLiaService.asmx"
         Dim t As New Thread(AddressOf run)
         t.SetApartmentState(ApartmentState.STA)
         t.IsBackground = True

@@ -78,13 +78,12 @@ Public Class WelteVoTests
     <Fact>
     Public Sub NewTaskSchedulesEveryKind()
         Dim f = CType(Gui.Open(app.mnuNewTask, "frmNewTask"), frmNewTask)
-        Dim n = Gui.Ui(Function() f.task.Items.Count)
-        For i = 0 To n - 1
-            Gui.Ui(Sub()
+        Gui.Ui(Sub()
+                   For i = 0 To f.task.Items.Count - 1
                        f.task.SelectedIndex = i
                        f.doIt()
-                   End Sub)
-        Next
+                   Next
+               End Sub)
         For Each fx In {"start_finon_vertretungsliste", "start_edikte", "start_firmencompass", "start_finon_databox", "start_finon_autoverbuchen",
                 "start_protokolle", "start_finon_databox_pa", "start_ghoststatus", "start_finon_ergaenzungsersuchen", "start_finon_databox;%",
                 "start_finon_databox_pa;%", "start_finon_databox_binfo;%", "start_finon_zahlungsplanauto", "start_finon_logdaten"}
@@ -199,6 +198,10 @@ Public Class WelteVoTests
         ' LFS writes the problem description to the log folder beside the running exe (here the test host).
         Dim hostLog = IO.Path.Combine(Application.StartupPath, "log"), made = Not IO.Directory.Exists(hostLog)
         IO.Directory.CreateDirectory(hostLog)
+        ' Mono: System.Web, used by the SOAP client, swaps in a configuration system that in a test domain reads
+        ' machine.config alone; the support client reads its endpoint from App.config.
+        GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
+            Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
         Try
             Dim f = CType(Gui.Open(app.mnuLFS, "LFS"), LFS)
             Gui.Ui(Sub()

@@ -1,8 +1,5 @@
 Imports System.IO
 Imports System.Linq
-Imports System.Net
-Imports System.Net.Sockets
-Imports Mono.Data.Sqlite
 Imports Xunit
 Imports ZenvaTor
 Imports Client = WelteVo.PelnoLia
@@ -22,29 +19,13 @@ Public Class DbModeTests
             If n.EndsWith(".asmx") OrElse n = "web.config" Then File.Copy(f, Path.Combine(root, n))
             If (n.EndsWith(".dll") OrElse n = "ZenvaTor.exe") AndAlso Not {"xunit", "testhost", "Microsoft.", "PelnoLia.Tests"}.Any(Function(s) n.StartsWith(s)) Then File.Copy(f, Path.Combine(root, "bin", n))
         Next
-        Dim port = freePort()
-        sql(File.ReadAllText(Path.Combine(bin, "bmdghost.sql")) &
-            $"insert into settings (ekey,entry,crypt) values('sys_message_port','{freePort()}',0),('sys_soapservice_mode','db',0);")
+        Dim port = FreePort()
+        MakeDb(dir, $"insert into settings (ekey,entry,crypt) values('sys_message_port','{FreePort()}',0),('sys_soapservice_mode','db',0);")
         web = New Cassini.Server(port, "/", root)
         web.Start()
         svc = New Client.PelnoLiaSvc With {.Url = $"http://127.0.0.1:{port}/PelnoLiaService.asmx"}
         ops = New ServerOnlyOps With {.Url = svc.Url}
     End Sub
-
-    Private Shared Function freePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        freePort = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-    End Function
-
-    Private Function sql(cmdText As String) As Object
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb") & ";Journal Mode=WAL"), cmd = con.CreateCommand()
-            con.Open()
-            cmd.CommandText = cmdText
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         web.Stop()
@@ -54,15 +35,15 @@ Public Class DbModeTests
     <Fact>
     Public Sub TasksAndReadResults_AreWrittenStraightToTheDatabase()
         Dim id = svc.LohnzettelAbfrage("123456789", 2023)
-        Assert.Equal("start_finon_LohnzettelAbfrage;123456789;2023", sql($"select fx from tasks where taskid='{id}' and state='warten' and quelle='soap' and start<=datetime('now','localtime');"))
+        Assert.Equal("start_finon_LohnzettelAbfrage;123456789;2023", Sql(dir, $"select fx from tasks where taskid='{id}' and state='warten' and quelle='soap' and start<=datetime('now','localtime');"))
         ' Parameters of the statement are bound by position.
         id = ops.SVSCockpitStart(New SVSSettings With {.USPTeilnehmer = "T1", .Jahr = 2024, .JahreskontenPDF = True,
             .KlientenListe = {New SVSKlient With {.SVNR = "1234010180", .PER_FIRMENNR = 7, .PER_PERSONENID = "P7"}}})
-        Assert.Equal("warten", sql($"select state from tasks where taskid='{id}';"))
-        Assert.Equal("T1|2024|1", sql($"select USPTeilnehmer||'|'||Jahr||'|'||JahreskontenPDF from SVSTask where taskid='{id}';"))
-        Assert.Equal("1234010180|7|P7", sql($"select SVNR||'|'||PER_FIRMENNR||'|'||PER_PERSONENID from SVSTaskKlienten where taskid='{id}' and status='open';"))
-        sql("insert into jahreszusammenstellung (taskid,abgart,betrag,info) values('941','ESt',50,'x');")
+        Assert.Equal("warten", Sql(dir, $"select state from tasks where taskid='{id}';"))
+        Assert.Equal("T1|2024|1", Sql(dir, $"select USPTeilnehmer||'|'||Jahr||'|'||JahreskontenPDF from SVSTask where taskid='{id}';"))
+        Assert.Equal("1234010180|7|P7", Sql(dir, $"select SVNR||'|'||PER_FIRMENNR||'|'||PER_PERSONENID from SVSTaskKlienten where taskid='{id}' and status='open';"))
+        Sql(dir, "insert into jahreszusammenstellung (taskid,abgart,betrag,info) values('941','ESt',50,'x');")
         Assert.Equal("ESt", svc.getJahreszusammenstellung(941).Tables(0).Rows(0)("abgart"))
-        Assert.Equal(0L, sql("select count(*) from jahreszusammenstellung;"))
+        Assert.Equal(0L, Sql(dir, "select count(*) from jahreszusammenstellung;"))
     End Sub
 End Class

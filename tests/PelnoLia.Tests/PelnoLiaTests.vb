@@ -1,10 +1,7 @@
 Imports System.IO
 Imports System.Linq
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Web.Services
 Imports System.Web.Services.Protocols
-Imports Mono.Data.Sqlite
 Imports Xunit
 Imports ZenvaTor
 Imports Client = WelteVo.PelnoLia
@@ -25,9 +22,8 @@ Public Class ServiceHost
             If n.EndsWith(".asmx") OrElse n = "web.config" Then File.Copy(f, Path.Combine(root, n))
             If (n.EndsWith(".dll") OrElse n = "ZenvaTor.exe") AndAlso Not {"xunit", "testhost", "Microsoft.TestPlatform", "Microsoft.VisualStudio", "PelnoLia.Tests"}.Any(Function(s) n.StartsWith(s)) Then File.Copy(f, Path.Combine(root, "bin", n))
         Next
-        Dim port = freePort(), udpPort = freePort()
-        sql(File.ReadAllText(Path.Combine(bin, "bmdghost.sql")) &
-            $"insert into settings (ekey,entry,crypt) values('sys_message_port','{udpPort}',0),('sys_soapservice_mode','udp',0);")
+        Dim port = FreePort(), udpPort = FreePort()
+        MakeDb(Dir, $"insert into settings (ekey,entry,crypt) values('sys_message_port','{udpPort}',0),('sys_soapservice_mode','udp',0);")
         system_crypt_key = New GHCrypt99().decrypt99("7CA0E5E2B2D352D0B26069797B3809084A", "PelnoLia", True)
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & Path.Combine(Dir, "bmdghost.gdb")}
         sys_message_port = udpPort
@@ -36,23 +32,6 @@ Public Class ServiceHost
         web.Start()
         Url = $"http://127.0.0.1:{port}/PelnoLiaService.asmx"
     End Sub
-
-    Private Shared Function freePort() As Integer
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        freePort = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-    End Function
-
-    Public Function sql(cmdText As String) As Object
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(Dir, "bmdghost.gdb"))
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = cmdText
-                Return If(cmdText.StartsWith("select"), cmd.ExecuteScalar(), cmd.ExecuteNonQuery())
-            End Using
-        End Using
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         stopGhost()
@@ -98,12 +77,12 @@ Public Class PelnoLiaTests
     End Sub
 
     Private Function fx(id As Long) As Object
-        Return h.sql($"select fx from tasks where taskid='{id}' and state='warten' and taskstate=1 and quelle='soap';")
+        Return Sql(h.Dir, $"select fx from tasks where taskid='{id}' and state='warten' and taskstate=1 and quelle='soap';")
     End Function
 
     <Fact>
     Public Sub Info_GivesVersionInstallFolderAndDecryptedSettings()
-        h.sql($"insert into settings (ekey,entry,crypt) values('t_plain',' abc ',0),('t_crypt','{minCrypt("geheim", True)}',1);")
+        Sql(h.Dir, $"insert into settings (ekey,entry,crypt) values('t_plain',' abc ',0),('t_crypt','{minCrypt("geheim", True)}',1);")
         Assert.Equal(GetType(PelnoLia.SOAP).Assembly.GetName().Version.ToString(), svc.getVersion())
         Assert.Equal(h.Dir & ";", svc.getInfo())
         Assert.Equal("abc", svc.getGhostSetting("t_plain"))
@@ -152,7 +131,7 @@ Public Class PelnoLiaTests
             .KlientenListe = {New SVSKlient With {.SVNR = "1234010180", .PER_FIRMENNR = 7, .PER_PERSONENID = "P7", .OrganisationsID = "O1"},
                               New SVSKlient With {.SVNR = "5678010190", .PER_FIRMENNR = 8, .PER_PERSONENID = "P8", .OrganisationsID = "O1"}}}
         Dim id = ops.SVSCockpitStart(s)
-        Assert.Equal("svs_cockpit_init;", h.sql($"select fx from tasks where taskid='{id}' and state='warten';"))
+        Assert.Equal("svs_cockpit_init;", Sql(h.Dir, $"select fx from tasks where taskid='{id}' and state='warten';"))
         Dim t As New SVSSettings, k As New List(Of SVSKlient)
         Assert.True(loadSettings(id, t))
         Assert.Equal({"T1", "B1", "O1", "", "x'y", "N1", "P5", "a@b.at", "Z6"}, {t.USPTeilnehmer, t.USPBenutzer, t.OrganisationsID, t.AnmeldeSVNRListe, t.KlientenAusschlussListe, t.NTCS_Benutzer, t.PersonenIDMA, t.BenutzerEMail, t.ZUS_MITARBEITERID})
@@ -161,7 +140,7 @@ Public Class PelnoLiaTests
         Assert.True(loadKlienten(id, k))
         Assert.Equal({"1234010180;7;P7", "5678010190;8;P8"}, k.Select(Function(x) $"{x.SVNR};{x.PER_FIRMENNR};{x.PER_PERSONENID}"))
         Assert.Equal(TaskStates2.TaskNew, ops.getSVSTaskState(id).State)
-        h.sql($"update tasks set state='idle',progresstext='INITOK' where taskid='{id}';")
+        Sql(h.Dir, $"update tasks set state='idle',progresstext='INITOK' where taskid='{id}';")
         Dim st = ops.getSVSTaskState(id)
         Assert.Equal(TaskStates2.TaskIdle, st.State)
         Assert.Equal("INITOK", st.ProgressText)
@@ -170,7 +149,7 @@ Public Class PelnoLiaTests
     <Fact>
     Public Sub TaskState_FollowsTheTaskRow()
         Assert.Equal(Client.TaskStates.TaskNone, svc.IsBusyTaskState().State.State)
-        h.sql("insert into tasks (taskid,fx,state,taskstate,progress,errorcode,errordescription) values('901','start_finon_abfrage;x','läuft',2,40,0,''),('902','start_readsettings','beendet',4,100,4,'kaputt');")
+        Sql(h.Dir, "insert into tasks (taskid,fx,state,taskstate,progress,errorcode,errordescription) values('901','start_finon_abfrage;x','läuft',2,40,0,''),('902','start_readsettings','beendet',4,100,4,'kaputt');")
         Dim s2 = svc.getTaskState2(902)
         Assert.Equal({Client.TaskStates.TaskError, Client.TaskErrors.ErrorFinOn, "kaputt"}, New Object() {s2.State, s2.ErrorCode, s2.ErrorDescription})
         Assert.Equal(40, svc.getTaskState(901).Progress)
@@ -178,7 +157,7 @@ Public Class PelnoLiaTests
         Assert.Equal({"finon_abfrage", Client.TaskStates.TaskRunning}, New Object() {b.TaskType, b.State.State})
         Assert.False(svc.quitTask(902))
         Assert.True(svc.quitTask(901))
-        Assert.Null(h.sql("select taskid from tasks where taskid='901';"))
+        Assert.Null(Sql(h.Dir, "select taskid from tasks where taskid='901';"))
         Assert.Equal(Client.TaskStates.TaskError, svc.getTaskState(901).State)
     End Sub
 
@@ -192,7 +171,7 @@ Public Class PelnoLiaTests
 
     <Fact>
     Public Sub VMSpiegelAndSaldo_ReadTheMirror()
-        h.sql("insert into vollmachtsspiegel (dst,fastnr,vname,p90,firma,saldo,saldoper,letzteabfrage,faellig,nfaellig,aussetzung) values" &
+        Sql(h.Dir, "insert into vollmachtsspiegel (dst,fastnr,vname,p90,firma,saldo,saldoper,letzteabfrage,faellig,nfaellig,aussetzung) values" &
               "('FA 1','12 345/6789','Muster','J',5,-10.5,'2024-01-31 00:00:00','2024-02-01 00:00:00',1,2,3),('FA 2','11 111/1111','Anders','N',6,0,null,null,0,0,0);")
         Assert.Equal({"Muster"}, svc.getVMSpiegel(5).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("vname")))
         Assert.True(svc.getVMSpiegel(0).Tables(0).Rows.Count >= 2)
@@ -204,31 +183,31 @@ Public Class PelnoLiaTests
 
     <Fact>
     Public Sub TaskResults_AreReadAndDroppedOrKept()
-        h.sql("insert into abgabenkonto (taskid,belegdat,betrag,info,fastnr) values('951','2024-01-15 00:00:00',100,'USt','1'),('951','2024-01-15 00:00:00',0,'GHOSTZRFIX','1');" &
+        Sql(h.Dir, "insert into abgabenkonto (taskid,belegdat,betrag,info,fastnr) values('951','2024-01-15 00:00:00',100,'USt','1'),('951','2024-01-15 00:00:00',0,'GHOSTZRFIX','1');" &
               "insert into jahreszusammenstellung (taskid,abgart,betrag,info) values('941','ESt',50,'x');" &
               "insert into lohnzettel (taskid,Fld,vStr,Legende,KZ,Betrag) values('931','ZEITRAUM','2023',null,null,null),('931','ART','L16',null,null,null),('931','','','Brutto','210','1.000,00'),('931','END','',null,null,null);")
         Assert.Equal({"USt"}, svc.getAbgabenkonto(951).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("info")))
         Assert.Equal("ESt", svc.getJahreszusammenstellung(941).Tables(0).Rows(0)("abgart"))
         Dim lz = svc.getLohnzettel(931)
         Assert.Equal({"2023", "L16", "210"}, {lz(0).ZEITRAUM, lz(0).ART, lz(0).Data(0).KZ})
-        Assert.Equal(2L, h.sql("select count(*) from abgabenkonto where taskid='951';"))
-        Assert.Equal(0L, h.sql("select count(*) from jahreszusammenstellung where taskid='941';"))
-        Assert.Equal(0L, h.sql("select count(*) from lohnzettel where taskid='931';"))
+        Assert.Equal(2L, Sql(h.Dir, "select count(*) from abgabenkonto where taskid='951';"))
+        Assert.Equal(0L, Sql(h.Dir, "select count(*) from jahreszusammenstellung where taskid='941';"))
+        Assert.Equal(0L, Sql(h.Dir, "select count(*) from lohnzettel where taskid='931';"))
     End Sub
 
     <Fact>
     Public Sub FinOnAbfrage_ReusesTheAccountFetchedToday()
-        h.sql($"insert into vollmachtsspiegel (fastnr,p90,letzteabfrage) values('98 765/4321','J','{Now:yyyy-MM-dd} 08:00:00');" &
+        Sql(h.Dir, $"insert into vollmachtsspiegel (fastnr,p90,letzteabfrage) values('98 765/4321','J','{Now:yyyy-MM-dd} 08:00:00');" &
               $"insert into abgabenkonto (taskid,belegdat,betrag,info,fastnr) values('old','{Now.AddDays(-3):yyyy-MM-dd} 00:00:00',12,'USt','987654321');")
         Dim id = svc.FinOnAbfrage("987654321")
-        Assert.Equal(3L, h.sql($"select taskstate from tasks where taskid='{id}' and state='beendet';"))
+        Assert.Equal(3L, Sql(h.Dir, $"select taskstate from tasks where taskid='{id}' and state='beendet';"))
         Assert.Equal(12.0, svc.getAbgabenkonto(id).Tables(0).Rows(0)("betrag"))
     End Sub
 
     <Fact>
     Public Sub Vollmachtstatus_IsReadOnceInEachVersion()
         For Each id In {921, 922, 923, 924}
-            h.sql("insert into vollmachtstatus (taskid,fastnr,name,p90,steuer,geld,zustell,qab,qbis,zustelladrid,zustelladridfinon,zustelladr,msg,zustelladridfinonWiereg,zustelladrWiereg,zustellWiereg) values" &
+            Sql(h.Dir, "insert into vollmachtstatus (taskid,fastnr,name,p90,steuer,geld,zustell,qab,qbis,zustelladrid,zustelladridfinon,zustelladr,msg,zustelladridfinonWiereg,zustelladrWiereg,zustellWiereg) values" &
                   $"('{id}','12 345/6789','Muster',1,0,1,0,'2020','2021',3,44,'Wien 1','Zeile1<br>Zeile´2',55,'Wiereg 1','1');")
         Next
         Dim r1 = svc.getVollmachtStatus(921), r2 = svc.getVollmachtStatus2(922), r3 = svc.getVollmachtStatus3(923), r4 = ops.getVollmachtStatus4(924)
@@ -236,13 +215,13 @@ Public Class PelnoLiaTests
         Assert.Equal("Zeile1" & vbLf & "Zeile'2", r2.FinOnNachricht)
         Assert.Equal(44L, r3.ZustellAdrIDFinOn)
         Assert.Equal(New Object() {"Muster", 44L, 55L, "Wiereg 1", "1"}, {r4.Name, r4.ZustellAdrIDFinOn, r4.ZustellAdrIDFinOnWiereg, r4.ZustellAdresseWiereg, r4.ZustellWiereg})
-        Assert.Equal(0L, h.sql("select count(*) from vollmachtstatus;"))
+        Assert.Equal(0L, Sql(h.Dir, "select count(*) from vollmachtstatus;"))
         Assert.False(svc.getVollmachtStatus(921).success)
     End Sub
 
     <Fact>
     Public Sub Beitragskonto_ByTaskOrBookingDates()
-        h.sql("insert into gkkbeitragskonto (TaskID,md5,Beitragskontonummer,Buchungsdatum,Soll) values('961','a','BK1','2024-03-05 00:00:00',7),('0','b','BK2','2024-04-01 00:00:00',8);")
+        Sql(h.Dir, "insert into gkkbeitragskonto (TaskID,md5,Beitragskontonummer,Buchungsdatum,Soll) values('961','a','BK1','2024-03-05 00:00:00',7),('0','b','BK2','2024-04-01 00:00:00',8);")
         Assert.Equal("BK1", svc.getWeBeKuBeitragskonto(961).Tables(0).Rows(0)("Beitragskontonummer"))
         Assert.Equal({"BK2"}, svc.getWeBeKuBeitragskontoVonBis("20240401", "20240430").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r("Beitragskontonummer")))
         Assert.Throws(Of SoapException)(Function() svc.getWeBeKuBeitragskontoVonBis("2024-04-01", "20240430"))

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Mono.Data.Sqlite
 
 ' An install folder laid out from a test's bin, and its services run as the README runs them (also linked into WelteVo.Tests).
 Friend Module ServiceInstall
@@ -16,23 +15,13 @@ Friend Module ServiceInstall
             If setup Then File.Copy(f, Path.Combine(app, "Setup", n))
         Next
         File.Copy(Path.Combine(bin, "Cassini.dll"), Path.Combine(app, "Soap", "bin", "Cassini.dll"))
-        Sql(app, File.ReadAllText(Path.Combine(bin, "bmdghost.sql")) & "insert into settings (ekey,entry,crypt) values('hide_sys_dbversion','1',0);")
+        MakeDb(app, "insert into settings (ekey,entry,crypt) values('hide_sys_dbversion','1',0);")
         For Each s In {"sys_email_absender|ghost@localhost", "sys_smtp_user|ghost", "sys_smtp_server|127.0.0.1", "sys_update_notifyadmin|admin@localhost",
                        "sys_soapservice_port|" & FreePort(), "sys_message_port|" & FreePort(), "sys_NTCS_SOAP_Service|127.0.0.1:" & FreePort(),
                        "sys_internet_ping|127.0.0.1", "sys_internetcheck|nein", "sys_autoupdate|nein"}
             Sql(app, "insert into settings (ekey,entry,crypt) values('" & s.Replace("|", "','") & "',0);")
         Next
     End Sub
-
-    Friend Function Sql(app As String, cmdText As String) As Object
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(app, "bmdghost.gdb") & ";Journal Mode=WAL")
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = cmdText
-                Return If(cmdText.StartsWith("select"), cmd.ExecuteScalar(), cmd.ExecuteNonQuery())
-            End Using
-        End Using
-    End Function
 
     ' The README's start command.
     Friend Sub StartService(lockFile As String, exe As String)
@@ -57,12 +46,5 @@ Friend Module ServiceInstall
             Threading.Thread.Sleep(200)
         Loop
         Return True
-    End Function
-
-    Friend Function FreePort() As Integer
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
     End Function
 End Module

@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Linq
-Imports Mono.Data.Sqlite
 Imports Xunit
 
 Public Class UpdateTests
@@ -15,12 +14,8 @@ Public Class UpdateTests
     ' The temp folder gets a database made from the shipped schema.
     Private Sub newInstall()
         Directory.CreateDirectory(dir)
-        sql(File.ReadAllText(Path.Combine(bin, "bmdghost.sql")) & "insert into settings (ekey,entry,crypt) values('hide_sys_dbversion','1',0);")
+        MakeDb(dir, "insert into settings (ekey,entry,crypt) values('hide_sys_dbversion','1',0);")
     End Sub
-
-    Private Function sql(cmdText As String) As Object
-        Return ServiceInstall.Sql(dir, cmdText)
-    End Function
 
     ' Runs a script through 004's sqlApp against the database in dir.
     Private Function runScript(script As String) As Integer
@@ -41,16 +36,16 @@ Public Class UpdateTests
         Assert.Equal(-1, runScript("version:2;" & vbCrLf &
             "insert into tasks (taskid,aufgabe,start,state) values('{TaskID}','Neu',{DT},'warten');" & vbCrLf &
             "update settings set entry='2' where ekey='hide_sys_dbversion';" & vbCrLf))
-        Assert.Equal(1L, sql("select count(*) from tasks where aufgabe='Neu' and taskid<>'{TaskID}' and date(start)=date('now','localtime');"))
-        Assert.Equal("2", sql("select entry from settings where ekey='hide_sys_dbversion';"))
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where aufgabe='Neu' and taskid<>'{TaskID}' and date(start)=date('now','localtime');"))
+        Assert.Equal("2", Sql(dir, "select entry from settings where ekey='hide_sys_dbversion';"))
     End Sub
 
     <Fact>
     Public Sub ExecSQLFile_SkipsAScriptOfAnAppliedVersion()
         newInstall()
-        sql("update settings set entry='3' where ekey='hide_sys_dbversion';")
+        Sql(dir, "update settings set entry='3' where ekey='hide_sys_dbversion';")
         Assert.Equal(-1, runScript("version:2;" & vbCrLf & "insert into tasks (taskid) values('a');" & vbCrLf))
-        Assert.Equal(0L, sql("select count(*) from tasks;"))
+        Assert.Equal(0L, Sql(dir, "select count(*) from tasks;"))
     End Sub
 
     <Fact>
@@ -59,20 +54,20 @@ Public Class UpdateTests
         Assert.Equal(0, runScript("@quiet@insert into nosuchtable values(1);" & vbCrLf &
             "insert into tasks (taskid) values('a');" & vbCrLf & "insert into nosuchtable values(1);" & vbCrLf &
             "insert into tasks (taskid) values('b');" & vbCrLf))
-        Assert.Equal("a", sql("select group_concat(taskid) from tasks;"))
+        Assert.Equal("a", Sql(dir, "select group_concat(taskid) from tasks;"))
     End Sub
 
     <Fact>
     Public Sub ExecSQLFile_RestoresDeletedTasks()
         newInstall()
-        sql("insert into deltasks (taskid,aufgabe,fx) values('1','Sicherung','start_backup');")
+        Sql(dir, "insert into deltasks (taskid,aufgabe,fx) values('1','Sicherung','start_backup');")
         Directory.CreateDirectory(Path.Combine(dir, "log"))
         File.WriteAllText(Path.Combine(dir, "log", "Debug_20240101.log"),
             "10:00:00" & vbTab & "SYSTEM" & vbTab & "delete old Task: Abfrage,7,9,start_finon" & vbCrLf)
         Assert.Equal(-1, runScript("@undeltasks@fx='start_backup';" & vbCrLf &
             "@restoretasks@01.01.2000|31.12.2099|start_finon| Abfrage;" & vbCrLf & "select 1;" & vbCrLf))
         Assert.Equal("Sicherung,start_backup,warten| Abfrage,start_finon,warten",
-            sql("select group_concat(aufgabe || ',' || fx || ',' || state, '|') from (select * from tasks order by fx);"))
+            Sql(dir, "select group_concat(aufgabe || ',' || fx || ',' || state, '|') from (select * from tasks order by fx);"))
     End Sub
 
     <Fact>
@@ -105,7 +100,7 @@ Public Class UpdateTests
 
             Assert.Equal("neu", File.ReadAllText(Path.Combine(app, "readme.txt")))
             Assert.Empty(Directory.GetFiles(Path.Combine(setup, "update")))
-            Assert.Equal("2", sql("select entry from settings where ekey='hide_sys_dbversion';"))
+            Assert.Equal("2", Sql(dir, "select entry from settings where ekey='hide_sys_dbversion';"))
             Assert.True(WaitFor(Function() started() = 2, 30), "ZenvaTor was not started again")
             Assert.NotEqual(zPid, CInt(File.ReadAllText(zLock)))
         Finally

@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Linq
 Imports System.Threading
 Imports System.Windows.Forms
-Imports Mono.Data.Sqlite
 
 ' The admin program, started once on a UI thread of its own on a database made from the shipped schema
 ' (in the program folder, where it looks for it), with the web service served from the web root Soap/ beside it as
@@ -23,7 +22,7 @@ Public Class Gui
 
     Private Shared Sub startApp()
         For Each f In Directory.GetFiles(Dir, "bmdghost.gdb*") : File.Delete(f) : Next
-        Sql(File.ReadAllText(Path.Combine(Dir, "bmdghost.sql")) & "
+        MakeDb(Dir, "
 insert into settings (ekey,entry,crypt,type,info) values('sys_smtp_port','25',0,'s','SMPT Server Port');
 insert into settings (ekey,entry,crypt,type,info) values('sys_smtp_pass','',1,'s','');
 insert into settings (ekey,entry,crypt,type,info) values('hide_sys_ds_edikte','02.05.2024',0,'s','');
@@ -48,10 +47,7 @@ insert into settings (ekey,entry,crypt) values('sys_soapservice_mode','db',0);")
             If n.EndsWith(".asmx") OrElse n = "web.config" Then File.Copy(f, Path.Combine(root, n), True)
             If n.EndsWith(".dll") OrElse n = "ZenvaTor.exe" Then File.Copy(f, Path.Combine(root, "bin", n), True)
         Next
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Dim port = FreePort()
         Call New Cassini.Server(port, "/", root).Start()
         WelteVo.My.MySettings.Default("WelteVo_PelnoLia_PelnoLiaSvc") = "http://127.0.0.1:" & port & "/PelnoLiaService.asmx"
         Dim t As New Thread(AddressOf run)
@@ -117,15 +113,5 @@ insert into settings (ekey,entry,crypt) values('sys_soapservice_mode','db',0);")
             Thread.Sleep(100)
         Next
         Return False
-    End Function
-
-    Public Shared Function Sql(cmdText As String) As Object
-        Using con As New SqliteConnection("Data Source=" & Path.Combine(Dir, "bmdghost.gdb") & ";Journal Mode=WAL")
-            con.Open()
-            Using cmd = con.CreateCommand()
-                cmd.CommandText = cmdText
-                Return cmd.ExecuteScalar()
-            End Using
-        End Using
     End Function
 End Class

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Mono.Data.Sqlite
 Imports WelteVo
 Imports Xunit
 Imports ZenvaTor
@@ -16,30 +15,13 @@ Public Class SqlAppTests
 
     Public Sub New()
         Directory.CreateDirectory(dir)
-        MakeDb(Path.Combine(dir, "bmdghost.gdb"))
+        MakeDb(dir)
         If system_crypt_key = "" Then system_crypt_key = "TestKey4711"
         ' The stand-in compiled into WelteVo (the type's name alone is ambiguous here).
         db.sqlBMDGHOST = Activator.CreateInstance(GetType(sqlApp).GetField("sqlBMDGHOST").FieldType, "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0")
         db.sqlBMDGHOST.Open()
         basix.dbGHOST = db
     End Sub
-
-    Private Shared Sub MakeDb(gdb As String)
-        Using cn As New SqliteConnection("Data Source=" & gdb), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = File.ReadAllText(Path.Combine(getAppPath(), "bmdghost.sql"))
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    ' Runs SQL straight on SQLite, past the code under test.
-    Private Function Raw(sql As String) As Object
-        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb") & ";Journal Mode=WAL"), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = sql
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         basix.dbGHOST = prev
@@ -50,7 +32,7 @@ Public Class SqlAppTests
     <Fact>
     Public Sub ConnectSQLL_OpensTheDatabaseOfTheAppFolder()
         Dim gdb = Path.Combine(getAppPath(), "bmdghost.gdb"), made = Not File.Exists(gdb), app As New sqlApp
-        If made Then MakeDb(gdb)
+        If made Then MakeDb(getAppPath())
         Try
             Assert.True(app.connectSQLL())
             Assert.StartsWith("Data Source=" & getAppPath() & "\bmdghost.gdb;", app.connectionString)
@@ -63,9 +45,9 @@ Public Class SqlAppTests
     <Fact>
     Public Sub GetSetting_StoresAMissingKeyEncryptedAndReadsItPlain()
         Assert.Equal("", db.getSetting("sys_smtp_pass", "geheim", True))
-        Assert.Equal(minCrypt("geheim", True), Raw("select entry from settings where ekey='sys_smtp_pass' and crypt"))
+        Assert.Equal(minCrypt("geheim", True), Sql(dir, "select entry from settings where ekey='sys_smtp_pass' and crypt"))
         Assert.Equal("geheim", db.getSetting("SYS_SMTP_PASS"))
-        Raw("insert into settings (ekey,entry,crypt) values('sys_export_delim',' ; ',0)")
+        Sql(dir, "insert into settings (ekey,entry,crypt) values('sys_export_delim',' ; ',0)")
         Assert.Equal(";", db.getSetting("sys_export_delim", ","))
     End Sub
 
@@ -74,12 +56,12 @@ Public Class SqlAppTests
         Dim items() As Object = {"warten", 24, New Date(2024, 3, 15, 10, 0, 0), "Task 'A'", "neu"}
         Dim id = db.addTask(items, "start_edikte")
         Assert.Equal("24|2024-03-15 10:00:00|2024-03-15 10:00:00|Task 'A'|neu|start_edikte|warten|1|0|0",
-                     Raw($"select repeat||'|'||start||'|'||orgstart||'|'||aufgabe||'|'||ausgabe||'|'||fx||'|'||state||'|'||taskstate||'|'||errorcode||'|'||progress from tasks where taskid='{id}'"))
+                     Sql(dir, $"select repeat||'|'||start||'|'||orgstart||'|'||aufgabe||'|'||ausgabe||'|'||fx||'|'||state||'|'||taskstate||'|'||errorcode||'|'||progress from tasks where taskid='{id}'"))
     End Sub
 
     <Fact>
     Public Sub ExecSQL_CommitsADirectWrite()
         db.execSQL("insert into errors (dt,source,description) values(#2024-03-15 10:15:59#,'WelteVo','it''s');")
-        Assert.Equal(New Date(2024, 3, 15, 10, 15, 59), Raw("select dt from errors where source='WelteVo' and description='it''s'"))
+        Assert.Equal(New Date(2024, 3, 15, 10, 15, 59), Sql(dir, "select dt from errors where source='WelteVo' and description='it''s'"))
     End Sub
 End Class

@@ -12,7 +12,7 @@ Public Class WelteVoTests
     End Sub
 
     Private Function count(sql As String) As Long
-        Return CLng(Gui.Sql(sql))
+        Return CLng(TestDb.Sql(Gui.Dir, sql))
     End Function
 
     <Fact>
@@ -41,7 +41,7 @@ Public Class WelteVoTests
     <Fact>
     Public Sub ErrorIconShowsNewErrorsAndOpensTheList()
         Gui.Ui(Sub() app.mnuError.PerformClick())
-        Gui.Sql("insert into errors (dt,source,description) values(datetime('now','localtime'),'Test','Fehler 2');")
+        Sql(Gui.Dir, "insert into errors (dt,source,description) values(datetime('now','localtime'),'Test','Fehler 2');")
         Assert.True(Gui.WaitFor(Function() Gui.Ui(Function() app.errorIcon.Visible)))
         Gui.Ui(Sub() app.errorIcon.PerformClick())
         Assert.False(Gui.Ui(Function() app.errorIcon.Visible))
@@ -103,8 +103,8 @@ Public Class WelteVoTests
                        f.EintragÄndernToolStripMenuItem.PerformClick()
                    End Sub)
         Next
-        Assert.Equal("2525", Gui.Sql("select entry from settings where ekey='sys_smtp_port';"))
-        Assert.NotEqual("geheim", Gui.Sql("select entry from settings where ekey='sys_smtp_pass';"))
+        Assert.Equal("2525", Sql(Gui.Dir, "select entry from settings where ekey='sys_smtp_port';"))
+        Assert.NotEqual("geheim", Sql(Gui.Dir, "select entry from settings where ekey='sys_smtp_pass';"))
         Assert.Equal("geheim", Gui.Ui(Function() basix.dbGHOST.getSetting("sys_smtp_pass")))
         Gui.Ui(Sub() f.Close())
         Assert.Equal(1L, count("select count(*) from tasks where fx='start_readsettings';"))
@@ -142,8 +142,8 @@ Public Class WelteVoTests
                    End Sub)
         Next
         Gui.Answer = DialogResult.OK
-        Assert.Equal("4000", Gui.Sql("select finanzamtskonto from finon_verrechnungskonten;"))
-        Assert.Equal("frei", Gui.Sql("select info from finon_abgabekonteninfo;"))
+        Assert.Equal("4000", Sql(Gui.Dir, "select finanzamtskonto from finon_verrechnungskonten;"))
+        Assert.Equal("frei", Sql(Gui.Dir, "select info from finon_abgabekonteninfo;"))
     End Sub
 
     <Fact>
@@ -178,9 +178,9 @@ Public Class WelteVoTests
                    f.mnuAbgabenkonto.PerformClick()
                End Sub)
         Dim id = basix.taskID
-        Assert.EndsWith(";123456789", CStr(Gui.Sql($"select fx from tasks where taskid='{id}' and fx like 'start_finon_abfrage;%';")))
+        Assert.EndsWith(";123456789", CStr(Sql(Gui.Dir, $"select fx from tasks where taskid='{id}' and fx like 'start_finon_abfrage;%';")))
         ' What the service's query task leaves behind.
-        Gui.Sql($"insert into abgabenkonto (taskid,belegdat,betrag,info,fastnr) values('{id}','2024-05-02 00:00:00',-100.5,'Umsatzsteuer','123456789');
+        Sql(Gui.Dir, $"insert into abgabenkonto (taskid,belegdat,betrag,info,fastnr) values('{id}','2024-05-02 00:00:00',-100.5,'Umsatzsteuer','123456789');
             update tasks set taskstate=3,state='beendet',progress=100 where taskid='{id}';")
         Assert.True(Gui.WaitFor(Function() Gui.Child("Abgabenkonto_123456789") IsNot Nothing))
         Dim a = CType(Gui.Child("Abgabenkonto_123456789"), frmList)

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Mono.Data.Sqlite
 Imports Xunit
 
 ' The accounting-server wrappers of SOAP_NTCS against the NtcsServer stand-in (data/ntcs.xml), started per test on a free port.
@@ -11,11 +10,7 @@ Public Class NtcsTests
     Public Sub New()
         Directory.CreateDirectory(dir)
         StandIns.Main.OutDir = dir
-        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb")), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = File.ReadAllText(Path.Combine(getAppPath(), "bmdghost.sql"))
-            cmd.ExecuteNonQuery()
-        End Using
+        MakeDb(dir)
         system_crypt_key = "TestKey4711"
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
         dbGHOST.saveSetting("sys_Anlage_Aufgabe", "ja")
@@ -23,10 +18,7 @@ Public Class NtcsTests
         sys_NTCS_Benutzer = "ghost"
         sys_NTCS_Kennwort = "Ghost-2024"
         GhostLic = New GhostLicenceInfo
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        Dim port As Integer = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
+        Dim port = FreePort()
         srv = New StandIns.NtcsServer(port)
         srv.Start()
         NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & port & "/soap/IBMDSOAPGhost"}

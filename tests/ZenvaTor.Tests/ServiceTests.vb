@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Threading
-Imports Mono.Data.Sqlite
 Imports Xunit
 
 ' The service as installed: the built program copied into a temp install folder (database from the schema) and run by
@@ -19,33 +18,17 @@ Public Class ServiceTests
             If n.EndsWith(".dll") OrElse n.StartsWith("ZenvaTor.exe") OrElse n = "bmdghost.sql" Then File.Copy(f, Path.Combine(dir, n))
         Next
         File.Copy(Path.Combine(dir, "Cassini.dll"), Path.Combine(dir, "Soap", "bin", "Cassini.dll"))
-        Sql(File.ReadAllText(Path.Combine(dir, "bmdghost.sql")))
+        MakeDb(dir)
         StandIns.Main.OutDir = dir
         srv.Start()
     End Sub
-
-    Friend Shared Function FreePort() As Integer
-        Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        l.Start()
-        FreePort = CType(l.LocalEndpoint, Net.IPEndPoint).Port
-        l.Stop()
-    End Function
-
-    Private Function Sql(text As String, ParamArray args() As Object) As Object
-        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb")), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = text
-            For Each a In args : cmd.Parameters.Add(New SqliteParameter With {.Value = a}) : Next
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Private Sub Install(required As Boolean)
         Dim s As New List(Of String) From {"sys_message_port|" & msgPort, "sys_soapservice_port|" & FreePort(), "sys_internetcheck|nein",
             "sys_NTCS_SOAP_Service|127.0.0.1:" & ntcsPort, "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024"}
         If required Then s.AddRange({"sys_email_absender|ghost@example.org", "sys_smtp_user|ghost", "sys_smtp_server|127.0.0.1", "sys_update_notifyadmin|admin@example.org"})
         For Each kv In s
-            Sql("insert into settings (ekey,entry,crypt) values(?,?,0);", kv.Split("|"c)(0), kv.Split("|"c)(1))
+            Sql(dir, "insert into settings (ekey,entry,crypt) values(?,?,0);", kv.Split("|"c)(0), kv.Split("|"c)(1))
         Next
         Dim psi As New ProcessStartInfo("mono-service", $"-l:{lockFile} -d:{dir} {dir}/ZenvaTor.exe") With {.UseShellExecute = False}
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -97,12 +80,12 @@ Public Class ServiceTests
         Dim pid = File.ReadAllText(lockFile).Trim()
         Dim ins = "insert into tasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress,quelle) values('{0}',0,Now(),Now(),'Einstellungen','','start_readsettings','warten',1,0,0,'soap')|{0}"
         Send("EXECSQL|PelnoLia|" & String.Format(ins, "1"))
-        Assert.True(WaitFor(Function() 3L.Equals(Sql("select taskstate from tasks where taskid='1' and state='beendet';")), 40))
+        Assert.True(WaitFor(Function() 3L.Equals(Sql(dir, "select taskstate from tasks where taskid='1' and state='beendet';")), 40))
         Thread.Sleep(1000)
         Send("STOPTASKS|PelnoLia|")
         Send("EXECSQL|PelnoLia|" & String.Format(ins, "2"))
         Thread.Sleep(7000)
-        Assert.Equal("warten", Sql("select state from tasks where taskid='2';"))
+        Assert.Equal("warten", Sql(dir, "select state from tasks where taskid='2';"))
         Assert.True(Alive())
         Process.Start("kill", "-TERM " & pid).WaitForExit()
         Assert.True(WaitFor(Function() Not File.Exists(lockFile) AndAlso Not Alive(), 20))
@@ -112,8 +95,8 @@ Public Class ServiceTests
     Public Sub Service_EndsItselfWhenReReadSettingsLackARequiredOne()
         Install(True)
         Assert.True(WaitFor(Function() Log("Start").Contains("gestartet."), 60))
-        Sql("update settings set entry='' where ekey='sys_smtp_server';")
-        Sql("insert into tasks (taskid,repeat,start,orgstart,fx,state,taskstate) values('1',0,'2020-01-01 00:00:00','2020-01-01 00:00:00','start_readsettings','warten',1);")
+        Sql(dir, "update settings set entry='' where ekey='sys_smtp_server';")
+        Sql(dir, "insert into tasks (taskid,repeat,start,orgstart,fx,state,taskstate) values('1',0,'2020-01-01 00:00:00','2020-01-01 00:00:00','start_readsettings','warten',1);")
         Assert.True(WaitFor(Function() Not File.Exists(lockFile) AndAlso Not Alive(), 30))
         Assert.Contains("wird beendet", Log("Debug"))
     End Sub
@@ -130,13 +113,13 @@ End Class
 Public Class QueueJobTests
     Implements IDisposable
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "queue" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly port As Integer = ServiceTests.FreePort()
+    Private ReadOnly port As Integer = FreePort()
     Private ReadOnly srv As New StandIns.NtcsServer(port)
 
     Public Sub New()
         Directory.CreateDirectory(dir)
         StandIns.Main.OutDir = dir
-        Raw(File.ReadAllText(Path.Combine(getAppPath(), "bmdghost.sql")))
+        MakeDb(dir)
         system_crypt_key = "TestKey4711"
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
         For Each s In {"sys_email_absender|ghost@example.org", "sys_smtp_user|ghost", "sys_smtp_server|127.0.0.1", "sys_update_notifyadmin|admin@example.org",
@@ -148,14 +131,6 @@ Public Class QueueJobTests
         srv.Start()
         NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & port & "/soap/IBMDSOAPGhost"}
     End Sub
-
-    Private Function Raw(sql As String) As Object
-        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb")), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = sql
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Private Shared Function Ago(days As Integer) As String
         Return Now.AddDays(-days).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
@@ -174,7 +149,7 @@ Public Class QueueJobTests
         dbGHOST.saveSetting("sys_NTCS_SOAP_Service", "localhost:" & port)
         Dim id = add2TaskList({"warten", 0, Now, "Einstellungen", ""}, "start_readsettings")
         Call New appFX().processTasks()
-        Assert.Equal("beendet", Raw($"select state from tasks where taskid='{id}';"))
+        Assert.Equal("beendet", Sql(dir, $"select state from tasks where taskid='{id}';"))
         Assert.Equal("2626", sys_smtp_port)
         Assert.Equal("47110", dbGHOST.getSetting("hide_sys_customerid"))
         Assert.Equal("http://localhost:" & port & "/soap/IBMDSOAPGhost", NTCS.Url)
@@ -184,40 +159,40 @@ Public Class QueueJobTests
     Public Sub WaitForNtcsTask_EndsOnceTheServerAnswers()
         Task_waitForNTCS()
         Call New appFX().processTasks()
-        Assert.Equal("Verbindung zum NTCS SOAP Dienst erfolgreich wiederhergestellt!", Raw("select ausgabe from tasks where fx='start_waitforntcs' and state='beendet';"))
+        Assert.Equal("Verbindung zum NTCS SOAP Dienst erfolgreich wiederhergestellt!", Sql(dir, "select ausgabe from tasks where fx='start_waitforntcs' and state='beendet';"))
     End Sub
 
     <Fact>
     Public Sub UpdateCheckTask_IsAddedOnceWhenMissing()
         Call New appFX().processTasks()
         Call New appFX().processTasks()
-        Assert.Equal(1L, Raw("select count(*) from tasks where fx='start_update_check';"))
-        Dim start As Date = Raw("select start from tasks where fx='start_update_check' and repeat=1 and state='warten';")
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where fx='start_update_check';"))
+        Dim start As Date = Sql(dir, "select start from tasks where fx='start_update_check' and repeat=1 and state='warten';")
         Assert.InRange(start, Now, Now.AddHours(1))
     End Sub
 
     <Fact>
     Public Sub UpdateCheckCleanup_RemovesOldRowsOncePerDay()
-        Raw($"insert into errors (dt,source,description) values('{Ago(8)}','t','alt'),('{Ago(1)}','t','neu');" &
+        Sql(dir, $"insert into errors (dt,source,description) values('{Ago(8)}','t','alt'),('{Ago(1)}','t','neu');" &
             $"insert into savedmd5 (typ,md5,dt) values('FOPW','alt','{Ago(8)}'),('FOPW','neu','{Ago(1)}');" &
             $"insert into deltasks (taskid,closedat) values('alt','{Ago(50)}'),('neu','{Ago(40)}');")
         GhostCleanup()
-        Assert.Equal("neu", Raw("select group_concat(description) from errors where source='t';"))
-        Assert.Equal("neu", Raw("select group_concat(md5) from savedmd5;"))
-        Assert.Equal("neu", Raw("select group_concat(taskid) from deltasks;"))
+        Assert.Equal("neu", Sql(dir, "select group_concat(description) from errors where source='t';"))
+        Assert.Equal("neu", Sql(dir, "select group_concat(md5) from savedmd5;"))
+        Assert.Equal("neu", Sql(dir, "select group_concat(taskid) from deltasks;"))
         Assert.Equal(Format(Now, "yyyyMMdd"), dbGHOST.getSetting("hide_sys_filecleanup"))
-        Raw($"insert into errors (dt,source,description) values('{Ago(9)}','t','alt');")
+        Sql(dir, $"insert into errors (dt,source,description) values('{Ago(9)}','t','alt');")
         GhostCleanup()
-        Assert.Equal(2L, Raw("select count(*) from errors where source='t';"))
+        Assert.Equal(2L, Sql(dir, "select count(*) from errors where source='t';"))
     End Sub
 
     <Fact>
     Public Sub SvsReport_IsNotScheduledWhileTheLicenceIsRefused()
         Assert.True(ConnectNTCS(False))
-        Raw($"insert into tasks (taskid,start,fx,state,taskstate) values('9','{Ago(1)}','svs_cockpit_init;','idle',5);")
+        Sql(dir, $"insert into tasks (taskid,start,fx,state,taskstate) values('9','{Ago(1)}','svs_cockpit_init;','idle',5);")
         Call New appFX().processTasks()
         Assert.False(GhostLic.IsSVSLicenced)
-        Assert.Equal(0L, Raw("select count(*) from tasks where fx='svs_cockpit_report';"))
-        Assert.Equal("idle", Raw("select state from tasks where taskid='9';"))
+        Assert.Equal(0L, Sql(dir, "select count(*) from tasks where fx='svs_cockpit_report';"))
+        Assert.Equal("idle", Sql(dir, "select state from tasks where taskid='9';"))
     End Sub
 End Class

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports Mono.Data.Sqlite
 Imports Xunit
 
 ' The mail, download and update-check jobs against the stand-ins of stubs/StandIns, run in-process on test ports;
@@ -17,11 +16,7 @@ Public Class UpdateMailTests
     Public Sub New()
         Directory.CreateDirectory(dir)
         StandIns.Main.OutDir = dir
-        Using cn As New SqliteConnection("Data Source=" & Path.Combine(dir, "bmdghost.gdb")), cmd = cn.CreateCommand()
-            cn.Open()
-            cmd.CommandText = File.ReadAllText(Path.Combine(getAppPath(), "bmdghost.sql"))
-            cmd.ExecuteNonQuery()
-        End Using
+        MakeDb(dir)
         system_crypt_key = "TestKey4711"
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
         For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
@@ -55,7 +50,7 @@ Public Class UpdateMailTests
     ' Runs the standing update-check task against the support stand-in (customer: the admin e-mail) and the NTCS stand-in
     ' (customer number); returns the task's output.
     Private Function updateCheck(adminMail As String) As String
-        Dim port = ServiceTests.FreePort()
+        Dim port = FreePort()
         Dim ntcsSrv As New StandIns.NtcsServer(port)
         ntcsSrv.Start()
         NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & port & "/soap/IBMDSOAPGhost"}

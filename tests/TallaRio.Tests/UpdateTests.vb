@@ -77,15 +77,23 @@ Public Class UpdateTests
     End Sub
 
     ' ZenvaTor runs as the README starts it; TallaRio, started as ZenvaTor's startUpdateSvc starts it, stops ZenvaTor,
-    ' copies the new file over the install folder, runs the script, starts ZenvaTor again and stops itself.
-    <Fact>
-    Public Sub Update_StopsZenvaTor_AppliesFileAndScript_StartsZenvaTorAgain()
+    ' copies the new file over the install folder, runs the scripts (a failing one is kept), reports the outcome to the
+    ' support stand-in, starts ZenvaTor again and stops itself.
+    <Theory, InlineData(False), InlineData(True)>
+    Public Sub Update_StopsZenvaTor_AppliesFileAndScript_ReportsStatus_StartsZenvaTorAgain(failing As Boolean)
         Dim app = dir
         Dim setup = Path.Combine(app, "Setup")
         Layout(bin, app)
         File.WriteAllText(Path.Combine(app, "readme.txt"), "alt")
         File.WriteAllText(Path.Combine(setup, "update", "readme.txt"), "neu")
         File.WriteAllText(Path.Combine(setup, "update", "001.sql"), "version:2;" & vbCrLf & "update settings set entry='2' where ekey='hide_sys_dbversion';" & vbCrLf)
+        If failing Then File.WriteAllText(Path.Combine(setup, "update", "002.sql"), "version:3;" & vbCrLf & "insert into nosuchtable values(1);" & vbCrLf)
+        File.WriteAllText(Path.Combine(setup, "setup.xml"), "<setup><settings><AppID>A1</AppID><AppVersion>2.0</AppVersion><DBVersion>2</DBVersion><License>L-1</License></settings></setup>")
+        Dim port = FreePort(), cfg = Path.Combine(setup, "TallaRio.exe.config")
+        File.WriteAllText(cfg, File.ReadAllText(cfg).Replace("127.0.0.1:1335/", "127.0.0.1:" & port & "/"))
+        StandIns.Main.OutDir = Path.Combine(app, "out")
+        Dim support As New StandIns.SupportServer(port)
+        support.Start()
         Dim zLock = Path.Combine(app, "ZenvaTor.lock"), tLock = Path.Combine(app, "TallaRio.lock")
         Dim started = Function() Directory.GetFiles(Path.Combine(app, "log"), "Start_*.log").Sum(Function(f) File.ReadAllText(f).Split({" gestartet."}, StringSplitOptions.None).Length - 1)
         Dim zPid = 0
@@ -99,11 +107,16 @@ Public Class UpdateTests
             Assert.True(WaitFor(Function() Not File.Exists(tLock), 150), "TallaRio did not stop itself")
 
             Assert.Equal("neu", File.ReadAllText(Path.Combine(app, "readme.txt")))
-            Assert.Empty(Directory.GetFiles(Path.Combine(setup, "update")))
+            Assert.Equal(If(failing, {"002.sql"}, New String() {}), Directory.GetFiles(Path.Combine(setup, "update")).Select(AddressOf Path.GetFileName))
+            Dim c = XDocument.Load(Directory.GetFiles(Path.Combine(app, "out", "support"), "updateStatus_*.xml").Single()).Descendants().
+                Where(Function(e) Not e.HasElements).ToDictionary(Function(e) e.Name.LocalName, Function(e) e.Value)
+            Assert.Equal({"A1", "2.0", "2", "L-1", If(failing, "failed", "success")}, {c("AppID"), c("AppVersion"), c("DBVersion"), c("License"), c("Message")})
+            Assert.StartsWith(Environment.MachineName & ";", c("TList"))
             Assert.Equal("2", Sql(dir, "select entry from settings where ekey='hide_sys_dbversion';"))
             Assert.True(WaitFor(Function() started() = 2, 30), "ZenvaTor was not started again")
             Assert.NotEqual(zPid, CInt(File.ReadAllText(zLock)))
         Finally
+            support.Stop()
             StopService(tLock)
             StopService(zLock)
         End Try

@@ -274,10 +274,10 @@ Partial Module GHFX
 #End Region
 
 #Region "Dates"
-    ' German date text (dd.MM.yyyy[ HH:mm[:ss]], also yyyy-MM-dd); throws on text that is no date.
+    ' German date text (dd.MM.yyyy[ HH:mm[:ss]], also yyyy-MM-dd); text that is no date ("", "0") gives the empty date.
     Public Function cDate2(ByVal s) As Date
         If TypeOf s Is Date Then Return s
-        Return Date.Parse(Trim(CStr(s)), Globalization.CultureInfo.CreateSpecificCulture("de-DE"))
+        Date.TryParse(Trim(CStr(s)), Globalization.CultureInfo.CreateSpecificCulture("de-DE"), Globalization.DateTimeStyles.None, cDate2)
     End Function
 
     Public Function myCDate(ByVal s As String, ByVal fmt As String) As Date

@@ -56,8 +56,8 @@ Partial Module TaskFX
                 End If
 
                 cleanupOldFiles(7, getAppPath() & "\temp\", "", False, "", False)
-                cleanupOldFiles(sys_logdays, getAppPath() & "\Log\", "", False, "", False)
-                cleanupOldFiles(0, getAppPath() & "\Log\", ".zip", True, "logs_", False)
+                cleanupOldFiles(sys_logdays, getAppPath() & "\log\", "", False, "", False)
+                cleanupOldFiles(0, getAppPath() & "\log\", ".zip", True, "logs_", False)
 
                 cleanupOldFiles(zu_databox_archiv_tage, dok_basispfad & "\archiv\databox\", "", False, "", False)
                 cleanupOldFiles(zu_databox_archiv_tage, dok_basispfad & "\databox\", "", False, "", False)
@@ -102,7 +102,7 @@ Partial Module TaskFX
                         Next
                         doLogDbg($"Abgabenkonto cleanup fix beendet.({lCount})", "", "Debug", False)
                     End If
-                    dbGHOST.saveSetting("hide_sys_abgkntofix", Format(Now, "yyyyMMdd"))
+                    dbGHOST.saveSetting("hide_sys_abgkntofix", Format(Now, "yyyyMM"))
                 End If
 
             Catch ex As Exception

@@ -113,6 +113,10 @@ Public Class frmSettings
                 For Each litm As ListViewItem In vlv.Items
                     If litm.SubItems(col).Text.ToLower.Contains(searchWhat.ToLower) Then
                         myitem = litm.Clone
+                        ' Clone's sub-items stay with the original row and lose their tags: the copy gets its own.
+                        For i As Integer = 1 To litm.SubItems.Count - 1
+                            myitem.SubItems(i) = New ListViewItem.ListViewSubItem(myitem, litm.SubItems(i).Text) With {.Tag = litm.SubItems(i).Tag}
+                        Next
                         myitem.BackColor = Color.LightYellow
                         lv.Items.Add(myitem)
                     End If

@@ -99,6 +99,10 @@ Public Class frmTaskDel
             If restarts < 0 Then restarts = 0
             With lv.Items.Add(rs.Item("state"), restarts)
                 .Name = rs.Item("taskid")
+                ' Fresh sub-items for every row, because AddRange puts these objects into the row itself.
+                For i As Integer = 0 To 8
+                    lvsi(i) = New ListViewItem.ListViewSubItem With {.Name = CStr(i + 1)}
+                Next
                 lvsi(1).Text = rs.Item("start")
                 lvsi(1).Tag = Format(lvsi(2).Text, "yyyy-MM-dd HH:mm")
                 closedat = rs.Item("closedat")

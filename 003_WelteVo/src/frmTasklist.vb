@@ -104,6 +104,10 @@ Public Class frmTasklist
             If taskstate < 0 Then taskstate = 0
             With CType(lv.Items.Add(rs("state"), taskstate), ListViewItem)
                 .Name = rs("taskid")
+                ' Fresh sub-items for every row, because AddRange puts these objects into the row itself.
+                For i As Integer = 0 To 8
+                    lvsi(i) = New ListViewItem.ListViewSubItem With {.Name = CStr(i + 1)}
+                Next
                 lvsi(1).Text = rs("start")
                 lvsi(1).Tag = Format(lvsi(2).Text, "yyyy-MM-dd HH:mm")
                 closedat = rs("closedat")

@@ -30,6 +30,8 @@ insert into settings (ekey,entry,crypt,type,info) values('hide_sys_dbversion','7
 insert into tasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress,restarts) values('1001',0,'2030-01-01 10:00:00','2024-01-01 10:00:00','Task A','zur Taskliste hinzugefügt','start_update_check','warten',1,0,0,0);
 insert into tasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress,restarts) values('1002',24,'2030-01-01 10:00:00','2024-01-01 10:00:00','Task B','zur Taskliste hinzugefügt','start_update_check','warten',1,0,0,0);
 insert into deltasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress,restarts) values('2001',0,'2024-01-01 10:00:00','2024-01-01 10:00:00','Task alt','fertig','start_fc_reset;1','beendet',3,0,100,0);
+insert into deltasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress,restarts) values('2002',0,'2024-01-02 10:00:00','2024-01-02 10:00:00','Task älter','fertig','start_fc_reset;2','beendet',3,0,100,0);
+insert into settings (ekey,entry,crypt,type,info) values('sys_logdays','30',0,'s','Tage');
 insert into finon_verrechnungskonten (fastnr,finanzamtskonto,gelderunterwegs,unklarezahlung) values('123456789','3530','2895','9990');
 insert into finon_abgabekonteninfo (fastnr,info,konto,text) values('123456789','gesperrt','U','Text');
 insert into firmencompass (fn,flag,firma) values('123456a',1,100);

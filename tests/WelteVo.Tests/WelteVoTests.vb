@@ -52,6 +52,7 @@ Public Class WelteVoTests
     <Fact>
     Public Sub TasklistDeletesAndStartsNow()
         Dim f = CType(Gui.Open(app.mnuTasklist, "frmTasklist"), frmTasklist)
+        Assert.Equal({"Task A", "Task B"}, Gui.Ui(Function() {f.lv.Items("1001").SubItems(3).Text, f.lv.Items("1002").SubItems(3).Text}))
         Gui.Ui(Sub()
                    f.lv.Items("1002").Selected = True
                    f.cm_delTask.PerformClick()
@@ -68,6 +69,7 @@ Public Class WelteVoTests
     <Fact>
     Public Sub DeletedTaskIsRestored()
         Dim f = CType(Gui.Open(app.mnuTaskDel, "frmTaskDel"), frmTaskDel)
+        Assert.Equal({"Task alt", "Task älter"}, Gui.Ui(Function() {f.lv.Items("2001").SubItems(3).Text, f.lv.Items("2002").SubItems(3).Text}))
         Gui.Ui(Sub()
                    f.lv.Items("2001").Selected = True
                    f.TaskStartenToolStripMenuItem.PerformClick()
@@ -108,6 +110,36 @@ Public Class WelteVoTests
         Assert.Equal("geheim", Gui.Ui(Function() basix.dbGHOST.getSetting("sys_smtp_pass")))
         Gui.Ui(Sub() f.Close())
         Assert.Equal(1L, count("select count(*) from tasks where fx='start_readsettings';"))
+    End Sub
+
+    <Fact>
+    Public Sub SettingFoundInATabShowsItsValueAndIsEdited()
+        Dim f = CType(Gui.Open(app.mnuSettings, "frmSettings"), frmSettings)
+        Dim search = CType(f.tc.TabPages(0).Controls(0), ListView)
+        Gui.Input = "logdays"
+        Gui.Ui(Sub()
+                   f.tc.SelectedTab = f.tc.TabPages.Cast(Of TabPage)().Skip(1).First(Function(p) CType(p.Controls(0), ListView).Items.ContainsKey("sys_logdays"))
+                   f.ToolStripMenuItem1.PerformClick()
+               End Sub)
+        Assert.Equal({"30", "30"}, Gui.Ui(Function() {search.Items("sys_logdays").SubItems(1).Text, CStr(search.Items("sys_logdays").SubItems(1).Tag)}))
+        Gui.Input = "31"
+        Gui.Ui(Sub()
+                   search.Items("sys_logdays").Selected = True
+                   f.EintragÄndernToolStripMenuItem.PerformClick()
+               End Sub)
+        Assert.Equal("31", Sql(Gui.Dir, "select entry from settings where ekey='sys_logdays';"))
+        Assert.Equal("31", Gui.Ui(Function() f.tc.TabPages.Cast(Of TabPage)().Skip(1).Select(Function(p) CType(p.Controls(0), ListView)).First(Function(l) l.Items.ContainsKey("sys_logdays")).Items("sys_logdays").SubItems(1).Text))
+    End Sub
+
+    <Fact>
+    Public Sub EdictsOpenEmptyBeforeTheFirstRun()
+        Sql(Gui.Dir, "update settings set entry='0' where ekey='hide_sys_ds_edikte';")
+        Try
+            Dim f = CType(Gui.Open(app.mnuEdikte, "edikte"), frmList)
+            Assert.Equal(0, Gui.Ui(Function() f.lv.Items.Count))
+        Finally
+            Sql(Gui.Dir, "update settings set entry='02.05.2024' where ekey='hide_sys_ds_edikte';")
+        End Try
     End Sub
 
     <Fact>

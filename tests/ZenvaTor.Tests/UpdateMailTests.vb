@@ -89,9 +89,16 @@ Public Class UpdateMailTests
         Assert.Equal("3", dbGHOST.getSetting("hide_sys_dbversion"))
     End Sub
 
+    ' The update check also runs the daily clean-up: old logs go, the monthly tax-account fix marks its month.
     <Fact>
-    Public Sub UpdateCheckTask_UploadsTheLogsOnStatus3()
+    Public Sub UpdateCheckTask_UploadsTheLogsOnStatus3AndCleansUp()
+        Dim old = Path.Combine(getAppPath(), "log", "alt.log")
+        Directory.CreateDirectory(Path.GetDirectoryName(old))
+        File.WriteAllText(old, "")
+        File.SetLastWriteTime(old, Now.AddDays(-sys_logdays - 2))
         Assert.Equal("Keine Aktualisierung verfügbar.", updateCheck("logs@update-portal.example"))
         Assert.Single(Directory.GetFiles(Path.Combine(dir, "support"), "logs_47110_*.zip"))
+        Assert.False(File.Exists(old))
+        Assert.Equal(Format(Now, "yyyyMM"), dbGHOST.getSetting("hide_sys_abgkntofix"))
     End Sub
 End Class

@@ -243,6 +243,8 @@ Partial Public Class FinOn
 				' NTCS login failed. The function value is never set here, so it returns False.
 				updateTaskError(TaskID, 1, "")
 			End If
+		Else
+			getFinOnLogin = True
 		End If
 
 	End Function

@@ -6,6 +6,10 @@ Public Class FinOnTests
 
     Private ReadOnly today As String = Format(Now, "ddMMyyyy")
 
+    Public Sub New()
+        MyBase.New("zu_zahlungsplan_aufgabe_kategorienr|3", "zu_zahlungsplan_aufgabe_dokkat|ZP")
+    End Sub
+
     <Fact>
     Public Sub Abfrage_StoresBookingsAndTodaysBalance()
         Vm("123456789", 1)
@@ -51,5 +55,40 @@ Public Class FinOnTests
         Assert.Equal(4L, Sql(dir, "select count(*) from jahreszusammenstellung where taskid=?", id))
         Assert.Equal(5200.0, Sql(dir, "select betrag from jahreszusammenstellung where abgart='Umsatzsteuer'"))
         Assert.Equal(-4000.0, Sql(dir, "select betrag from jahreszusammenstellung where info like 'Zahlung%'"))
+    End Sub
+
+    <Fact>
+    Public Sub Zahlungsplan_MailsThePlanAndFilesPlanAndArrears()
+        Vm("123456789", 1)
+        Dim id = NewTask("start_finon_zahlungsplan;123456789;1;klient@muster.example")
+        Assert.True(start_FinOn_Zahlungsplan(id, "123456789", "1", "klient@muster.example", "ghost"))
+        Assert.Equal("beendet", TaskValue(id, "state"))
+        Assert.Equal(1L, Sql(dir, "select count(*) from zahlungsplan where fastnr='123456789'"))
+        Assert.Single(Stored("mail", "*.eml"), Function(f) IO.File.ReadAllText(f).Contains("To: klient@muster.example"))
+        Dim zahlungen = XDocument.Load(Stored("ntcs", "GhostSetZahlungen_*.xml").Single()).Root.Descendants("Betrag").Select(Function(b) CDbl(b.Value))
+        Assert.Equal({1500.0, 1500.0, 1443.5}, zahlungen)
+        ' tasks with the PDFs of the plan and of the arrears
+        Assert.Equal(2, Stored("ntcs", "GhostCreateAufgabe2_*.pdf").Length)
+    End Sub
+
+    <Fact>
+    Public Sub ZahlungsplanAuto_SendsChangedPlansOnlyOnce()
+        Vm("123456789", 1)
+        Vm("331122334", 2)
+        Dim sent As New List(Of Integer)
+        For Each run In {1, 2}
+            dbGHOST.saveSetting("hide_sys_ds_autozp", "2023-01-01 00:00:00") ' both tax numbers of the accounting server's changes
+            Dim id = NewTask("start_finon_zahlungsplanauto")
+            Assert.True(start_FinOn_ZahlungsplanAuto(id, "ghost"))
+            Assert.Equal("beendet", TaskValue(id, "state"))
+            Assert.Equal(2L, Sql(dir, "select count(*) from zahlungsplan"))
+            sent.Add(Stored("mail", "*.eml").Length + Stored("ntcs", "*.xml").Length)
+        Next
+        ' the first run mails the plan with an address, files tasks for both and sends both plans' payments;
+        ' the second finds both unchanged
+        Assert.Single(Stored("mail", "*.eml"), Function(f) IO.File.ReadAllText(f).Contains("To: buchhaltung@muster.example"))
+        Assert.Equal(2, Stored("ntcs", "GhostSetZahlungen_*.xml").Length)
+        Assert.Equal(2, Stored("ntcs", "GhostCreateAufgabe2_*.xml").Count(Function(f) XDocument.Load(f).Root.<Kunde_ID>.Value = "K2001")) ' plan, arrears
+        Assert.Equal(sent(0), sent(1))
     End Sub
 End Class

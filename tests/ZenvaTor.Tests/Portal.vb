@@ -12,6 +12,7 @@ Public MustInherit Class Portal
     ''' <summary>settings: further "name|value" pairs.</summary>
     Protected Sub New(ParamArray settings() As String)
         Directory.CreateDirectory(dir)
+        Directory.CreateDirectory(Path.Combine(getAppPath(), "temp"))
         StandIns.Main.OutDir = dir
         StandIns.FinOnPortal.Reset()
         MakeDb(dir)
@@ -22,17 +23,18 @@ Public MustInherit Class Portal
         For Each s In servers : s.Start() : Next
         For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
                 "sys_smtp_port|" & smtp, "sys_update_notifyadmin|admin@example.org", "sys_internet_proxy_ssl|127.0.0.1:" & proxy,
-                "sys_NTCS_SOAP_Service|127.0.0.1:" & ntcsPort, "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024"}.Concat(settings)
+                "sys_NTCS_SOAP_Service|127.0.0.1:" & ntcsPort, "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "zu_databox_rueckfall_email|kanzlei@example.org", "sys_Anlage_Aufgabe|ja"}.Concat(settings)
             dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
         Next
         Assert.True(dbGHOST.getMainSettings())
         NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & ntcsPort & "/soap/IBMDSOAPGhost"}
         GhostLic = New GhostLicenceInfo
+        Assert.True(ConnectNTCS(False)) ' as the service's start does: version and licences (all refused)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each s In servers : s.Stop() : Next
-        Directory.Delete(dir, True)
+        If Environment.GetEnvironmentVariable("KEEP") = "" Then Directory.Delete(dir, True)
     End Sub
 
     ''' <summary>A waiting task with this fx, as the web service or admin program queues it; its id.</summary>

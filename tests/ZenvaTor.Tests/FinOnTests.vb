@@ -7,7 +7,7 @@ Public Class FinOnTests
     Private ReadOnly today As String = Format(Now, "ddMMyyyy")
 
     Public Sub New()
-        MyBase.New("zu_zahlungsplan_aufgabe_kategorienr|3", "zu_zahlungsplan_aufgabe_dokkat|ZP")
+        MyBase.New("zu_zahlungsplan_aufgabe_kategorienr|3", "zu_zahlungsplan_aufgabe_dokkat|ZP", "zu_FAStNr_FirmenNr|1:071234560", "zu_databox_BEN_Kategorienr|4")
     End Sub
 
     <Fact>
@@ -90,5 +90,25 @@ Public Class FinOnTests
         Assert.Equal(2, Stored("ntcs", "GhostSetZahlungen_*.xml").Length)
         Assert.Equal(2, Stored("ntcs", "GhostCreateAufgabe2_*.xml").Count(Function(f) XDocument.Load(f).Root.<Kunde_ID>.Value = "K2001")) ' plan, arrears
         Assert.Equal(sent(0), sent(1))
+    End Sub
+
+    <Fact>
+    Public Sub Uebertragungsantrag_FilesThePortalsAnswerAsDocument()
+        Vm("091234567", 1)
+        Dim id = NewTask("start_finon_Uebertragungsantrag;1000,00;091234567")
+        Assert.True(start_finon_Uebertragungsantrag(id, "1000,00", "091234567", "ghost"))
+        Assert.Equal("beendet", TaskValue(id, "state"))
+        Dim doc = XDocument.Load(Stored("ntcs", "GhostCreateDocument_*.xml").Single()).Root
+        Assert.Equal("K1002", doc.<PersonenID>.Value)
+        Assert.StartsWith("%PDF", IO.File.ReadAllText(Stored("ntcs", "GhostCreateDocument_*.pdf").Single()))
+    End Sub
+
+    <Fact>
+    Public Sub Uebertragungsantrag_WithoutMoneyPower_MakesATaskInstead()
+        Vm("091234567", 1, "N")
+        Dim id = NewTask("start_finon_Uebertragungsantrag;1000,00;091234567")
+        Assert.False(start_finon_Uebertragungsantrag(id, "1000,00", "091234567", "ghost"))
+        Assert.Contains("keine Übertragung", XDocument.Load(Stored("ntcs", "GhostCreateAufgabe2_*.xml").Single()).Root.<Betreff>.Value)
+        Assert.Empty(Stored("ntcs", "GhostCreateDocument_*"))
     End Sub
 End Class

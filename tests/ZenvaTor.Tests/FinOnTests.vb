@@ -7,7 +7,9 @@ Public Class FinOnTests
     Private ReadOnly today As String = Format(Now, "ddMMyyyy")
 
     Public Sub New()
-        MyBase.New("zu_zahlungsplan_aufgabe_kategorienr|3", "zu_zahlungsplan_aufgabe_dokkat|ZP", "zu_FAStNr_FirmenNr|1:071234560", "zu_databox_BEN_Kategorienr|4")
+        MyBase.New("zu_zahlungsplan_aufgabe_kategorienr|3", "zu_zahlungsplan_aufgabe_dokkat|ZP", "zu_FAStNr_FirmenNr|1:071234560", "zu_databox_BEN_Kategorienr|4",
+                   "finon_Autoverbuchen_Verzögerung|" & Now.Day, "finon_Autoverbuchen_manuell_Start|01.09.2026",
+                   "zu_zahlungsplan_kanzlei_email|kanzlei@example.org")
     End Sub
 
     <Fact>
@@ -110,5 +112,50 @@ Public Class FinOnTests
         Assert.False(start_finon_Uebertragungsantrag(id, "1000,00", "091234567", "ghost"))
         Assert.Contains("keine Übertragung", XDocument.Load(Stored("ntcs", "GhostCreateAufgabe2_*.xml").Single()).Root.<Betreff>.Value)
         Assert.Empty(Stored("ntcs", "GhostCreateDocument_*"))
+    End Sub
+
+    <Fact>
+    Public Sub Autoverbuchen_QueuesTheMonthsQueriesAndTheBatch()
+        ' the delay of today's day of the month makes today the trigger date (the previous month's last day)
+        Dim id = NewTask("start_finon_autoverbuchen")
+        Assert.True(start_FinOn_Autoverbuchen(id, "ghost"))
+        Dim last = New Date(Now.Year, Now.Month, 1).AddDays(-1)
+        Dim month = Format(New Date(last.Year, last.Month, 1), "ddMMyyyy") & ";" & Format(last, "ddMMyyyy")
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where parenttaskid=? and fx=?", id, "start_finon_avbabfrage;" & month & ";123456789;1;1;;FIBU\K1001"))
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where parenttaskid=? and fx=?", id, "start_finon_avbabfrage;" & month & ";331122334;1;2;FIBU5\K2001;FIBU5\K2001\Import"))
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where parenttaskid=? and fx='start_finon_autoverbuchen_exe'", id))
+    End Sub
+
+    <Fact>
+    Public Sub AvbAbfrage_WritesBookingsAndCsvAndBooksThemInTheAccountingServer()
+        Dim id = NewTask("start_finon_avbabfrage;01012026;" & today & ";123456789;1;1;;FIBU\K1001")
+        Assert.True(start_FinOn_avbabfrage(id, "01012026", today, "123456789", "1", "1", "", "FIBU\K1001", "ghost"))
+        Assert.Equal("beendet", TaskValue(id, "state"))
+        Dim csv = IO.File.ReadAllLines(IO.Directory.GetFiles(IO.Path.Combine(dir, "avb", "1", "1001"), "01012026-" & today & "_*.csv").Single())
+        Assert.Equal(9, csv.Length) ' header and the 8 bookings
+        Assert.Equal("vrb", Sql(dir, "select flag from buchungen where fastnr='123456789'"))
+        Assert.Equal("123456789", XDocument.Load(Stored("ntcs", "GhostNTCSAutoverbuchen_*.xml").Single()).Root.<FASteuerNr>.Value)
+    End Sub
+
+    <Fact>
+    Public Sub ManAVB_BooksMonthByMonth()
+        Dim id = NewTask("start_finon_manavb;331122334;2")
+        Assert.True(start_FinOn_ManAVB(id, "331122334", 2, "ghost"))
+        Assert.Equal("beendet", TaskValue(id, "state"))
+        ' from the start date (September) to today only October has bookings
+        Assert.Single(Stored("ntcs", "GhostNTCSAutoverbuchen_*.xml"))
+        Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(dir, "avb", "2", "2001"), "*.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub AutoverbuchenExe_HandsTheBatchOfTheQueriesToTheAccountingServer()
+        Dim parent = NewTask("start_finon_autoverbuchen")
+        Dim q = add2TaskList({"warten", 0, Now, "Abfrage", ""}, "start_finon_avbabfrage;01102026;31102026;331122334;1;2;FIBU5\K2001;" & dir & "\fibu5", False, parent)
+        Assert.True(start_FinOn_avbabfrage(q, "01102026", "31102026", "331122334", "1", "2", "FIBU5\K2001", dir & "\fibu5", "ghost"))
+        Dim id = add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+        Assert.True(start_FinOn_autoverbuchen_exe(id, parent))
+        Assert.Equal("Autoverbuchen abgeschlossen.", TaskValue(id, "ausgabe"))
+        Assert.Contains("FIBU5\K2001\stapel.csv", IO.File.ReadAllText(Stored("ntcs", "*_VALNENEXGhost.txt").Single()))
+        Assert.Equal(3, IO.File.ReadAllLines(IO.Path.Combine(dir, "fibu5", "stapel.csv")).Length) ' header, the charge and the payment of October
     End Sub
 End Class

@@ -23,7 +23,8 @@ Public MustInherit Class Portal
         For Each s In servers : s.Start() : Next
         For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
                 "sys_smtp_port|" & smtp, "sys_update_notifyadmin|admin@example.org", "sys_internet_proxy_ssl|127.0.0.1:" & proxy,
-                "sys_NTCS_SOAP_Service|127.0.0.1:" & ntcsPort, "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "zu_databox_rueckfall_email|kanzlei@example.org", "sys_Anlage_Aufgabe|ja"}.Concat(settings)
+                "sys_NTCS_SOAP_Service|127.0.0.1:" & ntcsPort, "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "zu_databox_rueckfall_email|kanzlei@example.org", "sys_Anlage_Aufgabe|ja",
+                "finon_Autoverbuchen_Verzeichnis|" & Directory.CreateDirectory(Path.Combine(dir, "avb")).FullName, "finon_valnenex5_verzeichnis|" & Path.Combine(dir, "bmd5")}.Concat(settings)
             dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
         Next
         Assert.True(dbGHOST.getMainSettings())
@@ -34,7 +35,7 @@ Public MustInherit Class Portal
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each s In servers : s.Stop() : Next
-        If Environment.GetEnvironmentVariable("KEEP") = "" Then Directory.Delete(dir, True)
+        Directory.Delete(dir, True)
     End Sub
 
     ''' <summary>A waiting task with this fx, as the web service or admin program queues it; its id.</summary>

@@ -128,6 +128,7 @@ Partial Public Class FinOn
         doLogDbg("Databox-Abfrage Art: " & strAbfrageArt & ", von:" & dtFromDate.ToString & ", bis:" & dtToDate.ToString, "", "Debug", False)
 
         Dim localPath As String = getAppPath() & "\temp\databox\"
+        checkDir(localPath)
 
         Try
             Dim finError As String = ""

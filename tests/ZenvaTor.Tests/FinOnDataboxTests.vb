@@ -69,4 +69,53 @@ Public Class FinOnDataboxTests
         start_FinOn_Databox(NewTask("start_finon_databox"))
         Assert.Equal(2, NtcsFiles("GhostCreateFrist").Length)
     End Sub
+
+    <Fact>
+    Public Sub DataboxOverWebService_WrongPinEndsInTheServicesError()
+        Sql(dir, "insert into finonlogins (FirmenNr,Teilnehmer,Benutzer,Pin,BenutzerWS,PinWS) values(1,'TN100200',?,?,?,?);", encrypt("KANZLEI1"), encrypt("Pin-0815"), encrypt("WSKANZ1"), encrypt("WsPin-0000"))
+        Dim id = NewTask("start_finon_databox")
+        start_FinOn_Databox(id)
+        Assert.StartsWith("Ergebnis für 1:Err", TaskField(id, "ausgabe"))
+        Assert.Contains("PIN ist ungültig", TaskField(id, "errordescription"))
+        Assert.Empty(NtcsFiles("GhostCreateFrist"))
+    End Sub
+
+    <Fact>
+    Public Sub DataboxOverWebService_RefusesAPeriodLongerThanAWeek()
+        Dim id = NewTask("start_finon_databox")
+        start_FinOn_Databox(id, Format(Today.AddDays(-12), "ddMMyyyy"), Format(Today.AddDays(-1), "ddMMyyyy"))
+        Assert.StartsWith("Ergebnis für 1:Err", TaskField(id, "ausgabe"))
+        Assert.False(Directory.Exists(Path.Combine(dir, "databox")) AndAlso Directory.GetFiles(Path.Combine(dir, "databox")).Any())
+    End Sub
+
+    <Fact>
+    Public Sub DataboxBinfo_StoresNoticeInfoAndQueuesTaxFileRequests()
+        dbGHOST.saveSetting("finon_BINFO_DataboxPA", "ja")
+        Assert.True(dbGHOST.getMainSettings())
+        Dim id = NewTask("start_finon_databox_binfo")
+        start_FinOn_databox_binfo(id)
+        Assert.Equal(2L, Sql(dir, "select count(*) from binfos;"))
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where fx like 'start_finon_dbxpastakt;123456789;1;2023;FSU;%';"))
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where fx like 'start_finon_dbxpastakt;091234567;1;2023;E;%';"))
+        Assert.StartsWith("Ergebnis für 1:2", TaskField(id, "ausgabe"))
+    End Sub
+
+    <Fact>
+    Public Sub ProtocolAnalysis_QueuesTaxFileRequestAndReportsErrors()
+        dbGHOST.saveSetting("zu_protokolle_rueckfall_email", "fehler@kanzlei.example")
+        dbGHOST.saveSetting("zu_protokolle_rueckfall_immer", "ja")
+        dbGHOST.saveSetting("zu_protokolle_aufgabe_katnr", "5")
+        dbGHOST.saveSetting("zu_protokolle_aufgabe_dokkat", "PROT")
+        dbGHOST.saveSetting("zu_protokolle_zu_mitarb_bereich", "0")
+        Assert.True(dbGHOST.getMainSettings())
+        Dim id = NewTask("start_protokolle")
+        start_Protokollanalyse(id, "")
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where fx like 'start_finon_dbxpastakt;123456789;1;2024;U1;%';"))
+        Assert.True(File.Exists(Path.Combine(dir, "temp", "protokolle", "p331122334.pdf")))
+        Assert.Contains(NtcsFiles("GhostCreateAufgabe2"), Function(f) f.Contains("K2001") AndAlso f.Contains("p331122334.pdf"))
+        Assert.Contains(Mails(), Function(m) m.Contains("To: fehler@kanzlei.example") AndAlso m.Contains("FinanzOnline"))
+        Assert.Equal("Protokolle erfolgreich analysiert.", TaskField(id, "ausgabe"))
+        Assert.True(ntcs_login())
+        Assert.Empty(ntcs_GhostDBXListEntries())
+    End Sub
 End Class

@@ -6,7 +6,7 @@ Imports System.Xml.Linq
 
 Public Module FinOnFiles
     Public Function Entries(d As XElement, tid As String) As IEnumerable(Of XElement)
-        Return d.Elements("participant").Where(Function(p) p.@tid = tid).Elements("databox")
+        Return d.Elements("teilnehmer").Where(Function(p) p.@tid = tid).Elements("databox")
     End Function
 
     Public Function Day(s As String) As Date

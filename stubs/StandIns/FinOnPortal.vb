@@ -4,6 +4,10 @@
 ' PINs and accounts come from data/finon.xml; a session is its reqkey, every POST must carry its _csrf. A wrong PIN
 ' answers the portal's alert (three in a row lock the user); a transfer books the amount from the one account to the
 ' other in memory, so the next query shows it. Reset reloads the data file.
+' Databox, tax file and requests for completion: databox_liste.do lists the participant's databox entries of the
+' query (status, kind, user, period), databoxInhaltZip.do hands out their files as a ZIP (FinOnFiles) and marks them
+' read; stakt/steuerakt.do shows a tax number's tax file of a year, its steueraktErg.do links request a notice into
+' the user's databox, steueraktArchiv.do hands out a request for completion as PDF; vorh/vorhalt_abf.do lists the open ones.
 Imports System.Globalization
 Imports System.Xml.Linq
 Imports System.Web
@@ -18,7 +22,7 @@ Public Class FinOnPortal
     Private Shared ReadOnly csrfGiven As New HashSet(Of String)
 
     Private Class Session
-        Public User As XElement, Csrf As String
+        Public User As XElement, Csrf As String, Liste As List(Of XElement)
         Public ReadOnly Property Tid As String
             Get
                 Return User.Parent.@tid
@@ -57,10 +61,12 @@ Public Class FinOnPortal
                 html = If(x.Method = "POST", kontoAbfrage(s, key, f), kontoForm(s, key))
             ElseIf path = "/fon/p/ueb/ueb.do" AndAlso x.Method = "POST" Then
                 html = uebertragung(s, key, f)
+            ElseIf databoxPages(x, s, key, path, f, html) Then
             Else
                 x.Status = 404
                 html = page("Fehler", alert("danger", "Die angeforderte Seite steht derzeit nicht zur Verfügung."))
             End If
+            If html Is Nothing Then Return ' a file, set by its page
             x.Headers("Content-Type") = "text/html; charset=UTF-8"
             x.Body = Text.Encoding.UTF8.GetBytes(html)
         End SyncLock
@@ -190,6 +196,107 @@ Public Class FinOnPortal
             money(amt) & " Euro vom Abgabenkonto " & fmt(von.@stnr) & " auf das Abgabenkonto " & fmt(zu.@stnr) & " am " & Date.Today.ToString("dd.MM.yyyy") & "</p></div>")
     End Function
 
+    ' --- databox, tax file, requests for completion (data: the participant's databox, steuerakt and ersuchen entries) ---
+
+    ''' <summary>The pages of this part; html Nothing when the answer is a file (set on x), False for an unknown path.</summary>
+    Private Shared Function databoxPages(x As HttpsProxy.Exchange, s As Session, key As String, path As String, f As Specialized.NameValueCollection, ByRef html As String) As Boolean
+        Dim q = HttpUtility.ParseQueryString(x.Url.Query)
+        Select Case path
+            Case "/fon/p/databox_liste.do" : html = databoxListe(s, f)
+            Case "/fon/p/databoxinhaltzip.do" : html = databoxZip(x, s)
+            Case "/fon/p/stakt/steuerakt.do" : html = steuerakt(s, key, f)
+            Case "/fon/p/stakt/steuerakterg.do" : html = steueraktAnfordern(s, q("id"))
+            Case "/fon/p/stakt/steueraktarchiv.do" : html = steueraktArchiv(x, s, q("id"))
+            Case "/fon/p/vorh/vorhalt_abf.do" : html = ersuchenListe(s)
+            Case Else : Return False
+        End Select
+        Return True
+    End Function
+
+    ' Entries of the query: status U (unread), G (read, delivered within zrvon..zrbis) or A; kind B, or BN (requested by benid_name).
+    Private Shared Function databoxListe(s As Session, f As Specialized.NameValueCollection) As String
+        Dim von As Date = Date.MinValue, bis As Date = Date.MaxValue
+        If f("zrvon") <> "" AndAlso Not Date.TryParseExact(f("zrvon"), "ddMMyyyy", DE, System.Globalization.DateTimeStyles.None, von) OrElse
+           f("zrbis") <> "" AndAlso Not Date.TryParseExact(f("zrbis"), "ddMMyyyy", DE, System.Globalization.DateTimeStyles.None, bis) Then
+            Return page("DataBox", alert("danger", "Bitte geben Sie einen gültigen Zeitraum ein."))
+        End If
+        Dim liste = FinOnFiles.Entries(data, s.Tid).Where(Function(e) e.@erltyp = f("erltyp") AndAlso (f("erltyp") <> "BN" OrElse e.@benid = f("benid_name")) AndAlso
+            (f("status") = "A" OrElse f("status") = "U" AndAlso e.@status <> "1" OrElse f("status") = "G" AndAlso e.@status = "1") AndAlso
+            FinOnFiles.Zust(e).Date >= von AndAlso FinOnFiles.Zust(e).Date <= bis).ToList()
+        s.Liste = liste
+        If liste.Count = 0 Then Return page("DataBox Inhalt", alert("info", "Es sind keine Inhalte vorhanden."))
+        Return page("DataBox Inhalt", "<h1>DataBox - Inhalt</h1><table class=""table""><tbody>" & String.Concat(From e In liste Select "<tr><td>" &
+            FinOnFiles.Zust(e).ToString("dd.MM.yyyy") & "</td><td>" & fmt(e.@stnr) & "</td><td>" & HttpUtility.HtmlEncode(e.@title) & "</td><td>" & FinOnFiles.FileName(e) & "</td></tr>") & "</tbody></table>")
+    End Function
+
+    ' The files of the last list as a ZIP; they count as read from then on.
+    Private Shared Function databoxZip(x As HttpsProxy.Exchange, s As Session) As String
+        If s.Liste Is Nothing OrElse s.Liste.Count = 0 Then Return page("DataBox", alert("warning", "Es wurden keine Inhalte zum Herunterladen ausgewählt."))
+        Dim ms As New IO.MemoryStream
+        Using z As New IO.Compression.ZipArchive(ms, IO.Compression.ZipArchiveMode.Create, True)
+            For Each e In s.Liste
+                Dim b As Byte() = FinOnFiles.Content(e)
+                Using w = z.CreateEntry(FinOnFiles.FileName(e)).Open() : w.Write(b, 0, b.Length) : End Using
+                e.@status = "1"
+            Next
+        End Using
+        x.Headers("Content-Type") = "application/zip"
+        x.Headers("Content-Disposition") = "attachment; filename=databox.zip"
+        x.Body = ms.ToArray()
+        Return Nothing
+    End Function
+
+    ' The tax file of a tax number and year: one card per kind of notice, a row per notice (request link), and the requests for completion.
+    Private Shared Function steuerakt(s As Session, key As String, f As Specialized.NameValueCollection) As String
+        Dim stnr As String = New String((f("fastnr") & "").Where(AddressOf Char.IsDigit).ToArray())
+        Dim akt = s.User.Parent.Elements("steuerakt").Where(Function(e) e.@stnr = stnr AndAlso e.@zrvon = f("zr")).ToList()
+        Dim ers = s.User.Parent.Elements("ersuchen").Where(Function(e) e.@stnr = stnr AndAlso e.@zrvon = f("zr")).ToList()
+        If stnr.Length <> 9 OrElse Not akt.Any() AndAlso Not ers.Any() Then Return page("Abfragen Veranlagungsakt", alert("danger", "Zur Steuernummer " & f("fastnr") & " und dem Zeitraum " & f("zr") & " sind keine Daten vorhanden."))
+        Dim row = Function(e As XElement, link As String) "<div class=""row pad-both""><div>Datum " & FinOnFiles.Day(e.@datbesch).ToString("dd.MM.yyyy") & "</div><div>" & link & "</div><div></div><div>Zustellung mit DataBox</div></div>"
+        Dim c As New Text.StringBuilder("<h1>Veranlagungsakt " & fmt(stnr) & " " & f("zr") & "</h1>")
+        For Each g In akt.GroupBy(Function(e) e.@typ)
+            c.Append("<div role=""region"" aria-label=""" & g.Key & """><h5 class=""card-title"">" & g.Key & "</h5><div class=""card-body"">" &
+                     String.Concat(g.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktErg.do?reqkey=" & key & "&amp;art=" & e.@anbringen & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@title) & "</a>"))) & "</div></div>")
+        Next
+        If ers.Any() Then
+            c.Append("<div role=""region"" aria-label=""Ergänzungsersuchen""><h5 class=""card-title"">Ergänzungsersuchen</h5><div class=""card-body"">" &
+                     String.Concat(ers.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktArchiv.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@title) & "</a>"))) & "</div></div>")
+        End If
+        Return page("Abfragen Veranlagungsakt", c.ToString())
+    End Function
+
+    ' Requests a notice of the tax file into the user's databox (kind BN): made, already there, or still being made (erstellt="nein").
+    Private Shared Function steueraktAnfordern(s As Session, id As String) As String
+        Dim e As XElement = s.User.Parent.Elements("steuerakt").FirstOrDefault(Function(x) x.@applkey = id)
+        If e Is Nothing Then Return page("Abfragen Veranlagungsakt", alert("danger", "Der angeforderte Bescheid ist nicht vorhanden."))
+        If e.@erstellt = "nein" Then Return page("Abfragen Veranlagungsakt", alert("info", "Der Bescheid wird derzeit erstellt. Bitte versuchen Sie es später erneut."))
+        If FinOnFiles.Entries(data, s.Tid).Any(Function(x) x.@applkey = id & "-" & s.User.@benid) Then
+            Return page("Abfragen Veranlagungsakt", alert("info", "Ihre Anforderung steht bereits in Ihrer DataBox zur Verfügung."))
+        End If
+        Dim n As New XElement(e)
+        n.Name = "databox"
+        n.@applkey = id & "-" & s.User.@benid
+        n.@erltyp = "BN" : n.@benid = s.User.@benid : n.@zust = "0" : n.@status = "0" : n.@fileart = "PDF"
+        s.User.Parent.Add(n)
+        Return page("Abfragen Veranlagungsakt", alert("success", "Ihre Anforderung wird in Ihren Nachrichten (DataBox) bereitgestellt."))
+    End Function
+
+    Private Shared Function steueraktArchiv(x As HttpsProxy.Exchange, s As Session, id As String) As String
+        Dim e As XElement = s.User.Parent.Elements("ersuchen").FirstOrDefault(Function(a) a.@applkey = id)
+        If e Is Nothing Then Return page("Abfragen Veranlagungsakt", alert("danger", "Das Dokument ist nicht vorhanden."))
+        x.Headers("Content-Type") = "application/pdf"
+        x.Body = FinOnFiles.Content(e)
+        Return Nothing
+    End Function
+
+    ' Open requests for completion of the participant's tax numbers.
+    Private Shared Function ersuchenListe(s As Session) As String
+        Dim ers = s.User.Parent.Elements("ersuchen").ToList()
+        If Not ers.Any() Then Return page("Ergänzungsersuchen", alert("info", "Es sind keine versendeten oder gespeicherten Ergänzungsersuchen vorhanden."))
+        Return page("Ergänzungsersuchen", panel("Unbeantwortete Ergänzungsersuchen", "").Replace("Keine entsprechenden Daten vorhanden", String.Concat(From e In ers Select
+            "<div class=""row pad-both""><div class=""col-sm-2"">" & FinOnFiles.Day(e.@datbesch).ToString("dd.MM.yyyy") & "</div><div class=""col-sm-4"">" & fmt(e.@stnr) & " - " &
+            HttpUtility.HtmlEncode(e.@name) & "</div><div class=""col-sm-6"">" & HttpUtility.HtmlEncode(e.@title) & " " & e.@zrvon & "</div></div>")))
+    End Function
     ' --- HTML pieces ---
     Private Shared Function panel(title As String, body As String) As String
         Return "<div class=""panel panel-primary""><div class=""panel-heading""><h2><span>" & title & "</span></h2></div><div class=""panel-body"">" &

@@ -4,56 +4,37 @@ Imports Xunit
 ' Tax-office jobs run from their handlers (the licence gate stays) against the stand-ins: accounting server, SMTP, the
 ' tax office's web services (port 11336, as this project's App.config names them) and the portal through the proxy.
 Public Class FinOnDataboxTests
+    Inherits Portal
     Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "finon" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly servers As New List(Of Object)
+    Private ReadOnly ws As New StandIns.FinOnWebService(11336)
 
     Public Sub New()
-        Directory.CreateDirectory(dir)
-        StandIns.Main.OutDir = dir
-        MakeDb(dir)
-        system_crypt_key = "TestKey4711"
-        dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
-        Dim ntcsPort = FreePort(), smtpPort = FreePort(), proxyPort = FreePort()
-        servers.AddRange({New StandIns.NtcsServer(ntcsPort), New StandIns.SmtpServer(smtpPort), New StandIns.HttpsProxy(proxyPort), New StandIns.FinOnWebService(11336)})
-        For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_server|127.0.0.1", "sys_smtp_port|" & smtpPort,
-                "sys_update_notifyadmin|admin@example.org", "sys_internet_proxy_ssl|127.0.0.1:" & proxyPort, "sys_internet_proxy|127.0.0.1:" & proxyPort,
-                "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "zu_Dokumente_Basispfad|" & dir, "sys_Anlage_Frist|ja", "sys_Anlage_Aufgabe|ja",
-                "zu_databox_fristart|1", "finon_Webservice|ja"}
-            dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
-        Next
+        MyBase.New("sys_Anlage_Frist|ja", "sys_Anlage_Aufgabe|ja", "zu_databox_fristart|1", "finon_Webservice|ja")
+        dbGHOST.saveSetting("zu_Dokumente_Basispfad", dir) ' documents of the jobs into the test folder
         Assert.True(dbGHOST.getMainSettings())
-        For Each s In servers : CallByName(s, "Start", CallType.Method) : Next
-        NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & ntcsPort & "/soap/IBMDSOAPGhost"}
+        ws.Start()
         ' Mono: System.Web (the accounting-server client) swaps in a configuration system that in a test domain reads
         ' machine.config alone; the web-service clients read their endpoints from App.config.
         GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
             Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
-        GhostLic = New GhostLicenceInfo
         Assert.True(ConnectNTCS(False)) ' as the service start does: version and customer, no licence
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each s In servers : CallByName(s, "Stop", CallType.Method) : Next
-        Directory.Delete(dir, True)
+    Public Shadows Sub Dispose() Implements IDisposable.Dispose
+        ws.Stop()
+        MyBase.Dispose()
     End Sub
 
     Private Function NtcsFiles(op As String) As String()
-        Dim d = Path.Combine(dir, "ntcs")
-        Return If(Directory.Exists(d), Directory.GetFiles(d, op & "_*.xml").Select(Function(f) File.ReadAllText(f)).ToArray(), {})
+        Return Stored("ntcs", op & "_*.xml").Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
     Private Function Mails() As String()
-        Dim d = Path.Combine(dir, "mail")
-        Return If(Directory.Exists(d), Directory.GetFiles(d).Select(Function(f) File.ReadAllText(f)).ToArray(), {})
-    End Function
-
-    Private Function NewTask(fx As String) As String
-        Return add2TaskList({"warten", 0, Now, fx, ""}, fx)
+        Return Stored("mail", "*").Select(Function(f) File.ReadAllText(f)).ToArray()
     End Function
 
     Private Function TaskField(id As String, col As String) As String
-        Return CStr(Sql(dir, "select " & col & " from tasks where taskid=?;", id))
+        Return CStr(TaskValue(id, col))
     End Function
 
     <Fact>
@@ -76,7 +57,7 @@ Public Class FinOnDataboxTests
         Dim id = NewTask("start_finon_databox")
         start_FinOn_Databox(id)
         Assert.StartsWith("Ergebnis für 1:Err", TaskField(id, "ausgabe"))
-        Assert.Contains("PIN ist ungültig", TaskField(id, "errordescription"))
+        Assert.Equal("6", TaskField(id, "errorcode"))
         Assert.Empty(NtcsFiles("GhostCreateFrist"))
     End Sub
 
@@ -117,5 +98,57 @@ Public Class FinOnDataboxTests
         Assert.Equal("Protokolle erfolgreich analysiert.", TaskField(id, "ausgabe"))
         Assert.True(ntcs_login())
         Assert.Empty(ntcs_GhostDBXListEntries())
+    End Sub
+
+    Private Sub PortalOnly()
+        dbGHOST.saveSetting("finon_Webservice", "nein")
+        Assert.True(dbGHOST.getMainSettings())
+    End Sub
+
+    <Fact>
+    Public Sub DataboxOverPortal_SavesNoticesAndEndsOnAnEmptyDatabox()
+        PortalOnly()
+        Dim id = NewTask("start_finon_databox")
+        start_FinOn_Databox(id)
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "databox"), "DB100*_Bescheid_*.pdf").Length)
+        Assert.Contains(NtcsFiles("GhostCreateFrist"), Function(f) f.Contains("K1001") AndAlso f.Contains("Bescheid U 2023"))
+        Assert.Contains(NtcsFiles("GhostCreateFrist"), Function(f) f.Contains("K1002") AndAlso f.Contains("Bescheid E1 2023"))
+        Assert.Equal("Ergebnis für 1:2,2:0", TaskField(id, "ausgabe")) ' firm 2: the databox answers "keine Inhalte"
+    End Sub
+
+    <Fact>
+    Public Sub DataboxPa_FetchesTheRequestedNotices()
+        PortalOnly()
+        Dim id = NewTask("start_finon_databox_pa")
+        Start_FinOn_databox_pa(id)
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "databox"), "SA*_Bescheid_*.pdf").Length)
+        Assert.Contains(NtcsFiles("GhostCreateFrist"), Function(f) f.Contains("K1001") AndAlso f.Contains("K1 2022"))
+        Assert.Contains(NtcsFiles("GhostCreateFrist"), Function(f) f.Contains("K1002") AndAlso f.Contains("E1 2022"))
+        Assert.Equal("Ergebnis für 1:2,2:0", TaskField(id, "ausgabe"))
+    End Sub
+
+    <Fact>
+    Public Sub TaxFileRequest_RequestsTheNoticeOnceAndRetriesOneBeingMade()
+        PortalOnly()
+        dbGHOST.saveSetting("finon_BINFO_DataboxPA", "ja")
+        Assert.True(dbGHOST.getMainSettings())
+        Dim bdat = Format(Today.AddDays(-4), "yyyy-MM-dd")
+        Dim id = NewTask("start_finon_dbxpastakt;123456789;1;2023;FSU;;;;Umsatzsteuer;" & bdat)
+        Assert.True(start_FinOn_dbxpastakt(id, Now, "123456789", "1", "2023", "FSU", "", 0, "", "Umsatzsteuer", bdat))  ' requested
+        Assert.True(start_FinOn_dbxpastakt(id, Now, "123456789", "1", "2023", "FSU", "", 0, "", "Umsatzsteuer", bdat))  ' already there
+        Assert.True(start_FinOn_dbxpastakt(id, Now, "091234567", "1", "2023", "E", "", 0, "", "Einkommensteuer", Format(Today.AddDays(-3), "yyyy-MM-dd")))
+        Assert.Equal(1L, Sql(dir, "select count(*) from tasks where fx like 'start_finon_dbxpastakt;091234567;1;2023;E1;%' and start>?;", Now.AddHours(23)))
+        Start_FinOn_databox_pa(NewTask("start_finon_databox_pa"))
+        Assert.Single(Directory.GetFiles(Path.Combine(dir, "databox"), "SA1202-KANZLEI1_Bescheid_U_12_3456789_2023_*.pdf"))
+    End Sub
+
+    <Fact>
+    Public Sub RequestsForCompletion_AreFetchedFromTheTaxFile()
+        PortalOnly()
+        Dim id = NewTask("start_finon_ergaenzungsersuchen")
+        start_FinOn_Ergaenzungsersuchen(id, "")
+        Assert.Single(Directory.GetFiles(Path.Combine(getAppPath(), "temp", "ergaenzungsersuchen"), "ERG_091234567_" & Format(Today.AddDays(-2), "dd-MM-yyyy") & "_*.pdf"))
+        Assert.Equal("091234567", Sql(dir, "select fastnr from ergaenzungsersuchen where jahr=2023 and firma=1;"))
+        Assert.Contains(NtcsFiles("GhostCreateFrist"), Function(f) f.Contains("K1002") AndAlso f.Contains("Ergänzungsersuchen Einkommensteuer 2023"))
     End Sub
 End Class

@@ -12,6 +12,7 @@ Public Module Main
         Call New SmtpServer().Start()
         Call New SupportServer().Start()
         Call New NtcsServer().Start()
+        Call New FinOnWebService().Start()
         Console.WriteLine("stand-ins running; files go to " & OutDir)
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub

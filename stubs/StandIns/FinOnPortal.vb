@@ -208,6 +208,8 @@ Public Class FinOnPortal
             Case "/fon/p/stakt/steuerakterg.do" : html = steueraktAnfordern(s, q("id"))
             Case "/fon/p/stakt/steueraktarchiv.do" : html = steueraktArchiv(x, s, q("id"))
             Case "/fon/p/vorh/vorhalt_abf.do" : html = ersuchenListe(s)
+            Case "/fon/p/abfrdatenuebermittlung/auswahl.do" : html = page("Datenübermittlungen", lohnzettelPanel(s, key, f("stnr_ausw"), f("zeitraum")))
+            Case "/fon/p/abfrdatenuebermittlung/druck.do" : html = lohnzettelDruck(s, q("id"))
             Case Else : Return False
         End Select
         Return True
@@ -251,7 +253,8 @@ Public Class FinOnPortal
         Dim stnr As String = New String((f("fastnr") & "").Where(AddressOf Char.IsDigit).ToArray())
         Dim akt = s.User.Parent.Elements("steuerakt").Where(Function(e) e.@stnr = stnr AndAlso e.@zrvon = f("zr")).ToList()
         Dim ers = s.User.Parent.Elements("ersuchen").Where(Function(e) e.@stnr = stnr AndAlso e.@zrvon = f("zr")).ToList()
-        If stnr.Length <> 9 OrElse Not akt.Any() AndAlso Not ers.Any() Then Return page("Abfragen Veranlagungsakt", alert("danger", "Zur Steuernummer " & f("fastnr") & " und dem Zeitraum " & f("zr") & " sind keine Daten vorhanden."))
+        Dim lz As Boolean = s.User.Parent.Elements("lohnzettel").Any(Function(e) e.@stnr = stnr AndAlso e.@zrvon = f("zr"))
+        If stnr.Length <> 9 OrElse Not akt.Any() AndAlso Not ers.Any() AndAlso Not lz Then Return page("Abfragen Veranlagungsakt", alert("danger", "Zur Steuernummer " & f("fastnr") & " und dem Zeitraum " & f("zr") & " sind keine Daten vorhanden."))
         Dim row = Function(e As XElement, link As String) "<div class=""row pad-both""><div>Datum " & FinOnFiles.Day(e.@datbesch).ToString("dd.MM.yyyy") & "</div><div>" & link & "</div><div></div><div>Zustellung mit DataBox</div></div>"
         Dim c As New Text.StringBuilder("<h1>Veranlagungsakt " & fmt(stnr) & " " & f("zr") & "</h1>")
         For Each g In akt.GroupBy(Function(e) e.@typ)
@@ -262,7 +265,26 @@ Public Class FinOnPortal
             c.Append("<div role=""region"" aria-label=""Ergänzungsersuchen""><h5 class=""card-title"">Ergänzungsersuchen</h5><div class=""card-body"">" &
                      String.Concat(ers.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktArchiv.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@title) & "</a>"))) & "</div></div>")
         End If
+        If lz Then c.Append(lohnzettelPanel(s, key, stnr, f("zr")))
         Return page("Abfragen Veranlagungsakt", c.ToString())
+    End Function
+
+    ' Wage slips of a tax number and year, each with its print link.
+    Private Shared Function lohnzettelPanel(s As Session, key As String, stnr As String, jahr As String) As String
+        Dim lz = s.User.Parent.Elements("lohnzettel").Where(Function(e) e.@stnr = stnr AndAlso e.@zrvon = jahr).ToList()
+        If Not lz.Any() Then Return panel("Lohnzettel", "")
+        Return panel("Lohnzettel", "").Replace("Keine entsprechenden Daten vorhanden", String.Concat(From e In lz Select "<div class=""row pad-both""><div class=""col-sm-3"">" & e.@art & "</div><div class=""col-sm-3"">" &
+            e.@zeitraum & "</div><div class=""col-sm-6""><a href=""/fon/p/abfrDatenuebermittlung/druck.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@aussteller) & "</a></div></div>"))
+    End Function
+
+    ' The print page of a wage slip: heading, social position and employment, one block of legend, code and amount rows.
+    Private Shared Function lohnzettelDruck(s As Session, id As String) As String
+        Dim e As XElement = s.User.Parent.Elements("lohnzettel").FirstOrDefault(Function(x) x.@applkey = id)
+        If e Is Nothing Then Return page("Lohnzettel", alert("danger", "Der Lohnzettel ist nicht vorhanden."))
+        Return page("Lohnzettel", "<div class=""row heading""><h1>Lohnzettel " & e.@zrvon & " " & HttpUtility.HtmlEncode(e.@name) & "</h1></div>" &
+            "<div class=""row""><div>Soziale Stellung</div><div>" & e.@stellung & "</div></div><div class=""row""><div>Beschäftigung</div><div>" & e.@beschaeftigung & "</div></div>" &
+            "<div class=""panel panel-default panel-basic""><div class=""panel-body""><div class=""panel-sub-heading""><div class=""col-sm-6"">Legende</div><div class=""col-sm-2"">KZ</div><div class=""col-sm-4"">Betrag in EUR</div></div>" &
+            String.Concat(From b In e.Elements("betrag") Select "<div class=""row pad-both""><div class=""col-sm-6"">" & HttpUtility.HtmlEncode(b.@legende) & "</div><div class=""col-sm-2"">" & b.@kz & "</div><div class=""col-sm-4"">" & b.@wert & "</div></div>") & "</div></div>")
     End Function
 
     ' Requests a notice of the tax file into the user's databox (kind BN): made, already there, or still being made (erstellt="nein").

@@ -151,4 +151,19 @@ Public Class FinOnDataboxTests
         Assert.Equal("091234567", Sql(dir, "select fastnr from ergaenzungsersuchen where jahr=2023 and firma=1;"))
         Assert.Contains(NtcsFiles("GhostCreateFrist"), Function(f) f.Contains("K1002") AndAlso f.Contains("Ergänzungsersuchen Einkommensteuer 2023"))
     End Sub
+
+    <Fact>
+    Public Sub WageSlips_AreStoredAndFiledForAYearAfterAndBefore2016()
+        PortalOnly()
+        Vm("091234567", 1)
+        dbGHOST.saveSetting("zu_lohnzettel_aufgabe_kontrolle", "dok")
+        Assert.True(dbGHOST.getMainSettings())
+        For Each jahr In {"2023", "2015"}
+            Dim id = NewTask("start_finon_LohnzettelAbfrage;091234567;" & jahr)
+            Assert.True(start_finon_LohnzettelAbfrage(id, "091234567", jahr, ""))
+            Assert.Equal(If(jahr = "2023", "48.000,00", "30.500,00"), Sql(dir, "select Betrag from lohnzettel where taskid=? and KZ='210';", id))
+            Assert.Equal("Angestellte", Sql(dir, "select vStr from lohnzettel where taskid=? and Fld='ARBNEHMER_SOZ_STELLUNG';", id))
+        Next
+        Assert.Equal(2, NtcsFiles("GhostCreateDocument").Count(Function(f) f.Contains("K1002") AndAlso f.Contains("Lohnzettel 20")))
+    End Sub
 End Class

@@ -4,6 +4,7 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 hosts="update.update-portal.example"
+hosts="$hosts edikte.justiz.gv.at daten.compass.at"
 mkdir -p certs && cd certs
 [ -f ca.crt ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=StandIns local CA $RANDOM$RANDOM" -keyout ca.key -out ca.crt 2>/dev/null
 for h in $hosts; do

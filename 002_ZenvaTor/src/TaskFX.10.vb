@@ -201,7 +201,7 @@ Partial Public Module TaskFX
         Dim tcs = New TaskCompletionSource(Of Boolean)()
 
         Dim t1 As Task = Task.Run(Async Function()
-                                      Dim res = Await wko.BrowserTest()
+                                      Dim res = Await wko.GKKBeitragskonto()
                                       tcs.SetResult(res)
                                   End Function)
 

@@ -16,7 +16,9 @@ Public Class HttpsProxy
     End Class
 
     Public Shared Handlers As New Dictionary(Of String, Action(Of Exchange))(StringComparer.OrdinalIgnoreCase) From {
-        {"update.update-portal.example", AddressOf SupportServer.Download}}
+        {"update.update-portal.example", AddressOf SupportServer.Download},
+        {"mein.usp.gv.at", AddressOf SvPortal.Serve}, {"www.usp.gv.at", AddressOf SvPortal.Serve},
+        {"www.sozialversicherung.at", AddressOf SvPortal.Serve}, {"sso.sozialversicherung.at", AddressOf SvPortal.Serve}}
     Public Shared CertDir As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "certs")
 
     Public Sub New(Optional port As Integer = 3128)

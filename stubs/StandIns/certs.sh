@@ -3,7 +3,7 @@
 # (not tracked; PKCS#12 for .NET) and has Mono trust the CA for the user running this (cert-sync --user).
 set -euo pipefail
 cd "$(dirname "$0")"
-hosts="update.update-portal.example"
+hosts="update.update-portal.example mein.usp.gv.at www.usp.gv.at www.sozialversicherung.at sso.sozialversicherung.at"
 mkdir -p certs && cd certs
 [ -f ca.crt ] || openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=StandIns local CA $RANDOM$RANDOM" -keyout ca.key -out ca.crt 2>/dev/null
 for h in $hosts; do

@@ -368,7 +368,7 @@ Public Module SVSCockpit
                     dbGHOST.execSQL($"insert into SVSProtokoll (dt,SVNR,NTCS_Benutzer,info) values(" & dt2str(KD.Zeitpunkt) & ",'" & sqlEsc(KD.SVNR) & "','" & sqlEsc(TSet.NTCS_Benutzer) & "','');")
                     ' The closing info is cut to 255 characters. SVSCockpit_processDocuments later
                     ' reads this text back as the description for contribution notices.
-                    Dim closedRecordLogInfo As String = SubStr(GesamtsaldoStr, 0, 255)
+                    Dim closedRecordLogInfo As String = maxStr(GesamtsaldoStr, 255)
                     dbGHOST.execSQL($"update SVSTaskKlienten set status='closed',info='{sqlEsc(closedRecordLogInfo)}' where(taskid='{sqlEsc(TaskID)}' and SVNR='" & sqlEsc(KD.SVNR) & "');")
                     Exit For
                 End If
@@ -474,8 +474,9 @@ Public Module SVSCockpit
                     docsTransferFehler.Add(DD.Filename)
                     If File.Exists(DD.Filename) Then
                         Dim fn As String = Path.GetFileName(DD.Filename)
-                        ' File.Move needs the "warten" folder next to the file to exist.
+                        ' The "warten" folder next to the file is made when missing.
                         Dim wartenFile As String = Path.Combine(Path.GetDirectoryName(DD.Filename), "warten", fn)
+                        Directory.CreateDirectory(Path.GetDirectoryName(wartenFile))
                         If File.Exists(wartenFile) Then File.Delete(wartenFile)
                         File.Move(DD.Filename, wartenFile)
                         doLogDbg($"Datei {fn} nach {wartenFile} verschoben.")
@@ -731,7 +732,7 @@ Public Module SVSCockpit
             End If
 
             ' Löschung alter Files
-            cleanupOldFiles(0, SVS.Settings.OutputPath, ".pdf")
+            If dbGHOST.getDS($"select id from SVSDokumente where archived is null and taskid='{sqlEsc(TaskID)}';") Is Nothing Then cleanupOldFiles(0, SVS.Settings.OutputPath, ".pdf")
 
             ' Überprüfen und Schließen des Browsers
             If SVS.IsBrowserOpen() Then SVSCockpit_BrowserClose()
@@ -771,12 +772,14 @@ Public Module SVSCockpit
                 Dim doktyp As String = CStr(Row("doktyp"))
                 Dim filename As String = CStr(Row("filename"))
                 Dim dokTaskID As String = CStr(Row("taskid"))
-                Dim ds2 As DataSet = dbGHOST.getDS($"select FirmennummerMA,PersonenIDMA from SVSTask where taskid='{sqlEsc(dokTaskID)}';")
+                Dim ds2 As DataSet = dbGHOST.getDS($"select FirmennummerMA,PersonenIDMA,BeitragsvorschreibungPDFaktuell from SVSTask where taskid='{sqlEsc(dokTaskID)}';")
                 SOAP_NTCS.ZUS_MIT_FIRMENNR = CLng(ds2.Tables(0).Rows(0).Item("FirmennummerMA"))
                 SOAP_NTCS.ZUS_MITARBEITERID = CStr(ds2.Tables(0).Rows(0).Item("PersonenIDMA"))
                 ' The info column holds the balance text that was written when the client was
                 ' closed. It becomes the description of contribution notices.
-                Dim bmdkonto As String = CStr(dbGHOST.getDS($"select info from SVSTaskKlienten where(taskid='{sqlEsc(dokTaskID)}' and SVNR='{sqlEsc(SVNR)}');").Tables(0).Rows(0).Item("info"))
+                Dim kl As DataRow = dbGHOST.getDS($"select info,PER_FIRMENNR,PER_PERSONENID from SVSTaskKlienten where(taskid='{sqlEsc(dokTaskID)}' and SVNR='{sqlEsc(SVNR)}');").Tables(0).Rows(0)
+                Dim bmdkonto As String = CStr(kl.Item("info"))
+                SOAP_NTCS.PER_FIRMENNR = CLng(kl.Item("PER_FIRMENNR")) : SOAP_NTCS.PER_PERSONENID = CStr(kl.Item("PER_PERSONENID"))
 
                 Dim Jahr As Integer
 
@@ -795,7 +798,7 @@ Public Module SVSCockpit
 
                 Dim Beschreibungfin As String = ""
                 If doktyp = "Beitragsvorschreibung" Then
-                    If SVS.Settings.BeitragsvorschreibungPDFaktuell Then Beschreibungfin = bmdkonto
+                    If CBool(ds2.Tables(0).Rows(0).Item("BeitragsvorschreibungPDFaktuell")) Then Beschreibungfin = bmdkonto
                     Dim s As String = DokName.Replace("-", "/")
                     DokNameN = $"SVS-Beitragsvorschreibung {s} fällig am {docdt}"
                 ElseIf DokName = "Saldenbestätigung" Then

@@ -1,4 +1,4 @@
-' Stand-in for the outside https hosts the programs fetch pages from (update download; later the portal hosts): an
+' Stand-in for the outside https hosts the programs fetch pages from (update download, social-insurance portal): an
 ' HTTP proxy on 127.0.0.1 that sys_internet_proxy/sys_internet_proxy_ssl point at. It answers CONNECT host:443 by
 ' ending TLS with that host's certificate from certs/ (made by certs.sh, issued by a local CA that Mono trusts) and
 ' serves each host's pages through its handler in Handlers; plain absolute-URL http requests are served the same way.

@@ -732,7 +732,7 @@ Public Module SVSCockpit
             End If
 
             ' Löschung alter Files
-            If dbGHOST.getDS($"select id from SVSDokumente where archived is null and taskid='{sqlEsc(TaskID)}';") Is Nothing Then cleanupOldFiles(0, SVS.Settings.OutputPath, ".pdf")
+            If docsTransferFehler.Count = 0 Then cleanupOldFiles(0, SVS.Settings.OutputPath, ".pdf")
 
             ' Überprüfen und Schließen des Browsers
             If SVS.IsBrowserOpen() Then SVSCockpit_BrowserClose()

@@ -38,6 +38,16 @@ Public Class FinOnPortal
         End SyncLock
     End Sub
 
+    ''' <summary>The data, shared with the web services (FinOnWebService), so a read mark shows on both.</summary>
+    Friend Shared ReadOnly Property Current As XElement
+        Get
+            SyncLock lk
+                If data Is Nothing Then Reset()
+                Return data
+            End SyncLock
+        End Get
+    End Property
+
     ''' <summary>HttpsProxy handler of the host.</summary>
     Public Shared Sub Serve(x As HttpsProxy.Exchange)
         SyncLock lk

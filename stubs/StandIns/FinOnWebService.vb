@@ -12,7 +12,11 @@ Public Class FinOnWebService
     Private Shared ReadOnly NS_SESSION As XNamespace = "https://finanzonline.bmf.gv.at/fon/ws/session"
     Private Shared ReadOnly NS_DATABOX As XNamespace = "https://finanzonline.bmf.gv.at/fon/ws/databox"
     Private ReadOnly sessions As New Dictionary(Of String, String) ' id -> tid|benid
-    Private ReadOnly d As XElement = XDocument.Load(IO.Path.Combine(DataDir, "finon.xml")).Root ' read marks stay in memory
+    Private ReadOnly Property d As XElement ' the portal's data: read marks stay in memory until FinOnPortal.Reset
+        Get
+            Return FinOnPortal.Current
+        End Get
+    End Property
 
     Public Sub New(Optional port As Integer = 1336)
         MyBase.New("http://127.0.0.1:" & port & "/fon/ws/")

@@ -5,24 +5,23 @@ Imports Xunit
 ' tax office's web services (port 11336, as this project's App.config names them) and the portal through the proxy.
 Public Class FinOnDataboxTests
     Inherits Portal
-    Implements IDisposable
-    Private ReadOnly ws As New StandIns.FinOnWebService(11336)
+    ' One web-service stand-in for the class: its fixed port can't be bound again at once (TIME_WAIT); its data is the
+    ' portal's, renewed per test by the base.
+    Private Shared ReadOnly ws As New StandIns.FinOnWebService(11336)
+
+    Shared Sub New()
+        ws.Start()
+    End Sub
 
     Public Sub New()
         MyBase.New("sys_Anlage_Frist|ja", "sys_Anlage_Aufgabe|ja", "zu_databox_fristart|1", "finon_Webservice|ja")
         dbGHOST.saveSetting("zu_Dokumente_Basispfad", dir) ' documents of the jobs into the test folder
         Assert.True(dbGHOST.getMainSettings())
-        ws.Start()
         ' Mono: System.Web (the accounting-server client) swaps in a configuration system that in a test domain reads
         ' machine.config alone; the web-service clients read their endpoints from App.config.
         GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
             Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
         Assert.True(ConnectNTCS(False)) ' as the service start does: version and customer, no licence
-    End Sub
-
-    Public Shadows Sub Dispose() Implements IDisposable.Dispose
-        ws.Stop()
-        MyBase.Dispose()
     End Sub
 
     Private Function NtcsFiles(op As String) As String()

@@ -293,7 +293,8 @@ Partial Public Module GHFX
     ''' <summary>Runs a program with arguments and waits for it; True when it ends with exit code 0.</summary>
     Public Function exeProcess(ByVal exe As String, ByVal args As String) As Boolean
         Try
-            Using p = Process.Start(New ProcessStartInfo(exe, args) With {.UseShellExecute = False})
+            ' Mono splits the argument text as a shell does, where a backslash escapes: the paths' backslashes are doubled.
+            Using p = Process.Start(New ProcessStartInfo(exe, If(IO.Path.DirectorySeparatorChar = "\"c, args, args.Replace("\", "\\"))) With {.UseShellExecute = False})
                 p.WaitForExit()
                 doLogDbg(exe & " beendet mit Code " & p.ExitCode, "exeProcess")
                 Return p.ExitCode = 0

@@ -158,4 +158,23 @@ Public Class FinOnTests
         Assert.Contains("FIBU5\K2001\stapel.csv", IO.File.ReadAllText(Stored("ntcs", "*_VALNENEXGhost.txt").Single()))
         Assert.Equal(3, IO.File.ReadAllLines(IO.Path.Combine(dir, "fibu5", "stapel.csv")).Length) ' header, the charge and the payment of October
     End Sub
+
+    ' Method EXE: the batch goes to the accounting program's executable (stand-in) instead of the accounting server.
+    <Fact>
+    Public Sub AutoverbuchenExe_StartsTheAccountingProgramWithTheBatch()
+        Dim bin = IO.Directory.CreateDirectory(IO.Path.Combine(dir, "bmd5", "bin")).FullName
+        IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bmdwin.exe"), IO.Path.Combine(bin, "bmdwin.exe"))
+        finon_autoverbuchen_methode = "EXE"
+        Try
+            Dim parent = NewTask("start_finon_autoverbuchen")
+            Dim q = add2TaskList({"warten", 0, Now, "Abfrage", ""}, "start_finon_avbabfrage;01102026;31102026;331122334;1;2;FIBU5\K2001;" & dir & "\fibu5", False, parent)
+            Assert.True(start_FinOn_avbabfrage(q, "01102026", "31102026", "331122334", "1", "2", "FIBU5\K2001", dir & "\fibu5", "ghost"))
+            Dim id = add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+            Assert.True(start_FinOn_autoverbuchen_exe(id, parent))
+            Assert.Equal("Autoverbuchen abgeschlossen.", TaskValue(id, "ausgabe"))
+            Assert.Empty(Stored("ntcs", "*_VALNENEXGhost.txt"))
+        Finally
+            finon_autoverbuchen_methode = "SOAP"
+        End Try
+    End Sub
 End Class

@@ -495,8 +495,8 @@ Partial Public Class FinOn
             wrtr.Close()
             fstream.Close()
         End If
-        ' If no row passed the filter, lastdat is still empty and an empty string is stored.
-        dbGHOST.saveSetting("hide_sys_lastFinOnLog_" + finon_firma, lastdat)
+        ' If no row passed the filter, the stored date stays, so the next run resumes from it.
+        If lastdat <> "" Then dbGHOST.saveSetting("hide_sys_lastFinOnLog_" + finon_firma, lastdat)
         setTaskStatus(TaskID, "beendet", "FinOn Logdaten (" + totlogEinträge.ToString + " Einträge) erfolgreich archiviert.", "success", "")
         Return True
     End Function

@@ -4,6 +4,11 @@
 ' PINs and accounts come from data/finon.xml; a session is its reqkey, every POST must carry its _csrf. A wrong PIN
 ' answers the portal's alert (three in a row lock the user); a transfer books the amount from the one account to the
 ' other in memory, so the next query shows it. Reset reloads the data file.
+' Powers of attorney: the single query vertr/einzel_abfrage.do (taxpayer's data and the office's power in form0, an
+' alert where another office is already delivery or quota agent), its change vertr/vollmacht.do (register, change,
+' withdraw, kept in memory), the mirror list requested with vertr/vertretungListeAnfordern.do and handed out through
+' the databox (databox_liste.do erltyp=KL: not ready at the first query after the request, then listed until
+' databoxInhaltZip.do gave it out as a ZIP of the list's XML) and the portal log LogAbfrage.do (newest first).
 Imports System.Globalization
 Imports System.Xml.Linq
 Imports System.Web
@@ -18,7 +23,7 @@ Public Class FinOnPortal
     Private Shared ReadOnly csrfGiven As New HashSet(Of String)
 
     Private Class Session
-        Public User As XElement, Csrf As String
+        Public User As XElement, Csrf As String, Dbx As XElement
         Public ReadOnly Property Tid As String
             Get
                 Return User.Parent.@tid
@@ -57,6 +62,21 @@ Public Class FinOnPortal
                 html = If(x.Method = "POST", kontoAbfrage(s, key, f), kontoForm(s, key))
             ElseIf path = "/fon/p/ueb/ueb.do" AndAlso x.Method = "POST" Then
                 html = uebertragung(s, key, f)
+            ElseIf path = "/fon/p/vertr/einzel_abfrage.do" Then
+                html = If(x.Method = "POST", einzelAbfrage(s, key, f("fastnr")), einzelForm(s, key))
+            ElseIf path = "/fon/p/vertr/vollmacht.do" AndAlso x.Method = "POST" Then
+                html = vollmachtSpeichern(s, f)
+            ElseIf path = "/fon/p/vertr/vertretunglisteanfordern.do" Then
+                html = If(x.Method = "POST", listeAnfordern(s, f), listeForm(s, key))
+            ElseIf path = "/fon/p/databox_liste.do" AndAlso f("erltyp") = "KL" Then
+                html = databoxKL(s)
+            ElseIf path = "/fon/p/databoxinhaltzip.do" AndAlso s.Dbx IsNot Nothing Then
+                s.Dbx.SetAttributeValue("kl", Nothing) ' read now
+                x.Headers("Content-Type") = "application/zip"
+                x.Body = vertretungsliste(s.Dbx)
+                Return
+            ElseIf path = "/fon/p/logabfrage.do" AndAlso x.Method = "POST" Then
+                html = logAbfrage(s, f)
             Else
                 x.Status = 404
                 html = page("Fehler", alert("danger", "Die angeforderte Seite steht derzeit nicht zur Verfügung."))
@@ -190,7 +210,132 @@ Public Class FinOnPortal
             money(amt) & " Euro vom Abgabenkonto " & fmt(von.@stnr) & " auf das Abgabenkonto " & fmt(zu.@stnr) & " am " & Date.Today.ToString("dd.MM.yyyy") & "</p></div>")
     End Function
 
+    ' --- powers of attorney: single query with the change form, the change, the mirror list into the databox ---
+    Private Shared Function einzelForm(s As Session, key As String) As String
+        Return page("Vertretung Einzelabfrage", "<form name=""form0"" id=""form0"" method=""post"" action=""/fon/p/vertr/einzel_abfrage.do?reqkey=" & key & """>" &
+            "<input type=""hidden"" name=""_csrf"" value=""" & s.Csrf & """>Steuernummer <input name=""fastnr"" value=""""><input type=""submit"" name=""SUB"" value=""Abfragen""></form>")
+    End Function
+
+    ' The taxpayer's data (from any office's power record) and the session office's power in form0.
+    Private Shared Function einzelAbfrage(s As Session, key As String, fastnr As String) As String
+        Dim stnr As String = digits(fastnr)
+        Dim all = data.Elements("vollmacht").Where(Function(v) v.@stnr = stnr).ToList()
+        If all.Count = 0 Then Return page("Vertretung Einzelabfrage", alert("danger", "Zur Steuernummer " & fastnr & " sind keine Daten vorhanden."))
+        Dim own As XElement = If(all.FirstOrDefault(Function(v) v.@tid = s.Tid), New XElement("vollmacht")), t As XElement = all(0)
+        Dim other As XElement = all.FirstOrDefault(Function(v) v.@tid <> s.Tid AndAlso (v.@zustell = "J" OrElse v.@qab <> ""))
+        Dim info = {"Steuernummer:", fmt(stnr), "Finanzamt:", "Dienststelle " & stnr.Substring(0, 2), "Bereich:", t.@bereich, "Team:", t.@team, "Name:", t.@name,
+                    "UID-Nummer:", t.@uid, "Anschrift:", t.@anschrift, "Ort:", t.@ort}
+        Dim adr = data.Elements("zustelladresse").Where(Function(a) a.@tid = s.Tid).ToList()
+        Return page("Vertretung Einzelabfrage", If(other Is Nothing, "", alert("warning", "Ein anderer Parteienvertreter ist bereits ein " &
+                If(other.@qab <> "", "Quotenvertreter", "Zustellungsbevollmächtigter") & " zu dieser Steuernummer.")) & "<div class=""well"">" &
+            String.Concat(Enumerable.Range(0, info.Length \ 2).Select(Function(i) "<div class=""row""><div class=""col-sm-3"">" & info(2 * i) & "</div><div class=""col-sm-9"">" & HttpUtility.HtmlEncode(info(2 * i + 1)) & "</div></div>")) &
+            "</div><form name=""form0"" id=""form0"" method=""post"" action=""/fon/p/vertr/vollmacht.do?reqkey=" & key & """><input type=""hidden"" name=""_csrf"" value=""" & s.Csrf & """>" &
+            "<input type=""hidden"" name=""fastnr"" value=""" & stnr & """>" & jn("vollmacht90A", own.@p90) & jn("steuer", own.@steuer) & jn("zustellung", own.@zustell) & jn("geld", own.@geld) &
+            adressen("zustellungLokationsID", adr, own.@zustnr) & jn("zustellungWiereg", If(own.@wiereg Is Nothing, "N", "J")) & adressen("zustellungLokationsIDWiereg", adr, own.@wiereg) &
+            "Quote ab <input name=""quoteAb"" value=""" & own.@qab & """> bis <input name=""quoteBis"" value=""" & own.@qbis & """><input type=""hidden"" name=""_vollmachtBeenden"" value=""on"">" &
+            "<input type=""checkbox"" name=""vollmachtBeenden"" value=""true""> Vollmacht beenden <input type=""submit"" name=""SUB"" value=""Speichern""></form>")
+    End Function
+
+    ' Registers, changes or (vollmachtBeenden) withdraws the session office's power; the address comes as its portal id.
+    Private Shared Function vollmachtSpeichern(s As Session, f As Specialized.NameValueCollection) As String
+        Dim stnr As String = digits(f("fastnr")), ende As Boolean = f("vollmachtBeenden") = "true"
+        Dim t As XElement = data.Elements("vollmacht").FirstOrDefault(Function(v) v.@stnr = stnr)
+        Dim adr = data.Elements("zustelladresse").Where(Function(a) a.@tid = s.Tid).ToList()
+        Dim zust As XElement = adr.FirstOrDefault(Function(a) a.@id = f("zustellungLokationsID")), wiereg As XElement = adr.FirstOrDefault(Function(a) a.@id = f("zustellungLokationsIDWiereg"))
+        Dim flags = {"vollmacht90A", "steuer", "zustellung", "geld"}.Select(Function(n) f(n)).ToArray()
+        If t Is Nothing OrElse Not flags.All(Function(v) v = "J" OrElse v = "N") OrElse (flags(2) = "J" AndAlso zust Is Nothing AndAlso Not ende) Then
+            Return page("Vertretung Einzelabfrage", alert("danger", "Die Verarbeitung konnte nicht durchgeführt werden. Bitte prüfen Sie Ihre Angaben."))
+        End If
+        Dim own As XElement = data.Elements("vollmacht").FirstOrDefault(Function(e) e.@stnr = stnr AndAlso e.@tid = s.Tid)
+        If own Is Nothing Then
+            own = New XElement(t) : own.SetAttributeValue("tid", s.Tid) : data.Add(own)
+        End If
+        If ende Then flags = {"N", "N", "N", "N"}
+        For i As Integer = 0 To 3
+            own.SetAttributeValue({"p90", "steuer", "zustell", "geld"}(i), flags(i))
+        Next
+        own.SetAttributeValue("zustnr", If(flags(2) = "J", zust?.@nr, Nothing))
+        own.SetAttributeValue("wiereg", If(f("zustellungWiereg") = "J" AndAlso Not ende, wiereg?.@nr, Nothing))
+        own.SetAttributeValue("qab", If(ende OrElse f("quoteZurueck") = "True", "", digits(f("quoteAb"))))
+        own.SetAttributeValue("qbis", If(ende OrElse f("quoteZurueck") = "True", "", digits(f("quoteBis"))))
+        Return page("Vertretung Einzelabfrage", alert("success", "Die Vollmachtsdaten wurden gespeichert.") & "<div class=""well"">" & fmt(stnr) & ": " &
+            If(ende, "Vollmacht beendet", "§ 90a BAO " & flags(0) & ", Steuern " & flags(1) & ", Zustellung " & flags(2) & ", Geld " & flags(3)) & "</div>")
+    End Function
+
+    Private Shared Function listeForm(s As Session, key As String) As String
+        Return page("Vertretungsliste anfordern", "<form name=""form0"" id=""form0"" method=""post"" action=""/fon/p/vertr/vertretungListeAnfordern.do?reqkey=" & key & """>" &
+            "<input type=""hidden"" name=""_csrf"" value=""" & s.Csrf & """><input type=""checkbox"" name=""alle"" value=""J""> alle Vertretungen " &
+            "<input type=""checkbox"" name=""databox"" value=""J""> Zustellung in die DataBox <input type=""submit"" name=""SUB"" value=""Anfordern""></form>")
+    End Function
+
+    Private Shared Function listeAnfordern(s As Session, f As Specialized.NameValueCollection) As String
+        If f("databox") <> "J" Then Return page("Vertretungsliste anfordern", alert("danger", "Die Vertretungsliste wird nur in die DataBox zugestellt."))
+        s.User.Parent.SetAttributeValue("kl", "angefordert")
+        Return page("Vertretungsliste anfordern", alert("success", "Die Vertretungsliste wurde angefordert und wird in Ihre DataBox zugestellt."))
+    End Function
+
+    ' Unread mirror list of the session's office in the databox: made (not yet listed) at the first query after the request.
+    Private Shared Function databoxKL(s As Session) As String
+        Dim t As XElement = s.User.Parent
+        s.Dbx = If(t.@kl = "bereit", t, Nothing)
+        If s.Dbx IsNot Nothing Then Return page("DataBox - Inhalt", "<table class=""table""><tbody><tr><td>" & Today.ToString("dd.MM.yyyy") & "</td><td>KL</td><td>Vertretungsliste</td><td>" & klName(t) & "</td></tr></tbody></table>")
+        If t.@kl = "angefordert" Then t.SetAttributeValue("kl", "bereit")
+        Return page("Suche", alert("info", "Es sind keine Inhalte vorhanden."))
+    End Function
+
+    Private Shared Function klName(t As XElement) As String
+        Return "Vertretungsliste_" & t.@tid & "_" & Today.ToString("yyyyMMdd") & ".xml"
+    End Function
+
+    ' The office's delivery addresses and its powers (any of the four held) as the list's XML, zipped.
+    Private Shared Function vertretungsliste(t As XElement) As Byte()
+        Dim adr = data.Elements("zustelladresse").Where(Function(a) a.@tid = t.@tid).ToList()
+        Dim x As New XElement("VERTRETUNGSLISTE", adr.Select(Function(a) New XElement("ZUSTELLADRESSE", New XElement("ZUSTNR17", a.@nr), New XElement("ZUSTADR17", a.@strasse),
+                New XElement("ZUSTPLZ17", a.@plz), New XElement("ZUSTORT17", a.@ort))), New XElement("KGESETZ17", "BAO"),
+            data.Elements("vollmacht").Where(Function(v) v.@tid = t.@tid AndAlso {v.@p90, v.@steuer, v.@zustell, v.@geld}.Contains("J")).Select(Function(v) New XElement("VERTRETUNG",
+                New XElement("DST17", v.@stnr.Substring(0, 2)), New XElement("OBFRE17", fmt(v.@stnr)), New XElement("REFFRE17", v.@bereich & ""), New XElement("REFFRE17", v.@team & ""),
+                New XElement("NAMFRE17", v.@name & ""), New XElement("NAMFRE17", v.@anschrift & ", " & v.@ort), New XElement("BERFRE90A17", v.@p90),
+                New XElement("BERFREZUST17", If(v.@zustell = "J", "J" & v.@zustnr & " " & adresse(adr.FirstOrDefault(Function(z) z.@nr = v.@zustnr)), "N")),
+                New XElement("BERFRESTEUER17", v.@steuer), New XElement("BERFREGE17", v.@geld), New XElement("BERFREQUA17", v.@qab & ""), New XElement("BERFREQUB17", v.@qbis & ""))))
+        Using ms As New IO.MemoryStream
+            Using z As New IO.Compression.ZipArchive(ms, IO.Compression.ZipArchiveMode.Create, True), w As New IO.StreamWriter(z.CreateEntry(klName(t)).Open(), New Text.UTF8Encoding(False))
+                x.Save(w)
+            End Using
+            Return ms.ToArray()
+        End Using
+    End Function
+
+    ' --- portal log: the office's entries of the period (days relative to today), newest first ---
+    Private Shared Function logAbfrage(s As Session, f As Specialized.NameValueCollection) As String
+        Dim von As Date, bis As Date
+        If Not Date.TryParseExact(f("zrvon"), "ddMMyyyy", DE, DateTimeStyles.None, von) OrElse Not Date.TryParseExact(f("zrbis"), "ddMMyyyy", DE, DateTimeStyles.None, bis) OrElse von > bis Then
+            Return page("Logdaten", alert("danger", "Bitte geben Sie einen gültigen Zeitraum ein."))
+        End If
+        Dim rows = (From l In data.Elements("log") Let d = Date.Today.AddDays(CInt(l.@tag))
+                    Where l.@tid = s.Tid AndAlso (f("benid_name") = "ALLE" OrElse l.@benid = f("benid_name")) AndAlso d >= von AndAlso d <= bis
+                    Order By d Descending, l.@zeit Descending
+                    Select "<tr><td>" & d.ToString("dd.MM.yyyy") & "</td><td>" & l.@zeit & "</td><td>" & l.@benid & "</td><td>" & HttpUtility.HtmlEncode(l.@aktion) & "</td></tr>").ToList()
+        Return page("Logdaten", "<div class=""well"">Abfrage: Logeinträge vom " & von.ToString("dd.MM.yyyy") & " bis " & bis.ToString("dd.MM.yyyy") & ", " & rows.Count & " Einträge</div>" &
+            "<table class=""table""><thead><tr><th>Datum</th><th>Uhrzeit</th><th>Benutzername</th><th>Aktion</th></tr></thead><tbody>" & String.Concat(rows) & "</tbody></table>")
+    End Function
+
     ' --- HTML pieces ---
+    Private Shared Function jn(name As String, v As String) As String
+        Return "<select name=""" & name & """><option value=""J""" & If(v = "J", " selected", "") & ">Ja</option><option value=""N""" & If(v <> "J", " selected", "") & ">Nein</option></select>"
+    End Function
+
+    Private Shared Function adressen(name As String, adr As List(Of XElement), nr As String) As String
+        Return "<select name=""" & name & """>" & String.Concat(adr.Select(Function(a) "<option value=""" & a.@id & """" & If(a.@nr = nr, " selected", "") & ">" & HttpUtility.HtmlEncode(adresse(a)) & "</option>")) & "</select>"
+    End Function
+
+    Private Shared Function adresse(a As XElement) As String
+        Return a?.@strasse & ", " & a?.@plz & " " & a?.@ort
+    End Function
+
+    Private Shared Function digits(s As String) As String
+        Return New String((s & "").Where(AddressOf Char.IsDigit).ToArray())
+    End Function
+
     Private Shared Function panel(title As String, body As String) As String
         Return "<div class=""panel panel-primary""><div class=""panel-heading""><h2><span>" & title & "</span></h2></div><div class=""panel-body"">" &
                If(body = "", "Keine entsprechenden Daten vorhanden", "<div class=""table-responsive"">" & body & "</div>") & "</div></div>"

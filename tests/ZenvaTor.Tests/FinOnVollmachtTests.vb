@@ -45,8 +45,6 @@ Public Class FinOnVollmachtTests
     <Fact>
     Public Sub VMSpiegel_RequestThenCheck_StoresTheListAndDropsAWithdrawnPower()
         Vm("091234567", 1)
-        sys_Anlage_Aufgabe = True
-        Assert.True(ConnectNTCS(False)) ' as the service's start does (accounting-server version)
         Assert.True(start_FinOn_Vollmacht(NewTask("start_finon_vollmacht;091234567;1"), Antrag("091234567", "K1002", False, 0, True), "ghost"))
         Dim id = NewTask("start_finon_vertretungsliste")
         Assert.True(start_FinOn_vmspiegel_databox(id, "ghost")) ' both offices: requested, not ready at once, so a check is queued

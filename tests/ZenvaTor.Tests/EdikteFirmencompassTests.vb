@@ -4,37 +4,22 @@ Imports Xunit
 ' The edicts and company-register jobs from their handlers (the licence gate stays shut) against the stand-ins of
 ' stubs/StandIns: accounting server, HTTPS proxy (edicts file, company register), SMTP, each on a free loopback port.
 Public Class EdikteFirmencompassTests
+    Inherits Portal
     Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "edfc" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly servers As New List(Of Object)
     Private ReadOnly listFile As String = Path.Combine(getAppPath(), "log", "firmencompass_monitoringliste_1.txt")
 
     Public Sub New()
-        Directory.CreateDirectory(dir)
-        StandIns.Main.OutDir = dir
+        MyBase.New("sys_eMail_senden|ja", "zu_edikte_aufgabe_katnr|3", "zu_edikte_aufgabe_dokkat|INS", "zu_firmencompass_aufgabe_katnr|4", "zu_firmencompass_aufgabe_dokkat|FB")
+        dbGHOST.saveSetting("zu_Dokumente_Basispfad", dir)
+        Assert.True(dbGHOST.getMainSettings())
         StandIns.CompassServer.Reset()
         File.Delete(listFile)
-        MakeDb(dir)
-        system_crypt_key = "TestKey4711"
-        dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
-        Dim ntcsPort = FreePort(), proxyPort = FreePort(), smtpPort = FreePort()
-        servers.AddRange({New StandIns.NtcsServer(ntcsPort), New StandIns.HttpsProxy(proxyPort), New StandIns.SmtpServer(smtpPort)})
-        For Each s In servers : s.Start() : Next
-        For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",
-                "sys_smtp_port|" & smtpPort, "sys_update_notifyadmin|admin@example.org", "sys_internet_proxy_ssl|127.0.0.1:" & proxyPort,
-                "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "sys_Anlage_Aufgabe|ja", "sys_eMail_senden|ja", "zu_Dokumente_Basispfad|" & dir,
-                "zu_edikte_aufgabe_katnr|3", "zu_edikte_aufgabe_dokkat|INS", "zu_firmencompass_aufgabe_katnr|4", "zu_firmencompass_aufgabe_dokkat|FB"}
-            dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
-        Next
-        Assert.True(dbGHOST.getMainSettings())
-        NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & ntcsPort & "/soap/IBMDSOAPGhost"}
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        For Each s In servers : s.Stop() : Next
+    Public Shadows Sub Dispose() Implements IDisposable.Dispose
         StandIns.Main.DataDir = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data")
         File.Delete(listFile)
-        Directory.Delete(dir, True)
+        MyBase.Dispose()
     End Sub
 
     Private Function task(fx As String) As String

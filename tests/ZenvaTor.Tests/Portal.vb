@@ -7,7 +7,8 @@ Imports Xunit
 Public MustInherit Class Portal
     Implements IDisposable
     Protected ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "portal" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly servers As New List(Of Object)
+    Protected ReadOnly servers As New List(Of Object) ' proxy, SMTP, accounting server
+    Protected ReadOnly ntcsPort As Integer = FreePort()
 
     ''' <summary>settings: further "name|value" pairs.</summary>
     Protected Sub New(ParamArray settings() As String)
@@ -18,7 +19,7 @@ Public MustInherit Class Portal
         MakeDb(dir)
         system_crypt_key = "TestKey4711"
         dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
-        Dim proxy = FreePort(), smtp = FreePort(), ntcsPort = FreePort()
+        Dim proxy = FreePort(), smtp = FreePort()
         servers.AddRange({New StandIns.HttpsProxy(proxy), New StandIns.SmtpServer(smtp), New StandIns.NtcsServer(ntcsPort)})
         For Each s In servers : s.Start() : Next
         For Each s In {"sys_email_absender|Ghost <ghost@example.org>", "sys_smtp_user|ghost", "sys_smtp_pass|pw", "sys_smtp_server|127.0.0.1",

@@ -5,38 +5,20 @@ Imports Xunit
 ' test ports: the portal (data/sozialversicherung.xml) behind the HTTPS proxy, the accounting server and the SMTP server.
 ' The program reaches the proxy through its settings, the helpers' browser through the machine's (http_proxy).
 Public Class SozialversicherungTests
+    Inherits Portal
     Implements IDisposable
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "sv" & Guid.NewGuid.ToString("N"))
-    Private ReadOnly proxyPort As Integer = FreePort(), ntcsPort As Integer = FreePort(), smtpPort As Integer = FreePort()
-    Private ReadOnly proxy As New StandIns.HttpsProxy(proxyPort), smtp As New StandIns.SmtpServer(smtpPort)
-    Private ntcsSrv As New StandIns.NtcsServer(ntcsPort)
 
     Public Sub New()
-        Directory.CreateDirectory(dir)
-        StandIns.Main.OutDir = dir
-        MakeDb(dir)
-        system_crypt_key = "TestKey4711"
-        dbGHOST = New sqlApp With {.connectionString = "Data Source=" & dir & "\bmdghost.gdb;Provider=Microsoft.Jet.OLEDB.4.0"}
-        For Each s In {"sys_email_absender|ghost@example.org", "sys_smtp_user|ghost", "sys_smtp_server|127.0.0.1", "sys_smtp_port|" & smtpPort,
-                "sys_update_notifyadmin|admin@example.org", "sys_internet_proxy_ssl|127.0.0.1:" & proxyPort, "NTCS_Benutzer|ghost", "NTCS_Kennwort|Ghost-2024", "sys_Anlage_Aufgabe|ja",
-                "zu_WEBEKU_buchungen_beitragskonto|ja", "zu_WEBEKU_dokkat|SV", "SVS_Notification_eMail|svs@example.org", "hide_sys_Ghost_LastServerConnect|" & Now.ToString()}
-            dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
-        Next
-        Assert.True(dbGHOST.getMainSettings())
-        Environment.SetEnvironmentVariable("http_proxy", "http://127.0.0.1:" & proxyPort)
-        proxy.Start() : smtp.Start() : ntcsSrv.Start()
-        NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & ntcsPort & "/soap/IBMDSOAPGhost"}
-        GhostLic = New GhostLicenceInfo
-        Assert.True(ConnectNTCS(False)) ' as the service's start: version and customer
+        MyBase.New("zu_WEBEKU_buchungen_beitragskonto|ja", "zu_WEBEKU_dokkat|SV", "SVS_Notification_eMail|svs@example.org", "hide_sys_Ghost_LastServerConnect|" & Now.ToString())
+        Environment.SetEnvironmentVariable("http_proxy", "http://" & sys_internet_proxy_ssl)
         ' the install folder is where the (shadow-copied) program runs: the browser tooling beside it
         Dim app = Path.GetDirectoryName(GetType(sqlApp).Assembly.Location)
         If Not File.Exists(Path.Combine(app, "cleanupbrowser.exe")) Then File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "cleanupbrowser.exe"), Path.Combine(app, "cleanupbrowser.exe"))
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Shadows Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("http_proxy", Nothing)
-        proxy.Stop() : smtp.Stop() : ntcsSrv.Stop()
-        Directory.Delete(dir, True)
+        MyBase.Dispose()
     End Sub
 
     ' Queues fx as the web service does and runs it as the dispatcher in appFX.vb would; returns the task id.
@@ -115,7 +97,7 @@ Public Class SozialversicherungTests
         GhostLic.IsSVSLicenced = True
         Assert.True(SVSCockpit_init(id))
         Assert.Equal("svs_cockpit_teiltask;", Sql(dir, $"select fx from tasks where taskid='{id}';"))
-        ntcsSrv.Stop() ' the accounting server can't take the documents of this run
+        servers(2).Stop() ' the accounting server can't take the documents of this run
         Assert.True(SVSCockpit_teiltask(id))
         Assert.Equal("beendet", Sql(dir, $"select state from tasks where taskid='{id}';"))
         Assert.StartsWith("Tagesaktueller Gesamtsaldo für Anna Beispiel € -1.234,56", CStr(Sql(dir, $"select info from SVSTaskKlienten where taskid='{id}' and SVNR='1234140375' and status='closed';")))
@@ -128,8 +110,8 @@ Public Class SozialversicherungTests
         Dim summary = mails().Single(Function(m) m.Contains("SVS-Cockpit Abfrage abgeschlossen"))
         Assert.Contains("Beitragsvorschreibung 1/2024 für Mandant", summary)
         ' the accounting server is back: the retry task hands the documents over
-        ntcsSrv = New StandIns.NtcsServer(ntcsPort)
-        ntcsSrv.Start()
+        servers(2) = New StandIns.NtcsServer(ntcsPort)
+        servers(2).Start()
         Dim retry = CStr(Sql(dir, "select taskid from tasks where fx='svs_cockpit_docsproc';"))
         SVSCockpit_processDocuments(retry)
         Assert.Equal(0L, Sql(dir, "select count(*) from SVSDokumente where archived is null;"))

@@ -666,7 +666,7 @@ Public Class sqlApp
 
         zu_vmspiegel_zu_mitarb_bereich = getInt(getSetting("zu_vmspiegel_zu_mitarb_bereich", "", False, "s", "Zuständiger Mitarbeiterbereich für Vollmachtsspiegel"), 0)
         zu_vollmachtsspiegel_aufgabe_dokkat = getSetting("zu_vollmachtsspiegel_aufgabe_dokkat", "", False, "s", "Vollmachtsspiegel Aufgaben Dokumenten Kategorie")
-        zu_vollmachtsspiegel_aufgabe_kategorienr = getInt(getSetting("zu_vollmachtsspiegel_aufgabe_katnr", "", False, "s", "Aufgaben Kategorie Nummer"), 0)
+        zu_vollmachtsspiegel_aufgabe_kategorienr = getSetting("zu_vollmachtsspiegel_aufgabe_katnr", "", False, "s", "Aufgaben Kategorie Nummer")
 
         zu_firmenbuch_aufgabe_kategorienr = getSetting("zu_firmencompass_aufgabe_katnr", "", False, "s", "Firmencompass Aufgaben Kategorie Nummer")
         zu_firmenbuch_aufgabe_dokkat = getSetting("zu_firmencompass_aufgabe_dokkat", "", False, "s", "Firmencompass Aufgaben Dokumenten Kategorie")

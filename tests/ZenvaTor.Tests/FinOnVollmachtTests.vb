@@ -5,6 +5,10 @@ Imports Xunit
 Public Class FinOnVollmachtTests
     Inherits Portal
 
+    Public Sub New()
+        MyBase.New("zu_vollmachtsspiegel_aufgabe_katnr|5") ' the mirror's task category, to be filled before its tasks are made
+    End Sub
+
     ' The request appFX builds from fx start_finon_vollmacht for firm 1 (address: firm 1, index adr).
     Private Shared Function Antrag(stnr As String, person As String, geld As Boolean, adr As Integer, Optional beenden As Boolean = False) As FinOn.VollmachtRequest4
         Return New FinOn.VollmachtRequest4 With {.FASteuerNummer = stnr, .Firma = 1, .PerFirmenNr = 1, .PersonenID = person, .P90aBAO = True, .Steuern = True,

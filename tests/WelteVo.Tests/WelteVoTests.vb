@@ -230,10 +230,7 @@ Public Class WelteVoTests
         ' LFS writes the problem description to the log folder beside the running exe (here the test host).
         Dim hostLog = IO.Path.Combine(Application.StartupPath, "log"), made = Not IO.Directory.Exists(hostLog)
         IO.Directory.CreateDirectory(hostLog)
-        ' Mono: System.Web, used by the SOAP client, swaps in a configuration system that in a test domain reads
-        ' machine.config alone; the support client reads its endpoint from App.config.
-        GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
-            Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
+        UseAppConfig() ' the support client reads its endpoint from App.config
         Try
             Dim f = CType(Gui.Open(app.mnuLFS, "LFS"), LFS)
             Gui.Ui(Sub()

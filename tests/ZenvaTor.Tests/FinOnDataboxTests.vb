@@ -17,11 +17,7 @@ Public Class FinOnDataboxTests
         MyBase.New("sys_Anlage_Frist|ja", "sys_Anlage_Aufgabe|ja", "zu_databox_fristart|1", "finon_Webservice|ja")
         dbGHOST.saveSetting("zu_Dokumente_Basispfad", dir) ' documents of the jobs into the test folder
         Assert.True(dbGHOST.getMainSettings())
-        ' Mono: System.Web (the accounting-server client) swaps in a configuration system that in a test domain reads
-        ' machine.config alone; the web-service clients read their endpoints from App.config.
-        GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
-            Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
-        Assert.True(ConnectNTCS(False)) ' as the service start does: version and customer, no licence
+        UseAppConfig() ' the web-service clients read their endpoints from App.config
     End Sub
 
     Private Function NtcsFiles(op As String) As String()

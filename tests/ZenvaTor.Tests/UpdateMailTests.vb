@@ -54,10 +54,7 @@ Public Class UpdateMailTests
         Dim ntcsSrv As New StandIns.NtcsServer(port)
         ntcsSrv.Start()
         NTCS = New BMDNTCSSOAP.IBMDSOAPGhostservice With {.Url = "http://127.0.0.1:" & port & "/soap/IBMDSOAPGhost"}
-        ' Mono: System.Web, first used by that SOAP client, swaps in a configuration system that in a test domain (no
-        ' entry assembly) reads machine.config alone; the job's support client reads its endpoint from App.config.
-        GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing,
-            Activator.CreateInstance(GetType(Configuration.ConfigurationManager).Assembly.GetType("System.Configuration.ClientConfigurationSystem"), True))
+        UseAppConfig() ' the job's support client reads its endpoint from App.config
         GhostLic = New GhostLicenceInfo
         sys_update_notifyadmin = adminMail
         Try

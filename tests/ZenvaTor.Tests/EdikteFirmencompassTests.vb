@@ -26,7 +26,7 @@ Public Class EdikteFirmencompassTests
         Return add2TaskList({"warten", 0, Now, fx, ""}, fx)
     End Function
 
-    Private Function stored(op As String) As String()
+    Private Overloads Function stored(op As String) As String()
         Dim d = Path.Combine(dir, "ntcs")
         Return If(Directory.Exists(d), Directory.GetFiles(d, op & "_*.xml").Select(Function(f) XDocument.Load(f).Root.<Kunde_ID>.Value).OrderBy(Function(v) v).ToArray(), {})
     End Function

@@ -114,7 +114,7 @@ Partial Public Class FinOn
         If finon_Autoverbuchen_Startdatum_Modus <> "auto" Then
             If vk.Status Then
                 startDate = vk.mavStartDate
-                If IsNothing(startDate) Then
+                If startDate = Nothing Then
                     startDate = cDate2(finon_Autoverbuchen_manuell_Start)
                     GHFX.doLogDbg("Initialisierungsdatum (Autoverbuchen manuell Start): " & Format(startDate, "dd.MM.yyyy"))
                 Else
@@ -125,7 +125,7 @@ Partial Public Class FinOn
                 GHFX.doLogDbg("Initialisierungsdatum (Autoverbuchen manuell Start): " & Format(startDate, "dd.MM.yyyy"))
             End If
 
-            If IsNothing(startDate) Then
+            If startDate = Nothing Then
                 ' kein gültiges Startdatum für die Verbuchung vorhanden.
                 TaskFX.updateTaskError(TaskID, 1, "Kein gültiges Initialisierungsdatum vorhanden.")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "Kein gültiges Initialisierungsdatum vorhanden.", "stop")

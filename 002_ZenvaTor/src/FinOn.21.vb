@@ -86,7 +86,7 @@ Partial Public Class FinOn
             GHFX.doLogDbg("Initialisierungsdatum (Autoverbuchen manuell Start): " & Format([cdate], "dd.MM.yyyy"))
         End If
 
-        If IsNothing([cdate]) Then
+        If [cdate] = Nothing Then
             TaskFX.updateTaskError(TaskID, 1, "Kein gültiges Initialisierungsdatum vorhanden.")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "Kein gültiges Initialisierungsdatum vorhanden.", "stop")
             GHFX.doLogErr("Kein gültiges Initialisierungsdatum vorhanden!")

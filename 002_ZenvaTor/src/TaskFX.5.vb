@@ -220,7 +220,7 @@ Partial Module TaskFX
     Public Function start_FinOn_ZahlungsplanAuto(ByVal TaskID As String, ByVal quelle As String) As Boolean
         ' The value "0" means no earlier run is stored. In that case the check starts at midnight
         ' of the previous day.
-        sys_ds_autozp = dbGHOST.getSetting("hide_sys_ds_autozp")
+        sys_ds_autozp = dbGHOST.getSetting("hide_sys_ds_autozp", "0")
         Dim von As String
         If sys_ds_autozp <> "0" Then
             von = sys_ds_autozp

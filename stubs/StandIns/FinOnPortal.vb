@@ -108,7 +108,12 @@ Public Class FinOnPortal
     End Function
 
     Private Shared Function alert(cls As String, text As String) As String
-        Return "<div class=""alert alert-" & cls & """>" & HttpUtility.HtmlEncode(text) & "</div>"
+        Return "<div class=""alert alert-" & cls & """>" & enc(text) & "</div>"
+    End Function
+
+    ' Escapes what HTML needs; the pages are UTF-8, so umlauts stay as they are.
+    Private Shared Function enc(s As String) As String
+        Return If(s, "").Replace("&", "&amp;").Replace("<", "&lt;").Replace(">", "&gt;").Replace("""", "&quot;").Replace("'", "&#39;")
     End Function
 
     Private Shared Function newKey() As String
@@ -167,13 +172,13 @@ Public Class FinOnPortal
     Private Shared Function kontoAbfrage(s As Session, key As String, f As Specialized.NameValueCollection) As String
         Dim k As XElement = konto(s, f("suchob"))
         If k Is Nothing Then Return page("Abgabenkonto", alert("danger", "Zur Steuernummer " & f("suchob") & " besteht keine Berechtigung zur Abfrage."))
-        Dim c As New Text.StringBuilder("<h1>Abgabenkonto " & fmt(k.@stnr) & " " & HttpUtility.HtmlEncode(k.@name) & "</h1>")
+        Dim c As New Text.StringBuilder("<h1>Abgabenkonto " & fmt(k.@stnr) & " " & enc(k.@name) & "</h1>")
         Dim b = k.Elements("buchung").ToList()
         If f("aa999") = "true" Then
             Dim y As Integer
             If Not Integer.TryParse(f("zr999"), y) Then Return page("Abgabenkonto", alert("danger", "Bitte geben Sie ein gültiges Jahr ein."))
             Dim rows = From g In b.Where(Function(e) day(e.@datum).Year = y).GroupBy(Function(e) e.@code & "|" & e.@zr)
-                       Select "<tr><td></td><td>" & abbr(g.First().@code) & "</td><td>" & g.First().@zr & "</td><td>Summe</td><td>" & money(g.Sum(Function(e) amount(e))) & "</td><td>" & HttpUtility.HtmlEncode(g.First().@info) & "</td></tr>"
+                       Select "<tr><td></td><td>" & abbr(g.First().@code) & "</td><td>" & g.First().@zr & "</td><td>Summe</td><td>" & money(g.Sum(Function(e) amount(e))) & "</td><td>" & enc(g.First().@info) & "</td></tr>"
             c.Append(panel("Buchungen bis 31.12." & y, bookings(rows)))
         ElseIf f("sabfrbu") = "true" Then
             Dim von As Date, bis As Date
@@ -189,7 +194,7 @@ Public Class FinOnPortal
                 "<tr><th>nicht fällig</th><td>" & money(total - due) & "</td></tr><tr><th>Aussetzung</th><td>" & money(Decimal.Parse(If(k.@aussetzung, "0"), CultureInfo.InvariantCulture)) & "</td></tr></table>"
             Dim rows = From e In upto Where day(e.@datum) >= von
                        Select "<tr><td>" & day(e.@datum).ToString("dd.MM.yyyy") & "</td><td>" & abbr(e.@code) & "</td><td>" & e.@zr & "</td><td>" &
-                              If(e.@faellig Is Nothing, "", "fällig am " & day(e.@faellig).ToString("dd.MM.yyyy")) & "</td><td>" & money(amount(e)) & "</td><td>" & HttpUtility.HtmlEncode(e.@info) & "</td></tr>"
+                              If(e.@faellig Is Nothing, "", "fällig am " & day(e.@faellig).ToString("dd.MM.yyyy")) & "</td><td>" & money(amount(e)) & "</td><td>" & enc(e.@info) & "</td></tr>"
             c.Append(panel("Buchungen vom " & von.ToString("dd.MM.yyyy") & " bis " & bis.ToString("dd.MM.yyyy"), If(rows.Any(), saldo & bookings(rows), "")))
         End If
         If f("sabfrraufgl") = "true" Then
@@ -197,7 +202,7 @@ Public Class FinOnPortal
         End If
         If f("sabfrzp5") = "true" Then
             c.Append(panel("Zahlungsplan", bookings(From r In k.Elements("zahlungsplan").Elements("rate")
-                                                    Select "<tr><td>" & If(day(r.@faellig) <= Date.Today, "bereits fällig", day(r.@faellig).ToString("dd.MM.yyyy")) & "</td><td>" & money(amount(r)) & "</td><td>" & HttpUtility.HtmlEncode(r.@text) & "</td></tr>")))
+                                                    Select "<tr><td>" & If(day(r.@faellig) <= Date.Today, "bereits fällig", day(r.@faellig).ToString("dd.MM.yyyy")) & "</td><td>" & money(amount(r)) & "</td><td>" & enc(r.@text) & "</td></tr>")))
         End If
         Return page("Abgabenkonto", c.ToString())
     End Function
@@ -222,7 +227,7 @@ Public Class FinOnPortal
         Dim d As String = Date.Today.ToString("yyyy-MM-dd"), a As String = amt.ToString(CultureInfo.InvariantCulture)
         von.Add(New XElement("buchung", New XAttribute("datum", d), New XAttribute("code", ""), New XAttribute("zr", ""), New XAttribute("betrag", a), New XAttribute("info", "Überrechnung auf " & fmt(zu.@stnr))))
         zu.Add(New XElement("buchung", New XAttribute("datum", d), New XAttribute("code", ""), New XAttribute("zr", ""), New XAttribute("betrag", "-" & a), New XAttribute("info", "Überrechnung von " & fmt(von.@stnr))))
-        Return page("Übertragungsantrag", alert("success", "Der Antrag wurde eingebracht.") & "<div class=""well""><h2>Eingebrachter Antrag</h2><p>Übertragung von " &
+        Return page("Übertragungsantrag", alert("success", "Der Antrag wurde eingebracht.") & "<div class=""well""><h2>Erfasster Antrag</h2><p>Übertragung von " &
             money(amt) & " Euro vom Abgabenkonto " & fmt(von.@stnr) & " auf das Abgabenkonto " & fmt(zu.@stnr) & " am " & Date.Today.ToString("dd.MM.yyyy") & "</p></div>")
     End Function
 
@@ -244,7 +249,7 @@ Public Class FinOnPortal
         Dim adr = data.Elements("zustelladresse").Where(Function(a) a.@tid = s.Tid).ToList()
         Return page("Vertretung Einzelabfrage", If(other Is Nothing, "", alert("warning", "Ein anderer Parteienvertreter ist bereits ein " &
                 If(other.@qab <> "", "Quotenvertreter", "Zustellungsbevollmächtigter") & " zu dieser Steuernummer.")) & "<div class=""well"">" &
-            String.Concat(Enumerable.Range(0, info.Length \ 2).Select(Function(i) "<div class=""row""><div class=""col-sm-3"">" & info(2 * i) & "</div><div class=""col-sm-9"">" & HttpUtility.HtmlEncode(info(2 * i + 1)) & "</div></div>")) &
+            String.Concat(Enumerable.Range(0, info.Length \ 2).Select(Function(i) "<div class=""row""><div class=""col-sm-3"">" & info(2 * i) & "</div><div class=""col-sm-9"">" & enc(info(2 * i + 1)) & "</div></div>")) &
             "</div><form name=""form0"" id=""form0"" method=""post"" action=""/fon/p/vertr/vollmacht.do?reqkey=" & key & """><input type=""hidden"" name=""_csrf"" value=""" & s.Csrf & """>" &
             "<input type=""hidden"" name=""fastnr"" value=""" & stnr & """>" & jn("vollmacht90A", own.@p90) & jn("steuer", own.@steuer) & jn("zustellung", own.@zustell) & jn("geld", own.@geld) &
             adressen("zustellungLokationsID", adr, own.@zustnr) & jn("zustellungWiereg", If(own.@wiereg Is Nothing, "N", "J")) & adressen("zustellungLokationsIDWiereg", adr, own.@wiereg) &
@@ -330,7 +335,7 @@ Public Class FinOnPortal
         Dim rows = (From l In data.Elements("log") Let d = Date.Today.AddDays(CInt(l.@tag))
                     Where l.@tid = s.Tid AndAlso (f("benid_name") = "ALLE" OrElse l.@benid = f("benid_name")) AndAlso d >= von AndAlso d <= bis
                     Order By d Descending, l.@zeit Descending
-                    Select "<tr><td>" & d.ToString("dd.MM.yyyy") & "</td><td>" & l.@zeit & "</td><td>" & l.@benid & "</td><td>" & HttpUtility.HtmlEncode(l.@aktion) & "</td></tr>").ToList()
+                    Select "<tr><td>" & d.ToString("dd.MM.yyyy") & "</td><td>" & l.@zeit & "</td><td>" & l.@benid & "</td><td>" & enc(l.@aktion) & "</td></tr>").ToList()
         Return page("Logdaten", "<div class=""well"">Abfrage: Logeinträge vom " & von.ToString("dd.MM.yyyy") & " bis " & bis.ToString("dd.MM.yyyy") & ", " & rows.Count & " Einträge</div>" &
             "<table class=""table""><thead><tr><th>Datum</th><th>Uhrzeit</th><th>Benutzername</th><th>Aktion</th></tr></thead><tbody>" & String.Concat(rows) & "</tbody></table>")
     End Function
@@ -367,7 +372,7 @@ Public Class FinOnPortal
         s.Liste = liste
         If liste.Count = 0 Then Return page("DataBox Inhalt", alert("info", "Es sind keine Inhalte vorhanden."))
         Return page("DataBox Inhalt", "<h1>DataBox - Inhalt</h1><table class=""table""><tbody>" & String.Concat(From e In liste Select "<tr><td>" &
-            FinOnFiles.Zust(e).ToString("dd.MM.yyyy") & "</td><td>" & fmt(e.@stnr) & "</td><td>" & HttpUtility.HtmlEncode(e.@title) & "</td><td>" & FinOnFiles.FileName(e) & "</td></tr>") & "</tbody></table>")
+            FinOnFiles.Zust(e).ToString("dd.MM.yyyy") & "</td><td>" & fmt(e.@stnr) & "</td><td>" & enc(e.@title) & "</td><td>" & FinOnFiles.FileName(e) & "</td></tr>") & "</tbody></table>")
     End Function
 
     ' The files of the last list as a ZIP; they count as read from then on.
@@ -398,11 +403,11 @@ Public Class FinOnPortal
         Dim c As New Text.StringBuilder("<h1>Veranlagungsakt " & fmt(stnr) & " " & f("zr") & "</h1>")
         For Each g In akt.GroupBy(Function(e) e.@typ)
             c.Append("<div role=""region"" aria-label=""" & g.Key & """><h5 class=""card-title"">" & g.Key & "</h5><div class=""card-body"">" &
-                     String.Concat(g.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktErg.do?reqkey=" & key & "&amp;art=" & e.@anbringen & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@title) & "</a>"))) & "</div></div>")
+                     String.Concat(g.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktErg.do?reqkey=" & key & "&amp;art=" & e.@anbringen & "&amp;id=" & e.@applkey & """>" & enc(e.@title) & "</a>"))) & "</div></div>")
         Next
         If ers.Any() Then
             c.Append("<div role=""region"" aria-label=""Ergänzungsersuchen""><h5 class=""card-title"">Ergänzungsersuchen</h5><div class=""card-body"">" &
-                     String.Concat(ers.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktArchiv.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@title) & "</a>"))) & "</div></div>")
+                     String.Concat(ers.Select(Function(e) row(e, "<a href=""/fon/p/stakt/steueraktArchiv.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & enc(e.@title) & "</a>"))) & "</div></div>")
         End If
         If lz Then c.Append(lohnzettelPanel(s, key, stnr, f("zr")))
         Return page("Abfragen Veranlagungsakt", c.ToString())
@@ -413,17 +418,17 @@ Public Class FinOnPortal
         Dim lz = s.User.Parent.Elements("lohnzettel").Where(Function(e) e.@stnr = stnr AndAlso e.@zrvon = jahr).ToList()
         If Not lz.Any() Then Return panel("Lohnzettel", "")
         Return panel("Lohnzettel", "").Replace("Keine entsprechenden Daten vorhanden", String.Concat(From e In lz Select "<div class=""row pad-both""><div class=""col-sm-3"">" & e.@art & "</div><div class=""col-sm-3"">" &
-            e.@zeitraum & "</div><div class=""col-sm-6""><a href=""/fon/p/abfrDatenuebermittlung/druck.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & HttpUtility.HtmlEncode(e.@aussteller) & "</a></div></div>"))
+            e.@zeitraum & "</div><div class=""col-sm-6""><a href=""/fon/p/abfrDatenuebermittlung/druck.do?reqkey=" & key & "&amp;id=" & e.@applkey & """>" & enc(e.@aussteller) & "</a></div></div>"))
     End Function
 
     ' The print page of a wage slip: heading, social position and employment, one block of legend, code and amount rows.
     Private Shared Function lohnzettelDruck(s As Session, id As String) As String
         Dim e As XElement = s.User.Parent.Elements("lohnzettel").FirstOrDefault(Function(x) x.@applkey = id)
         If e Is Nothing Then Return page("Lohnzettel", alert("danger", "Der Lohnzettel ist nicht vorhanden."))
-        Return page("Lohnzettel", "<div class=""row heading""><h1>Lohnzettel " & e.@zrvon & " " & HttpUtility.HtmlEncode(e.@name) & "</h1></div>" &
+        Return page("Lohnzettel", "<div class=""row heading""><h1>Lohnzettel " & e.@zrvon & " " & enc(e.@name) & "</h1></div>" &
             "<div class=""row""><div>Soziale Stellung</div><div>" & e.@stellung & "</div></div><div class=""row""><div>Beschäftigung</div><div>" & e.@beschaeftigung & "</div></div>" &
             "<div class=""panel panel-default panel-basic""><div class=""panel-body""><div class=""panel-sub-heading""><div class=""col-sm-6"">Legende</div><div class=""col-sm-2"">KZ</div><div class=""col-sm-4"">Betrag in EUR</div></div>" &
-            String.Concat(From b In e.Elements("betrag") Select "<div class=""row pad-both""><div class=""col-sm-6"">" & HttpUtility.HtmlEncode(b.@legende) & "</div><div class=""col-sm-2"">" & b.@kz & "</div><div class=""col-sm-4"">" & b.@wert & "</div></div>") & "</div></div>")
+            String.Concat(From b In e.Elements("betrag") Select "<div class=""row pad-both""><div class=""col-sm-6"">" & enc(b.@legende) & "</div><div class=""col-sm-2"">" & b.@kz & "</div><div class=""col-sm-4"">" & b.@wert & "</div></div>") & "</div></div>")
     End Function
 
     ' Requests a notice of the tax file into the user's databox (kind BN): made, already there, or still being made (erstellt="nein").
@@ -456,7 +461,7 @@ Public Class FinOnPortal
         If Not ers.Any() Then Return page("Ergänzungsersuchen", alert("info", "Es sind keine versendeten oder gespeicherten Ergänzungsersuchen vorhanden."))
         Return page("Ergänzungsersuchen", panel("Unbeantwortete Ergänzungsersuchen", "").Replace("Keine entsprechenden Daten vorhanden", String.Concat(From e In ers Select
             "<div class=""row pad-both""><div class=""col-sm-2"">" & FinOnFiles.Day(e.@datbesch).ToString("dd.MM.yyyy") & "</div><div class=""col-sm-4"">" & fmt(e.@stnr) & " - " &
-            HttpUtility.HtmlEncode(e.@name) & "</div><div class=""col-sm-6"">" & HttpUtility.HtmlEncode(e.@title) & " " & e.@zrvon & "</div></div>")))
+            enc(e.@name) & "</div><div class=""col-sm-6"">" & enc(e.@title) & " " & e.@zrvon & "</div></div>")))
     End Function
     ' --- HTML pieces ---
     Private Shared Function jn(name As String, v As String) As String
@@ -464,7 +469,7 @@ Public Class FinOnPortal
     End Function
 
     Private Shared Function adressen(name As String, adr As List(Of XElement), nr As String) As String
-        Return "<select name=""" & name & """>" & String.Concat(adr.Select(Function(a) "<option value=""" & a.@id & """" & If(a.@nr = nr, " selected", "") & ">" & HttpUtility.HtmlEncode(adresse(a)) & "</option>")) & "</select>"
+        Return "<select name=""" & name & """>" & String.Concat(adr.Select(Function(a) "<option value=""" & a.@id & """" & If(a.@nr = nr, " selected", "") & ">" & enc(adresse(a)) & "</option>")) & "</select>"
     End Function
 
     Private Shared Function adresse(a As XElement) As String
@@ -486,7 +491,7 @@ Public Class FinOnPortal
 
     Private Shared Function abbr(code As String) As String
         Dim a As XElement = data.Elements("abgabe").FirstOrDefault(Function(e) e.@code = code)
-        Return "<div><abbr title=""" & HttpUtility.HtmlEncode(If(a?.@text, "Zahlung")) & """>" & code & "</abbr></div>"
+        Return "<div><abbr title=""" & enc(If(a?.@text, "Zahlung")) & """>" & code & "</abbr></div>"
     End Function
 
     Private Shared Function day(s As String) As Date

@@ -128,14 +128,18 @@ Public Class SvPortal
                 Next
                 Dim head = "Erzeugungsdatum;Beitragskontonummer;Kontoinhaber;Währung;Sozialversicherungsträger;Beitragszeitraum;Buchungstext;Buchungsdatum;Wertstellungsdatum;Soll;Haben;Saldo;Buchungszustand"
                 Dim title = $"Buchungen Beitragskonto {konto.@Nr} von {q("von")} bis {q("bis")}"
-                Dim table = "<table><tr><th>" & head.Replace(";", "</th><th>") & "</th></tr>" & String.Concat(rows.Select(Function(r) "<tr><td>" & String.Join("</td><td>", r) & "</td></tr>")) & "</table>"
+                ' the columns from skip on, take of them
+                Dim table = Function(skip As Integer, take As Integer) "<table><tr><th>" & String.Join("</th><th>", head.Split(";"c).Skip(skip).Take(take)) & "</th></tr>" &
+                                String.Concat(rows.Select(Function(r) "<tr><td>" & String.Join("</td><td>", r.Skip(skip).Take(take)) & "</td></tr>")) & "</table>"
                 If q("format") = "csv" Then
                     x.Headers("Content-Type") = "text/csv; charset=utf-8"
                     x.Body = Text.Encoding.UTF8.GetBytes(head & vbCrLf & String.Concat(rows.Select(Function(r) String.Join(";", r) & vbCrLf)))
                 ElseIf q("format") = "pdf" Then
-                    pdf(x, title, $"<h2>{title}</h2><p>{konto.@Inhaber}, {konto.@Traeger}</p>" & table.Replace("<table>", "<table style=""font-size:7pt"">"))
+                    ' the columns that are the same on every row go into the heading, so that the others fit on an A4 row
+                    pdf(x, title, $"<h2>{title}</h2><p>{konto.@Inhaber}, {konto.@Traeger}, Beitragskonto {konto.@Nr}, {konto.@Waehrung}, erzeugt am {Now.ToString("dd.MM.yyyy", de)}, alle Buchungen gebucht</p>" &
+                        table(5, 7).Replace("<table>", "<table style=""font-size:8pt"">"))
                 Else
-                    page(x, "Buchungen", table)
+                    page(x, "Buchungen", table(0, 13))
                 End If
             Case "beschaeftigtenstand"
                 Dim st As XElement = konto?.<stand>.FirstOrDefault(Function(s) s.@Stichtag = q("stichtag"))

@@ -5,14 +5,17 @@ Imports System.Windows.Forms
 
 ' The admin program, started once on a UI thread of its own on a database made from the shipped schema
 ' (in the program folder, where it looks for it), with the web service served from the web root Soap/ beside it as
-' the service serves it. Its message and input boxes are answered with Answer/Input.
+' the service serves it. Its message and input boxes are answered with Answer/Input. As WelteVoTests' class fixture it
+' ends the program's UI thread and the web server when their tests end, so that no UI thread runs at the process's exit.
 Public Class Gui
+    Implements IDisposable
     Public Shared ReadOnly Dir As String = AppDomain.CurrentDomain.BaseDirectory
     Public Shared App As WelteVo.frmApp
     Public Shared Answer As DialogResult = DialogResult.OK
     Public Shared Input As String = ""
     Public Shared ReadOnly Dialogs As New List(Of String)
     Private Shared ReadOnly ready As New ManualResetEvent(False)
+    Private Shared server As Cassini.Server, uiThread As Thread
 
     Public Shared Sub Start()
         SyncLock ready
@@ -50,13 +53,25 @@ insert into settings (ekey,entry,crypt) values('sys_soapservice_mode','db',0);")
             If n.EndsWith(".dll") OrElse n = "ZenvaTor.exe" Then File.Copy(f, Path.Combine(root, "bin", n), True)
         Next
         Dim port = FreePort()
-        Call New Cassini.Server(port, "/", root).Start()
+        server = New Cassini.Server(port, "/", root)
+        server.Start()
         WelteVo.My.MySettings.Default("WelteVo_PelnoLia_PelnoLiaSvc") = "http://127.0.0.1:" & port & "/PelnoLiaService.asmx"
-        Dim t As New Thread(AddressOf run)
-        t.SetApartmentState(ApartmentState.STA)
-        t.IsBackground = True
-        t.Start()
+        uiThread = New Thread(AddressOf run)
+        uiThread.SetApartmentState(ApartmentState.STA)
+        uiThread.IsBackground = True
+        uiThread.Start()
         If Not ready.WaitOne(60000) Then Throw New TimeoutException("frmApp did not start: " & String.Join("; ", Dialogs))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SyncLock ready
+            If App Is Nothing Then Return
+            Ui(Sub() Application.ExitThread())
+            uiThread.Join(30000)
+            server.Stop()
+            App = Nothing
+            ready.Reset()
+        End SyncLock
     End Sub
 
     Private Shared Sub run()

@@ -4,6 +4,7 @@ Imports WelteVo
 Imports Xunit
 
 Public Class WelteVoTests
+    Implements IClassFixture(Of Gui)
     Private ReadOnly app As frmApp
 
     Public Sub New()

@@ -157,6 +157,7 @@ Public Class FinOnDataboxTests
             Dim id = NewTask("start_finon_LohnzettelAbfrage;091234567;" & jahr)
             Assert.True(start_finon_LohnzettelAbfrage(id, "091234567", jahr, ""))
             Assert.Equal(If(jahr = "2023", "48.000,00", "30.500,00"), Sql(dir, "select Betrag from lohnzettel where taskid=? and KZ='210';", id))
+            Assert.Equal("Bruttobezüge", Sql(dir, "select Legende from lohnzettel where taskid=? and KZ='210';", id))
             Assert.Equal("Angestellte", Sql(dir, "select vStr from lohnzettel where taskid=? and Fld='ARBNEHMER_SOZ_STELLUNG';", id))
         Next
         Assert.Equal(2, NtcsFiles("GhostCreateDocument").Count(Function(f) f.Contains("K1002") AndAlso f.Contains("Lohnzettel 20")))

@@ -95,6 +95,26 @@ Public Class FinOnTests
     End Sub
 
     <Fact>
+    Public Sub ZahlungsplanAuto_FirstRun_LooksAtYesterdaysNotices()
+        Vm("123456789", 1)
+        Vm("331122334", 2)
+        ' the accounting server's data with the first plan's notice from yesterday
+        Dim data = IO.Directory.CreateDirectory(IO.Path.Combine(dir, "data")).FullName, shipped = StandIns.Main.DataDir
+        For Each f In IO.Directory.GetFiles(shipped) : IO.File.Copy(f, IO.Path.Combine(data, IO.Path.GetFileName(f))) : Next
+        Dim ntcs = XDocument.Load(IO.Path.Combine(data, "ntcs.xml"))
+        ntcs.Root.<zahlungsplan>.First().@LetzterBescheid = Date.Today.AddDays(-1).ToString("yyyy-MM-dd") & "T10:00:00"
+        ntcs.Save(IO.Path.Combine(data, "ntcs.xml"))
+        StandIns.Main.DataDir = data
+        Try
+            Dim id = NewTask("start_finon_zahlungsplanauto")
+            Assert.True(start_FinOn_ZahlungsplanAuto(id, "ghost"))
+            Assert.Equal("123456789", Sql(dir, "select group_concat(fastnr) from zahlungsplan"))
+        Finally
+            StandIns.Main.DataDir = shipped
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub Uebertragungsantrag_FilesThePortalsAnswerAsDocument()
         Vm("091234567", 1)
         Dim id = NewTask("start_finon_Uebertragungsantrag;1000,00;091234567")
@@ -102,7 +122,10 @@ Public Class FinOnTests
         Assert.Equal("beendet", TaskValue(id, "state"))
         Dim doc = XDocument.Load(Stored("ntcs", "GhostCreateDocument_*.xml").Single()).Root
         Assert.Equal("K1002", doc.<PersonenID>.Value)
-        Assert.StartsWith("%PDF", IO.File.ReadAllText(Stored("ntcs", "GhostCreateDocument_*.pdf").Single()))
+        ' the portal's answer with the product's notice after the application
+        Using pdf = UglyToad.PdfPig.PdfDocument.Open(Stored("ntcs", "GhostCreateDocument_*.pdf").Single())
+            Assert.Contains("Überrechnung", String.Concat(pdf.GetPages().Select(Function(p) p.Text)))
+        End Using
     End Sub
 
     <Fact>
@@ -145,6 +168,17 @@ Public Class FinOnTests
         ' from the start date (September) to today only October has bookings
         Assert.Single(Stored("ntcs", "GhostNTCSAutoverbuchen_*.xml"))
         Assert.Single(IO.Directory.GetFiles(IO.Path.Combine(dir, "avb", "2", "2001"), "*.csv"))
+    End Sub
+
+    <Fact>
+    Public Sub ManAVB_WithoutStartDate_StopsAtOnce()
+        dbGHOST.saveSetting("finon_Autoverbuchen_manuell_Start", "n/a")
+        Assert.True(dbGHOST.getMainSettings())
+        Dim id = NewTask("start_finon_manavb;331122334;2")
+        Assert.False(start_FinOn_ManAVB(id, "331122334", 2, "ghost"))
+        Assert.Equal("FEHLER!", TaskValue(id, "state"))
+        Assert.Equal("Kein gültiges Initialisierungsdatum vorhanden.", TaskValue(id, "errordescription"))
+        Assert.Empty(Stored("ntcs", "GhostNTCSAutoverbuchen_*.xml"))
     End Sub
 
     <Fact>

@@ -50,7 +50,12 @@ Public Class SozialversicherungTests
         Dim docs = ntcsRequests("GhostCreateDocument")
         Assert.Equal({"K1001", "K2001"}, docs.Select(Function(x) x.<PersonenID>.Value))
         Assert.Equal("Buchungen WEBEKU-Konto von 01.03.2024 bis 30.04.2024 (Beitragsnummer 87654321)", docs(1).<DokumentBetreff>.Value)
-        Assert.Equal(2, Directory.GetFiles(Path.Combine(dir, "ntcs"), "*.pdf").Length)
+        Dim pdfs = Directory.GetFiles(Path.Combine(dir, "ntcs"), "*.pdf")
+        Assert.Equal(2, pdfs.Length)
+        ' the statement holds every booking's amounts and the balance (the last column)
+        Dim text = String.Concat(pdfs.Select(Function(f) String.Concat(UglyToad.PdfPig.PdfDocument.Open(f).GetPages().Select(Function(p) p.Text))))
+        Assert.Contains("8120,00", text)
+        Assert.Contains("8364,10", text)
     End Sub
 
     <Fact>

@@ -128,7 +128,7 @@ Public Class SvPortal
                 Next
                 Dim head = "Erzeugungsdatum;Beitragskontonummer;Kontoinhaber;Währung;Sozialversicherungsträger;Beitragszeitraum;Buchungstext;Buchungsdatum;Wertstellungsdatum;Soll;Haben;Saldo;Buchungszustand"
                 Dim title = $"Buchungen Beitragskonto {konto.@Nr} von {q("von")} bis {q("bis")}"
-                ' the columns from skip on, take of them
+                ' a table of take columns, starting at column skip (0-based)
                 Dim table = Function(skip As Integer, take As Integer) "<table><tr><th>" & String.Join("</th><th>", head.Split(";"c).Skip(skip).Take(take)) & "</th></tr>" &
                                 String.Concat(rows.Select(Function(r) "<tr><td>" & String.Join("</td><td>", r.Skip(skip).Take(take)) & "</td></tr>")) & "</table>"
                 If q("format") = "csv" Then

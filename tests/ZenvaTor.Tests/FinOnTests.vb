@@ -123,9 +123,7 @@ Public Class FinOnTests
         Dim doc = XDocument.Load(Stored("ntcs", "GhostCreateDocument_*.xml").Single()).Root
         Assert.Equal("K1002", doc.<PersonenID>.Value)
         ' the portal's answer with the product's notice after the application
-        Using pdf = UglyToad.PdfPig.PdfDocument.Open(Stored("ntcs", "GhostCreateDocument_*.pdf").Single())
-            Assert.Contains("Überrechnung", String.Concat(pdf.GetPages().Select(Function(p) p.Text)))
-        End Using
+        Assert.Contains("Überrechnung", PdfText(Stored("ntcs", "GhostCreateDocument_*.pdf").Single()))
     End Sub
 
     <Fact>

@@ -54,6 +54,13 @@ Public MustInherit Class Portal
             stnr.Substring(0, 2), stnr.Substring(0, 2) & " " & stnr.Substring(2, 3) & "/" & stnr.Substring(5), "Klient " & stnr, geld, firma)
     End Sub
 
+    ''' <summary>The text of a PDF's pages.</summary>
+    Protected Shared Function PdfText(file As String) As String
+        Using pdf = UglyToad.PdfPig.PdfDocument.Open(file)
+            Return String.Concat(pdf.GetPages().Select(Function(p) p.Text))
+        End Using
+    End Function
+
     ''' <summary>Files the stand-ins stored under OutDir/sub matching pattern.</summary>
     Protected Function Stored(subDir As String, pattern As String) As String()
         Dim d = Path.Combine(dir, subDir)

@@ -53,7 +53,7 @@ Public Class SozialversicherungTests
         Dim pdfs = Directory.GetFiles(Path.Combine(dir, "ntcs"), "*.pdf")
         Assert.Equal(2, pdfs.Length)
         ' the statement holds every booking's amounts and the balance (the last column)
-        Dim text = String.Concat(pdfs.Select(Function(f) String.Concat(UglyToad.PdfPig.PdfDocument.Open(f).GetPages().Select(Function(p) p.Text))))
+        Dim text = String.Concat(pdfs.Select(AddressOf PdfText))
         Assert.Contains("8120,00", text)
         Assert.Contains("8364,10", text)
     End Sub

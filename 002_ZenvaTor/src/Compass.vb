@@ -170,7 +170,7 @@ Public Class Compass
 			End If
 		Catch ex As Exception
 			doLogErr("Exception:" + ex.Message, "", False, "Debug")
-			If sys_debug_html Then saveDoc(cNode.ToString, getAppPath() & "\log\error_fc_cNode_" & dt2ts(Now) & ".xml")
+			If sys_debug_html Then saveDoc(cNode.OuterXml, getAppPath() & "\log\error_fc_cNode_" & dt2ts(Now) & ".xml")
 		End Try
 	End Sub
 

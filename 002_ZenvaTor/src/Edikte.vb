@@ -270,7 +270,7 @@ failedexit:
             Catch ex As Exception
                 doLogErr("Exception:" & ex.Message)
                 setTaskStatus(TaskID, "ERROR!", "Fehler bei der PDF-Erstellung!", "stop")
-                If sys_debug_html Then saveDoc(tempPath, getAppPath() & "\log\edikt_fehler (" & edt.GerichtID & " " & aktenzeichen & ") " & dt2ts(Now) & ".htm")
+                If sys_debug_html Then saveDoc(Response, getAppPath() & "\log\edikt_fehler (" & edt.GerichtID & " " & aktenzeichen & ") " & dt2ts(Now) & ".htm")
                 ReturnValue = False
                 GoTo failedexit
             End Try
@@ -493,7 +493,7 @@ failedexit:
                         Dim anderePLZHit As Boolean = False
 
                         For Each plz2 As String In plza
-                            If Not plz2 = "" Then qarg.Plz = plz2
+                            If Not plz2 = "" Then qarg.Plz = plz2 Else qarg.Plz = Nothing
 
                             ' check only if there are several plz available
                             If zu_edikte_ohne_plz And plz2 = "" And anderePLZHit = True Then
@@ -535,7 +535,7 @@ failedexit:
                                         End If
 
 
-                                        Dim gbd_ok As Boolean = True
+                                        Dim gbd_ok As Boolean = Not IsDBNull(svGebDat)
 
                                         ' gleiches gebdatum überprüfen
                                         If Not IsDBNull(svGebDat) Then

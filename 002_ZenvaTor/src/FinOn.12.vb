@@ -402,7 +402,7 @@ Partial Public Class FinOn
                                             ' address data is in hand. Only NTCS calls follow.
                                             finon_logout()
                                             For Each zustelle As Zustelladresse In ZustellAdressen
-                                                zustadr_key(zustelle.Nr) = 0
+                                                If zustelle.Nr >= 0 Then zustadr_key(zustelle.Nr) = 0
                                                 VK_AdressSammelM17.FinOnlineID = 0
                                                 VK_AdressSammelM17.AdressenText = zustelle.Adresse & ", " & zustelle.PLZ & " " & zustelle.Ort
                                                 VK_AdressSammelM17.FirmenNr = getLong(finon_firma, 0)
@@ -468,6 +468,7 @@ Partial Public Class FinOn
                                         ' runs on success.
                                         If NTCSnoSession Or NTCSnotAvailable Then
                                             NTCLogin = False
+                                            xmlreader.Close()
                                             cleanupOldFiles(0, getAppPath() & "\temp\databox\", "", False, "dbvms_", True)
                                             setTaskStatus(TaskID, "FEHLER!", "Vollmachtsspiegel wurde aufgrund eines Fehlers beendet.", "stop", "")
                                             If finon_reqkey <> "" Then finon_logout()
@@ -500,7 +501,7 @@ Partial Public Class FinOn
                                                         VK_VMSpiegelM17.FinanzOnlineID = zustadr_key(ZAdrI)
                                                     Else
                                                         VK_VMSpiegelM17.ZustellGhostAdresseID = getLong(finon_firma & Format(ZAdrI, "00"), 0)
-                                                        VK_VMSpiegelM17.FinanzOnlineID = finon_ZustAdrID
+                                                        VK_VMSpiegelM17.FinanzOnlineID = zustadr_key(ZAdrI)
                                                     End If
                                                 End If
                                                 ' Spaces and slashes are removed before the person
@@ -513,6 +514,7 @@ Partial Public Class FinOn
                                                     startt = Date.Now
                                                     If NTCSnoSession Or NTCSnotAvailable Then
                                                         NTCLogin = False
+                                                        xmlreader.Close()
                                                         cleanupOldFiles(0, getAppPath() & "\temp\databox\", "", False, "dbvms_", True)
                                                         setTaskStatus(TaskID, "FEHLER!", "Vollmachtsspiegel wurde aufgrund eines Fehlers beendet.", "stop", "")
                                                         If finon_reqkey <> "" Then finon_logout()
@@ -560,6 +562,7 @@ Partial Public Class FinOn
                                                                 'nichts wie weiter machen!
                                                             Else
                                                                 NTCLogin = False
+                                                                xmlreader.Close()
                                                                 cleanupOldFiles(0, getAppPath() & "\temp\databox\", "", False, "dbvms_", True)
                                                                 setTaskStatus(TaskID, "FEHLER!", "Vollmachtsspiegel wurde aufgrund eines Fehlers beendet.", "stop", "")
                                                                 If finon_reqkey <> "" Then finon_logout()
@@ -572,6 +575,7 @@ Partial Public Class FinOn
                                                 Catch exvm As Exception
                                                     doLogErr("Exception: (B) " & exvm.Message, "", False, "Debug")
                                                     NTCLogin = False
+                                                    xmlreader.Close()
                                                     cleanupOldFiles(0, getAppPath() & "\temp\databox\", "", False, "dbvms_", True)
                                                     setTaskStatus(TaskID, "FEHLER!", "Vollmachtsspiegel wurde aufgrund eines Fehlers beendet.", "stop", "")
                                                     If finon_reqkey <> "" Then finon_logout()
@@ -584,6 +588,8 @@ Partial Public Class FinOn
                                         End If
                                     Else
                                         doLogErr("Fehlerhafter Eintrag wird NICHT in den VMSpiegel aufgenommen: " & "{" & untVAStNr & ";" & VK_ZustLokID & ";" & VK_ZustNameT & ";" & VK_VName & ";" & VK_AnschriftKurz & "}", "", False, "Debug")
+                                        VK_CNTFa = 0
+                                        VK_CNTFV = 0
                                     End If
                             End Select
                         End If
@@ -600,7 +606,7 @@ Partial Public Class FinOn
             Catch ex As Exception
                 NTCLogin = False
                 doLogErr("Exception: (C) " & ex.Message, "", False, "Debug")
-                xmlreader.Close()
+                If xmlreader IsNot Nothing Then xmlreader.Close()
             End Try
             ' Closing a second time. Any exception here is ignored, including one from a reader
             ' that was never created.

@@ -96,7 +96,7 @@ Partial Public Class FinOn
         TaskFX.setTaskStatus(TaskID, "läuft", "Scanne Liste für Firma " & finon_firma & "...", "run", "")
 
         Dim rows As HtmlNodeCollection = panel.SelectNodes(".//div[@class='panel-body']/div[@class='row pad-both']")
-        Dim anzBuchungszeilen As Integer = rows.Count()
+        Dim anzBuchungszeilen As Integer = If(rows Is Nothing, 0, rows.Count())
         Dim cbz As Object = 0
 
         For z = 0 To anzBuchungszeilen - 1
@@ -163,7 +163,7 @@ Partial Public Class FinOn
                 TaskFX.updateTaskError(TaskID, 4, "")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
                 finon_logout()
-                Continue For
+                Exit Function
             End If
 
             Dim urlReferer As String = url

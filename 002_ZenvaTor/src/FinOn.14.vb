@@ -42,45 +42,45 @@ Partial Public Class FinOn
         If Not dbds Is Nothing Then
             insertflag = True
             'update
-            If n2s(dbds.Tables(0).Rows(0).Item("bereich")) Like bereich And _
-                n2s(dbds.Tables(0).Rows(0).Item("team")) Like team And _
-               n2s(dbds.Tables(0).Rows(0).Item("vname")) Like vname And _
-               n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")).Trim Like anschriftkurz And _
-               n2s(dbds.Tables(0).Rows(0).Item("p90")) Like p90 And _
-               n2s(dbds.Tables(0).Rows(0).Item("steuer")) Like steuer And _
-               n2s(dbds.Tables(0).Rows(0).Item("zustell")) Like zustell And _
-               n2s(dbds.Tables(0).Rows(0).Item("geld")) Like geld And _
-              n2s(dbds.Tables(0).Rows(0).Item("dst")) Like dst Then
+            If n2s(dbds.Tables(0).Rows(0).Item("bereich")) = bereich And _
+                n2s(dbds.Tables(0).Rows(0).Item("team")) = team And _
+               n2s(dbds.Tables(0).Rows(0).Item("vname")) = vname And _
+               n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")).Trim = anschriftkurz And _
+               n2s(dbds.Tables(0).Rows(0).Item("p90")) = p90 And _
+               n2s(dbds.Tables(0).Rows(0).Item("steuer")) = steuer And _
+               n2s(dbds.Tables(0).Rows(0).Item("zustell")) = zustell And _
+               n2s(dbds.Tables(0).Rows(0).Item("geld")) = geld And _
+              n2s(dbds.Tables(0).Rows(0).Item("dst")) = dst Then
                 insertflag = False
             End If
 
             If insertflag = True Then
-                If Not n2s(dbds.Tables(0).Rows(0).Item("bereich")) Like bereich Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("bereich")) = bereich Then
                     new_appendix = ",Bereich" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("bereich")), bereich)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("team")) Like team Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("team")) = team Then
                     new_appendix = new_appendix + ",Team" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("team")), team)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("vname")) Like vname Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("vname")) = vname Then
                     new_appendix = new_appendix + ",Name" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("vname")), vname)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")).Trim Like anschriftkurz Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")).Trim = anschriftkurz Then
                     new_appendix = new_appendix + ",Anschrift" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")), anschriftkurz)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("p90")) Like p90 Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("p90")) = p90 Then
                     new_appendix = new_appendix + ",P90a" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("p90")), p90)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("steuer")) Like steuer Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("steuer")) = steuer Then
                     new_appendix = new_appendix + ",Steuervollmacht" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("steuer")), steuer)
                 End If
-                If (Not n2s(dbds.Tables(0).Rows(0).Item("zustell")) Like zustell) AndAlso _
-                    Not n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")).Trim Like anschriftkurz Then
+                If (Not n2s(dbds.Tables(0).Rows(0).Item("zustell")) = zustell) AndAlso _
+                    Not n2s(dbds.Tables(0).Rows(0).Item("anschriftkurz")).Trim = anschriftkurz Then
                     new_appendix = new_appendix + ",Zustellvollmacht" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("zustell")), zustell)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("geld")) Like geld Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("geld")) = geld Then
                     new_appendix = new_appendix + ",Geldvollmacht" + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("geld")), geld)
                 End If
-                If Not n2s(dbds.Tables(0).Rows(0).Item("dst")) Like dst Then
+                If Not n2s(dbds.Tables(0).Rows(0).Item("dst")) = dst Then
                     new_appendix = new_appendix + ",DST " + addChangeFromTo(update_ntcs_flag, n2s(dbds.Tables(0).Rows(0).Item("dst")), dst)
                 End If
 

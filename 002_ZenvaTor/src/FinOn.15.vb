@@ -138,6 +138,9 @@ Partial Public Class FinOn
                             ' start.
                             Call ntcs_logout()
 
+                        Else
+                            Call doLogErr("Fehler bei der Anmeldung an der Stapelverarbeitung!", "", False, "Debug")
+                            Call setTaskStatus(TaskID, "FEHLER!", "Fehler bei der Anmeldung an der Stapelverarbeitung!", "stop", "")                                ' Taskstatus setzen
                         End If
                     End If
                 End If

@@ -191,6 +191,17 @@ Public Class FinOnTests
         Assert.Equal(3, IO.File.ReadAllLines(IO.Path.Combine(dir, "fibu5", "stapel.csv")).Length) ' header, the charge and the payment of October
     End Sub
 
+    <Fact>
+    Public Sub AutoverbuchenExe_EndsWithAnErrorWhenTheAccountingServerRefusesTheLogin()
+        Dim parent = NewTask("start_finon_autoverbuchen")
+        Dim q = add2TaskList({"warten", 0, Now, "Abfrage", ""}, "start_finon_avbabfrage;01102026;31102026;331122334;1;2;FIBU5\K2001;" & dir & "\fibu5", False, parent)
+        Assert.True(start_FinOn_avbabfrage(q, "01102026", "31102026", "331122334", "1", "2", "FIBU5\K2001", dir & "\fibu5", "ghost"))
+        Dim id = add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+        sys_NTCS_Kennwort = "falsch"
+        start_FinOn_autoverbuchen_exe(id, parent)
+        Assert.Equal("FEHLER!", TaskValue(id, "state"))
+    End Sub
+
     ' Method EXE: the batch goes to the accounting program's executable (stand-in) instead of the accounting server.
     <Fact>
     Public Sub AutoverbuchenExe_StartsTheAccountingProgramWithTheBatch()

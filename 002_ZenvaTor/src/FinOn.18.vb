@@ -126,7 +126,7 @@ Partial Public Class FinOn
             For iCtr2 = 0 To a1.Length - 1
                 Dim a2 = a1(iCtr2)
                 Dim pos = InStr(a2, ">") + 1
-                If pos > 1 Then fld1 = Trim(Mid(a2, pos))
+                If pos > 1 Then fld1 = Trim(Mid(a2, pos)) Else fld1 = Trim(a2)
                 fld1Str = fld1Str & ";" & fld1
             Next
             If fld1Str = "" Then fld1Str = ";"
@@ -211,7 +211,7 @@ Partial Public Class FinOn
                     Exit Sub
                 ElseIf abDat >= minBelDat And abDat <= maxBelDat Then
                     ZRab = Format(maxBelDat, "ddMMyyyy")
-                    dbGHOST.execSQL("update abgabenkonto set taskid='" & sqlStr(TaskID) & "' where belegdat>=" & dt2str(minBelDat) & " and belegdat<=" & dt2str(bisDat) & " and fastnr='" & sqlStNr & "';", "", False)
+                    dbGHOST.execSQL("update abgabenkonto set taskid='" & sqlStr(TaskID) & "' where belegdat>=" & dt2str(abDat) & " and belegdat<=" & dt2str(bisDat) & " and fastnr='" & sqlStNr & "';", "", False)
                     doLogDbg("Abfragezeitraum BIS liegt ausserhalb, AB wird auf letzten Abfragetag gesetzt: " & ZRab, "Abgabenkonto", "Debug", False)
                     Exit Sub
                 ElseIf abDat < minBelDat And bisDat >= minBelDat And bisDat <= maxBelDat Then

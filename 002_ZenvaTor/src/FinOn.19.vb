@@ -178,6 +178,7 @@ Partial Public Class FinOn
 
         For Each div In myDivs
             Dim titleNode = div.SelectSingleNode("./h2/span")
+            If titleNode Is Nothing Then Continue For
             Dim div_title = titleNode.InnerText.Trim()
             If div_title.StartsWith(title) Then
                 Return div.ParentNode

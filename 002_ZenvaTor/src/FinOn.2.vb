@@ -31,6 +31,7 @@ Partial Public Class FinOn
 			' anbringen = "error" rather than throwing.
 			Dim org_zrnrx As String = strarr(a - 1)
 			org_zrnrx = org_zrnrx.SubStr(0, org_zrnrx.Length - 4)
+			If org_zrnrx = "" And a > 1 Then org_zrnrx = strarr(a - 2)
 			' If the last part does not start with two digits, fields are counted back from the
 			' end, so any number of leading parts is accepted.
 			Dim istJahr As Boolean = IsNumeric(org_zrnrx.SubStr(0, 2))

@@ -236,7 +236,7 @@ Partial Public Class FinOn
                         ' MitID stays False when the NTCS login fails, so that case ends in the
                         ' error log below.
                         If MitID = True Then
-                            Dim stmp As String() = ZPXML.Split(vbNewLine)
+                            Dim stmp As String() = ZPXML.Split(New String() {vbNewLine}, StringSplitOptions.None)
                             doLogDbg("Anzahl Zahlungsplandaten: " & stmp.Length.ToString,, "Debug", False)
                             ' The array has stmp.Length + 1 slots. Only the first objCnt are
                             ' filled and the rest stay Nothing.

@@ -206,6 +206,7 @@ Partial Public Class FinOn
                 GHFX.doLogErr("Formulardaten nicht gefunden!", "")
                 TaskFX.updateTaskError(TaskID, 4)
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
+                finon_logout()
                 finon_manuelles_Autoverbuchen = False
                 Exit Function
             End If

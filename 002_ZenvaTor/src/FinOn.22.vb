@@ -211,6 +211,8 @@ Partial Public Class FinOn
                 Dim BuchungsListeTbl_saldo = BuchungsListeTbl_body.SelectSingleNode(".//table[@class='table table-bordered']/tr/th[starts-with(.,'Endsaldo')]")
                 If IsNothing(BuchungsListeTbl_saldo) Then
                     doLogErr("Saldoinformationen nicht gefunden!", "", True, "Debug")
+                    If Not sr Is Nothing Then sr.Close()
+                    If Not fs Is Nothing Then fs.Close()
                     setTaskStatus(TaskID, "FEHLER!", "Saldoinformationen nicht gefunden!", "stop", "")
                     retval = False
                     Return retval
@@ -531,6 +533,12 @@ Partial Public Class FinOn
                         fs.Close()
                     Catch excep As Exception
                         doLogErr("Exception:  " & excep.Message, "", False, "Debug")
+                        Try
+                            fs.Close()
+                        Catch
+                        End Try
+                        retval = False
+                        Return retval
                     End Try
                 End If
 

@@ -159,6 +159,7 @@ Partial Public Class FinOn
             updateTaskError(TaskID, 4)
 
             setTaskStatus(TaskID, "FEHLER!", "ABBRUCH! Kein Abfrageergebnis!", "stop", "")
+            finon_logout()
             Exit Function
 
         End If
@@ -486,6 +487,7 @@ Partial Public Class FinOn
         Else
 
             Dim vmQuoteAb_NichtAngenommen As Boolean = False
+            Dim vmAction As String = inputs(1)
 
 ' Retry target. vmQuoteAb_NichtAngenommen is set before the only jump back, so the submit repeats
 ' at most once.
@@ -493,7 +495,7 @@ do_vollmacht:
 
             ' inputs(1) is the form's action path. Its first character is dropped before it is
             ' joined to the base URL, and it is cleared before the remaining fields are encoded.
-            pagesite = remdblslash(finon_base_url & Mid(inputs(1), 2))
+            pagesite = remdblslash(finon_base_url & Mid(vmAction, 2))
 
             inputs(1) = ""
             FormData = inet.makeURLString(inputs)

@@ -115,10 +115,12 @@ Partial Public Class FinOn
                     End If
                 Else
                     ' keine automatische Personifizierung
-                    sendMail(getFirmaEMailStr(sys_ghostinfo_email, finon_firma),
-                    "FinanzOnline - Personifizierung notwendig",
-                        "Bitte überprüfen Sie den Startschirm von FinanzOnline für die Firma " & finon_firma & " auf eine notwendige benötigte Personifizierung (siehe Anhang).", fname, False, "", False)
-                    mailSent = True
+                    If Not mailSent Then
+                        sendMail(getFirmaEMailStr(sys_ghostinfo_email, finon_firma),
+                        "FinanzOnline - Personifizierung notwendig",
+                            "Bitte überprüfen Sie den Startschirm von FinanzOnline für die Firma " & finon_firma & " auf eine notwendige benötigte Personifizierung (siehe Anhang).", fname, False, "", False)
+                        mailSent = True
+                    End If
 
                     ' The task is marked as stopped, and FinOnErrorMessage "exit" signals that the
                     ' run must end.

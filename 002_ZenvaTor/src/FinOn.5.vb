@@ -77,7 +77,7 @@ Partial Class FinOn
                     ElseIf isInStr("Bescheid wird derzeit erstellt", fm.Meldung) Then
                         Dim TTyp As String = getDataboxTyp(fm)
                         Select Case isZustVM(klStNr)
-                            Case Is <> 0
+                            Case Is < 0, Is > 1
                                 doLogDbg(logtext & " (" & uklStNr & ") wird gerade erstellt und in die " & TTyp & "e Databox zugestellt!", "", "Debug", False)
                             Case 1
                                 Dim fehler_txt As String = "VALNENEXGhost hat den Databox p.a. Task aufgrund von mehrfachen, unterschiedlichen Vollmachten nicht angelegt! Bitte um Überprüfung der FAStNr: " & klStNr & "!"
@@ -188,7 +188,7 @@ Partial Class FinOn
             Dim akzeptedti As String() = New String() {"Erstbescheid", "Rechtsmittelerledigung", "nderung", "richtigung", "Endgültigkeitserklärung", "Sonderausgaben"}
 
             ' SelectNodes returns Nothing when nothing matches, so a page without region cards
-            ' throws here and the empty Catch returns an empty dictionary.
+            ' throws here and the Catch logs it and returns an empty dictionary.
             For Each divnode As HtmlAgilityPack.HtmlNode In doc.DocumentNode.SelectNodes("//div[@role='region']")
                 Dim hnode As HtmlAgilityPack.HtmlNode = divnode.SelectSingleNode("./h5[contains(@class,'card-title')]")
                 Dim TTyp As String = hnode.InnerText.Trim()
@@ -219,9 +219,9 @@ Partial Class FinOn
                             ' The link's "art" parameter, upper-cased, is the default type before
                             ' the text-based correction.
                             iBArt = xlateiBArt(lnktxt, TTyp, getLinkParam(link, "art").ToUpper)
-                            ' Dictionary.Add throws on a repeated key, and the empty Catch then
-                            ' returns only the entries collected before it. A second undelivered
-                            ' row in the same card repeats the "!" & TTyp key below.
+                            ' Dictionary.Add throws on a repeated key, and the Catch then logs it
+                            ' and returns only the entries collected before it. A second undelivered
+                            ' row in the same card keeps only the first "!" & TTyp entry below.
                             retval.Add(link, lnktxt & "@" & ibdat & "@" & iBArt)
 
                             doLogDbg("Bescheid im Steuerakt: " & iBArt & " - " & lnktxt & " vom " & ibdat, "", "Debug", False)
@@ -234,7 +234,7 @@ Partial Class FinOn
                             ' Rows without a link are keyed "!" plus the card title, so keys
                             ' starting with "!" mark assessments that have no link to request. The
                             ' value has the same "text@date@art" layout as linked rows.
-                            retval.Add("!" & TTyp, ilink & "@" & ibdat & "@" & iBArt)
+                            If Not retval.ContainsKey("!" & TTyp) Then retval.Add("!" & TTyp, ilink & "@" & ibdat & "@" & iBArt)
                             If ZType = "" Then
                                 doLogDbg("noch keine Zustellung erfolgt! " & TTyp & " " & iBArt & " - " & ilink & " vom " & ibdat, "", "Debug", False)
                             Else
@@ -247,6 +247,7 @@ Partial Class FinOn
             Next
 
         Catch ex As Exception
+            doLogErr("Exception:" & ex.Message, "", False, "Debug")
         End Try
 
         Return retval

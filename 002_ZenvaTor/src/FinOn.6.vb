@@ -225,9 +225,9 @@ Partial Public Class FinOn
                       If BLink.StartsWith("!") Then
                         Dim msg As String = "Dokument " & BLink.SubStr(1) & " " & linkString & "-" & BTitle & " vom " & arr_findGFrom & " zu " & fastnr & " kann nicht aus dem Steuerakt geholt werden – Kontrolle erforderlich!"
                         aufgabe2VMSpiegelMA(CStr(fastnr), msg)
-                        CntBesch = 1
+                        If CntBesch <> -1 Then CntBesch = 1
                       Else
-                        BescheidzuDataboxPA(linkString, BTitle, BLink, BeschDChk, arr_findGFrom)
+                        If BescheidzuDataboxPA(linkString, BTitle, BLink, BeschDChk, arr_findGFrom) = -1 Then CntBesch = -1
                       End If
                       marks = marks & "," & BeschDChk
                     Else
@@ -241,7 +241,11 @@ Partial Public Class FinOn
                 doLogDbg("FGT Bescheide (" & marks & ") vermerken...", "", "Debug", False)
                 Call updateTaskMarks(Me.TaskID, marks)
 
-                setTaskStatus(Me.TaskID, "beendet", "FinOn Steueraktabfrage erfolgreich beendet.", "success", "")
+                If CntBesch = -1 Then 'bei error soll nicht bei downloads abgebrochen werden
+                  setTaskStatus(Me.TaskID, "FEHLER!", "Fehler bei Bescheidanforderung!", "Stop", "")
+                Else
+                  setTaskStatus(Me.TaskID, "beendet", "FinOn Steueraktabfrage erfolgreich beendet.", "success", "")
+                End If
                 finon_logout()
                 Return 0
               End If

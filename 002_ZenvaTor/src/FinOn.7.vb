@@ -83,7 +83,7 @@ Partial Public Class FinOn
             Else
                 prozesstext = bescheidtyp & " vom " & Format(bi.DatumVom, "dd.MM.yyyy") & getBescheidName(bi)
             End If
-        ElseIf bi.anbringen = "UIDN" Then
+        ElseIf bi.anbringen = "UIDNG" Then
             prozesstext = "Bescheid über die neuerliche Gültigkeit der UID-Nummer"
         ElseIf bi.anbringen = "UIDB" Then
             prozesstext = "Bescheid über die Begrenzung der Gültigkeit der UID-Nummer"
@@ -371,7 +371,7 @@ Partial Public Class FinOn
                         Bescheidinfostr = Bescheidinfostr & "Allfällige Spendeninformationen finden Sie im DMS unter der Kategorie " & zu_databox_SOND_dokkat
                         gotSOND = False
                     Else
-                        If prozesstext = "xml" Then
+                        If aufgabedatei.EndsWith(".xml") Then
                             ' Umwandeln von XML in ein pdf!
                             '
                             Dim html = prettyXML(getFileTXT(aufgabedatei, False)).Replace("<", "&lt;").Replace(">", "&gt;").Replace(vbCrLf, "<br>").Replace(" ", "&nbsp;")
@@ -470,10 +470,11 @@ Partial Public Class FinOn
                     mText = prozText
                 End If
                 processOK2 = sendMail(mailstr, "DATABOX: " & prozText, mText & " im Anhang." & vbCrLf & ntcs_errormsg, aufgabedatei, False, "", False)
-                ' Unlike the other blocks, a failed mail here leaves processOK unchanged instead
-                ' of resetting it to zustKanzlei.
+                ' As in the other blocks, a failed mail resets processOK to zustKanzlei.
                 If processOK2 Then
                     processOK = True
+                Else
+                    processOK = zustKanzlei
                 End If
             ElseIf (isvalidSetting(zu_databox_rueckfall_email) And (zu_databox_rueckfall_immer = True Or zustKanzlei = False)) Then
                 ' zuständigen FinanzOnline - Mitarbeiter aus Stammdaten holen

@@ -65,11 +65,13 @@ Partial Public Class FinOn
         If DateDiff(DateInterval.Day, dtFromDate, Now) > 31 Then
             doLogErr("Zustelldatum von >Heute-31 Tage!", "", False, "Debug")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Databox Fehler.", "stop", "")
+            finon_logout_ws()
             SOAP_NTCS.ntcs_logout()
             Exit Function
         ElseIf DateDiff(DateInterval.Day, dtFromDate, dtToDate) > 7 Then
             doLogErr("Zustelldatum bis > von+7 Tage!", "", False, "Debug")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Databox Fehler.", "stop", "")
+            finon_logout_ws()
             SOAP_NTCS.ntcs_logout()
             Exit Function
         End If
@@ -280,7 +282,7 @@ Partial Public Class FinOn
                                         ' From here on Frist is never empty on this path, so the
                                         ' "frist" workflow below always takes the deadline branch
                                         ' for entries that had no reference year.
-                                        myPDFProps.Frist = objAuftrag.Zustelldatum.ToString
+                                        If myPDFProps.Frist = "" Then myPDFProps.Frist = objAuftrag.Zustelldatum.ToString
                                     End If
 
                                     If Not checkStNr(objAuftrag.fastnr) Or objAuftrag.fastnr = "" Then
@@ -364,7 +366,7 @@ Partial Public Class FinOn
 
                                         End If
 
-                                        If isvalidSetting(zu_databox_VO_rueckfall_email) And (zu_databox_rueckfall_immer = True Or SONSTST_ComputerDoks_Response = False) Then
+                                        If isvalidSetting(zu_databox_SONST_rueckfall_email) And (zu_databox_rueckfall_immer = True Or SONSTST_ComputerDoks_Response = False) Then
 
                                             Dim strMailTo As String = getStNreMail(objAuftrag.fastnr)
 

@@ -993,6 +993,7 @@ Public Class sqlApp
         zu_databox_SONST_aufgabe_erinnerungtage = getInt(getSetting("zu_databox_SONST_aufgabe_erinnerungtage", "0", False, "s", "Tage ab Auftragserstellung bis zur Erinnerung an die Auftragserledigung"), getInt(zu_databox_VO_aufgabe_erinnerungtage, 0))
         zu_databox_SONST_frist_erinnerungtage = getInt(getSetting("zu_databox_SONST_frist_erinnerungtage", "", False, "s", "Erinnerungstage Frist Sonstiges Schriftstück"), getInt(zu_databox_VO_frist_erinnerungtage, 0))
         zu_databox_SONST_rueckfall_email = getSetting("zu_databox_SONST_rueckfall_email", "", False, "s", "Rückfalls-eMail falls kein Mitarbeiter zugeordnet ist.")
+        If Not isvalidSetting(zu_databox_SONST_rueckfall_email) Then zu_databox_SONST_rueckfall_email = zu_databox_VO_rueckfall_email
 
         mys = LCase(getSetting("zu_zahlungsplan_versandhinweis", "ja", False, "s", "Zahlungsplan Versandhinweis zum Aufgabenbetreff hinzufügen?"))
         ZP_Versandhinweis = IIf(mys = "ja", True, False)

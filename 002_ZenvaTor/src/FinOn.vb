@@ -105,6 +105,7 @@ Partial Public Class FinOn
             ' Debug copies of the response are named per firm, so each run overwrites the last
             ' copy for that firm.
             If sys_debug_html Then saveDoc(inet.httpResponse, getAppPath() & "\log\finon_uebertrantrag_err1_" & finon_firma & ".htm")
+            finon_logout()
             setTaskStatus(TaskID, "FEHLER!", "Fehler bei Seitenaufruf!", "stop", "")
             Return False
         End If

@@ -156,11 +156,13 @@ Partial Public Class FinOn
         html.LoadHtml(doc)
 
         Dim div_klientenListe As HtmlNodeCollection = html.DocumentNode.SelectNodes("//table[@id='klientenListe']/tbody/tr")
-        For Each row As HtmlNode In div_klientenListe
-            Dim div_zeile As HtmlNodeCollection = row.SelectNodes("./td")
-            ' The first cell of each client row is taken as the tax number.
-            liste.Add(div_zeile(0).InnerText.Trim)
-        Next
+        If Not IsNothing(div_klientenListe) Then
+            For Each row As HtmlNode In div_klientenListe
+                Dim div_zeile As HtmlNodeCollection = row.SelectNodes("./td")
+                ' The first cell of each client row is taken as the tax number.
+                liste.Add(div_zeile(0).InnerText.Trim)
+            Next
+        End If
         Dim cnt As Int32 = liste.Count
 
         Call doLogDbg($"Die Quote bei {cnt} Klienten wird auf {valnenexJahr} aktualisiert.", "", "Debug", False)
@@ -511,7 +513,8 @@ Partial Public Class FinOn
         If Not IsNothing(node) Then
             ' Returns the trimmed text of the div that follows the innermost div containing
             ' findStr.
-            res = node.SelectSingleNode(".//following-sibling::div").InnerText.Trim
+            Dim sibling As HtmlNode = node.SelectSingleNode(".//following-sibling::div")
+            res = If(IsNothing(sibling), "", sibling.InnerText.Trim)
         Else
             res = ""
         End If
@@ -579,7 +582,7 @@ Partial Public Class FinOn
                 seite = "Steuerakt"
             Case "einzel_abfrage"
                 seite = "Vertretung Einzel"
-            Case "Vertretung_Liste_anfordern"
+            Case "Vertretung_Liste_anfordern", "vertretungListeAnfordern"
                 seite = "Vertretung Liste"
             Case "LogAbfrage"
                 seite = "Logdaten"

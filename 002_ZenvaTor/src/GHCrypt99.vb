@@ -33,18 +33,18 @@ Public Class GHCrypt99
         Dim crcRet As Integer
         Dim cln As Integer
         Dim rt As String = ""
-        dcArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(Space(maxStrLength))
+        dcArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(Space(Math.Max(maxStrLength, Len(xDCS))))
         If fromHex Then
             pArr = hex2bytes(xDCS)
             pArrLn = pArr.Length
         Else
-            pArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(xDCS)
+            pArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(xDCS & Chr(0))
             pArrLn = pArr.Length
         End If
         sArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(PW)
         sArrLn = sArr.Length
         b3 = pArr(0)
-        crcRet = b3 - 1
+        crcRet = (b3 - 1) And &HFF
         For rln = 1 To pArrLn - 1
             pArr(rln - 1) = pArr(rln)
         Next
@@ -95,7 +95,7 @@ Public Class GHCrypt99
         Dim b1, b2 As Byte
         Dim drArr As Byte()
         Dim drArrLn As Integer = 0
-        drArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(Space(maxStrLength))
+        drArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(Space(Math.Max(maxStrLength, Len(DCS))))
         pArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(DCS)
         sArr = Text.Encoding.GetEncoding("Windows-1252").GetBytes(PW)
         pArrLn = pArr.Length
@@ -105,7 +105,7 @@ Public Class GHCrypt99
             crc = crc Xor bAsc
         Next
         crc += 1
-        If crc = 0 Then crc += 1
+        If crc = 256 Then crc = 0
         For ln = 1 To pArrLn - 1 Step 2
             If pln = sArrLn Then pln = 0
             pln += 1

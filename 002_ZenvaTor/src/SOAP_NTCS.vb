@@ -96,7 +96,13 @@ Module SOAP_NTCS
         ' protocol-fetch functions left on the shared proxy.
         NTCS.Timeout = DefaultTimeout
 
-        doLogDbg(String.Format("NTCSSOAP-Dienststatus: {0}", svc.Status.ToString), "", "Debug", False)
+        Try
+            doLogDbg(String.Format("NTCSSOAP-Dienststatus: {0}", svc.Status.ToString), "", "Debug", False)
+        Catch ex As Exception
+            doLogDbg(ex.Message, "", "Debug", False)
+            svc.Dispose()
+            Return False
+        End Try
         If svc.Status = ServiceControllerStatus.Running Then
             Dim arg As BMDNTCSSOAP.TBMDNTCSSOAPServiceBaseInfoRequest = New BMDNTCSSOAP.TBMDNTCSSOAPServiceBaseInfoRequest()
             Dim responseService As BMDNTCSSOAP.TBMDNTCSSOAPServiceBaseInfoResponse = New BMDNTCSSOAP.TBMDNTCSSOAPServiceBaseInfoResponse()

@@ -38,6 +38,7 @@ Partial Module TaskFX
             ' decides whether the message at the end of the loop is logged.
             Dim prot_satz_nr As Object = False
             Dim f As New FinOn
+            Dim loginFehler As Boolean = False
 
             For Each pEntry As BMDNTCSSOAP.TBMDGhostFinOnDBXEntry In Protokolle
 
@@ -144,6 +145,8 @@ Partial Module TaskFX
                                 End If
                             End If
                             ntcs_logout()
+                        Else
+                            loginFehler = True
                         End If
                     Else
                         ' An invalid or missing tax number produces no PDF, task or mail. The raw
@@ -166,12 +169,17 @@ Partial Module TaskFX
 
             If prot_satz_nr = False Then doLogDbg("Kein Protokoll bezgl. UVA, JAHRESERKL oder L1 vorhanden.", "Protokolle")
 
-            ' Runs only after every entry has been handled.
-            If ntcs_login() Then
+            ' Runs only after every entry has been handled, and only if every login succeeded.
+            If loginFehler Then
+                doLogErr("NTCS Login fehlgeschlagen, Protokolle werden nicht als gelesen markiert.", "Protokolle")
+            ElseIf ntcs_login() Then
                 ntcs_GhostDBXmarkasread()
                 ntcs_logout()
             End If
 
+        Else
+            setTaskStatus(TaskID, "ERROR!", "NTCS Login fehlgeschlagen!", "stop")
+            Return
         End If
 
         updateTaskProgressVal(TaskID, 100)

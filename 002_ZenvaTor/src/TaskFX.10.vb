@@ -288,10 +288,9 @@ Partial Public Module TaskFX
 
         ' Debug overrides such as "WEBEKU-BEN:abc def" set the user to "abc": the value runs from
         ' the colon to the next space, or to the end of the string if there is none. They are
-        ' applied after the settings logins, so they take precedence. A marker at position 0 is
-        ' not picked up, because the check needs idx > 0.
+        ' applied after the settings logins, so they take precedence.
         Dim idx = sys_debug_fullstring.IndexOf("WEBEKU-BEN:", StringComparison.CurrentCultureIgnoreCase)
-        If idx > 0 Then
+        If idx >= 0 Then
             idx = sys_debug_fullstring.IndexOf(":", idx)
             Dim txt = sys_debug_fullstring.SubStr(idx + 1)
             Dim idx2 = txt.IndexOf(" ")
@@ -300,7 +299,7 @@ Partial Public Module TaskFX
             doLogDbg("WeBeKu FinOn Benutzer override!", "WeBeKu[Beschaeftigtenstand]")
         End If
         idx = sys_debug_fullstring.IndexOf("WEBEKU-PIN:", StringComparison.CurrentCultureIgnoreCase)
-        If idx > 0 Then
+        If idx >= 0 Then
             idx = sys_debug_fullstring.IndexOf(":", idx)
             Dim txt = sys_debug_fullstring.SubStr(idx + 1)
             Dim idx2 = txt.IndexOf(" ")

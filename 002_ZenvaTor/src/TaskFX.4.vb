@@ -12,7 +12,7 @@ Partial Module TaskFX
 			Exit Sub
 		End If
 		GhostCleanup()
-		If Not sys_debug_fullstring.IndexOf("noNTCS", StringComparison.CurrentCultureIgnoreCase) > 0 Then
+		If Not sys_debug_fullstring.IndexOf("noNTCS", StringComparison.CurrentCultureIgnoreCase) >= 0 Then
 			ntcs_getBaseInfos()
 		End If
 		Dim l As Object = encrypt(GhostLic.CustomerNumber)
@@ -22,8 +22,9 @@ Partial Module TaskFX
 		ServicePointManager.Expect100Continue = True
 		ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 		Dim strZipPath As String = String.Empty
+		Dim ghostupdate As VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient = Nothing
 		Try
-			Dim ghostupdate = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
+			ghostupdate = New VALNENEXGhostSupport.VALNENEXGhostSupportServicePortTypeClient
 			Dim customer As New VALNENEXGhostSupport.Customer
 			customer.AppID = My.Application.Info.ProductName
 			customer.AppVersion = GhostLic.Version
@@ -225,6 +226,10 @@ Partial Module TaskFX
 			NETConn = Nothing
 			taskSetNewStartzeit(TaskID, 15, 0)
 			Exit Sub
+		Finally
+			If ghostupdate IsNot Nothing Then
+				ghostupdate.Abort()
+			End If
 		End Try
 		NETConn = Nothing
 

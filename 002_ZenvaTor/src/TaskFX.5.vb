@@ -61,9 +61,9 @@ Partial Module TaskFX
                 Return 0
             Else
                 ' The new entry is added before the current row is deleted, so the work stays
-                ' queued under a new TaskID. The fields after BArt are passed empty up to
+                ' queued under a new TaskID. The fields after verfnr are passed empty up to
                 ' beschart.
-                add2TaskList({"warten", 0, Now(), "Databox p.a. Steuerakt {" & BArt & ", " & Jahr & ", " & FaStNr & ", " & firma & ", " & beschdat & "}", "zur Taskliste hinzugefügt"}, "start_finon_dbxpastakt" & ";" & FaStNr & ";" & firma & ";" & Jahr & ";" & BArt & ";;;;" & beschart & ";" & beschdat, False, "", False, False, quelle)
+                add2TaskList({"warten", 0, Now(), "Databox p.a. Steuerakt {" & BArt & ", " & Jahr & ", " & FaStNr & ", " & firma & ", " & beschdat & "}", "zur Taskliste hinzugefügt"}, "start_finon_dbxpastakt" & ";" & FaStNr & ";" & firma & ";" & Jahr & ";" & BArt & ";" & verfnr & ";;;" & beschart & ";" & beschdat, False, "", False, False, quelle)
                 ' Single quotes are doubled because TaskID is placed inside an SQL string literal.
                 dbGHOST.execSQL("delete from tasks where taskid='" & Replace(TaskID, "'", "''") & "';")
                 doLogDbg("Databox p.a. Task wurde erfolgreich neu hinzugefügt! {Firma: " & firma & " (" & Jahr & "," & BArt & ") " & FaStNr & "}", "FinOn")
@@ -99,7 +99,7 @@ Partial Module TaskFX
                     If res <> firma Then
                         firma = res
                         doLogDbg("Databox p.a. Firma mit Zustellvollmacht wurde neu ermittelt und Task korrigiert!", "FinOn")
-                        add2TaskList({"warten", 0, Now(), "Databox p.a. Steuerakt {" & BArt & ", " & Jahr & ", " & FaStNr & ", " & firma & ", " & beschdat & "}", "zur Taskliste hinzugefügt"}, "start_finon_dbxpastakt" & ";" & FaStNr & ";" & firma & ";" & Jahr & ";" & BArt & ";;;;" & beschart & ";" & beschdat, False, "", False, False, quelle)
+                        add2TaskList({"warten", 0, Now(), "Databox p.a. Steuerakt {" & BArt & ", " & Jahr & ", " & FaStNr & ", " & firma & ", " & beschdat & "}", "zur Taskliste hinzugefügt"}, "start_finon_dbxpastakt" & ";" & FaStNr & ";" & firma & ";" & Jahr & ";" & BArt & ";" & verfnr & ";;;" & beschart & ";" & beschdat, False, "", False, False, quelle)
                         dbGHOST.execSQL("delete from tasks where taskid='" & Replace(TaskID, "'", "''") & "';")
                         doLogDbg("Databox p.a. Task wurde erfolgreich neu hinzugefügt! {Firma: " & firma & " (" & Jahr & "," & BArt & ") " & FaStNr & "}", "FinOn")
                         Return False
@@ -229,9 +229,9 @@ Partial Module TaskFX
             von = Format(DateAdd(DateInterval.Day, -1, Now()), "yyyy-MM-dd 00:00:00")
             doLogDbg("prüfe auf neu eingelangte Bescheide seit (Vortag): " & von, "AutoZahlungsplan")
         End If
-        ' The next start time is saved, truncated to the minute, before the query runs. It is
-        ' saved even when login or the query fails, so the next run starts from this run's time.
-        dbGHOST.saveSetting("hide_sys_ds_autozp", Format(Now(), "yyyy-MM-dd HH:mm:00"))
+        ' The next start time is taken, truncated to the minute, before the query runs. It is
+        ' saved only when the query returns data, so a failed run is repeated from the same time.
+        Dim bis As String = Format(Now(), "yyyy-MM-dd HH:mm:00")
 
         Dim zps() As TBMDGhostZahlungsplanObj = Nothing
 
@@ -247,6 +247,7 @@ Partial Module TaskFX
             Return 0
 
         End If
+        dbGHOST.saveSetting("hide_sys_ds_autozp", bis)
         Dim wh As Integer = 0
         updateTaskProgressVal(TaskID, wh)
         Dim wh_c As Integer = zps.Length

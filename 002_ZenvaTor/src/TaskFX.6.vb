@@ -101,7 +101,7 @@ Partial Module TaskFX
                     ' were already queued earlier in this run.
                     If IsNothing(bparr) Then GoTo fehlerabbruch
                     Dim cnt As Integer = bparr.Length
-                    doLogDbg("Autoverbuchen Treffer Jahr - Anzahl:" & cnt + 1)
+                    doLogDbg("Autoverbuchen Treffer Jahr - Anzahl:" & cnt)
                     For buchloop = 0 To cnt - 1
                         bp = bparr(buchloop)
                         ' Only entries with a BuchungsKz above zero are queued. Any non-empty 5x
@@ -119,7 +119,7 @@ Partial Module TaskFX
                     bparr = ntcs_getBuchungsParam(2, calcdate)
                     If IsNothing(bparr) Then GoTo fehlerabbruch
                     cnt = bparr.Length
-                    doLogDbg("Autoverbuchen Treffer Quartal - Anzahl:" & cnt + 1)
+                    doLogDbg("Autoverbuchen Treffer Quartal - Anzahl:" & cnt)
                     For buchloop = 0 To cnt - 1
                         bp = bparr(buchloop)
                         If bp.BuchungsKz > 0 Then
@@ -135,7 +135,7 @@ Partial Module TaskFX
                     bparr = ntcs_getBuchungsParam(1, calcdate)
                     If IsNothing(bparr) Then GoTo fehlerabbruch
                     cnt = bparr.Length
-                    doLogDbg("Autoverbuchen Treffer Monat - Anzahl:" & cnt + 1)
+                    doLogDbg("Autoverbuchen Treffer Monat - Anzahl:" & cnt)
                     For buchloop = 0 To cnt - 1
                         bp = bparr(buchloop)
                         If bp.BuchungsKz > 0 Then
@@ -151,7 +151,7 @@ Partial Module TaskFX
                     bparr = ntcs_getBuchungsParam(2, calcdate)
                     If IsNothing(bparr) Then GoTo fehlerabbruch
                     Dim cnt As Integer = bparr.Length
-                    doLogDbg("Autoverbuchen Treffer Quartal - Anzahl:" & cnt + 1)
+                    doLogDbg("Autoverbuchen Treffer Quartal - Anzahl:" & cnt)
                     For buchloop = 0 To cnt - 1
                         bp = bparr(buchloop)
                         If bp.BuchungsKz > 0 Then
@@ -165,7 +165,7 @@ Partial Module TaskFX
                     bparr = ntcs_getBuchungsParam(1, calcdate)
                     If IsNothing(bparr) Then GoTo fehlerabbruch
                     cnt = bparr.Length
-                    doLogDbg("Autoverbuchen Treffer Monat - Anzahl:" & cnt + 1)
+                    doLogDbg("Autoverbuchen Treffer Monat - Anzahl:" & cnt)
                     For buchloop = 0 To cnt - 1
                         bp = bparr(buchloop)
                         If bp.BuchungsKz > 0 Then
@@ -181,7 +181,7 @@ Partial Module TaskFX
                     bparr = ntcs_getBuchungsParam(1, calcdate)
                     If IsNothing(bparr) Then GoTo fehlerabbruch
                     Dim cnt As Integer = bparr.Length
-                    doLogDbg("Autoverbuchen Treffer Monat - Anzahl:" & cnt + 1)
+                    doLogDbg("Autoverbuchen Treffer Monat - Anzahl:" & cnt)
                     For buchloop = 0 To cnt - 1
                         bp = bparr(buchloop)
                         If bp.BuchungsKz > 0 Then
@@ -241,6 +241,7 @@ fehlerabbruch:
                 If OnlineValues.Length = 0 Then
                     setTaskStatus(TaskID, "FEHLER!", "ABBRUCH! Keine FinOn Zugangsdaten!", "stop")
                     doLogErr("Keine Firmen mit FinOn Zugang gefunden!")
+                    ntcs_logout()
                     ' An empty company list aborts before any portal access, and the function
                     ' keeps returning False.
                     GoTo fehlerabbruch

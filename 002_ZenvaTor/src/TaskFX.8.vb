@@ -214,6 +214,7 @@ Partial Module TaskFX
                 ' No numbers means nothing to sync. The query date is not saved, so the next run
                 ' retries.
                 If anzFirmen = 0 Then
+                    setTaskStatus(TaskID, "FEHLER!", "Keine Firmenbuchnummern vorhanden!", "stop", "")
                     Return False
                 End If
 
@@ -331,9 +332,10 @@ Partial Module TaskFX
                     Return False
                 End If
 
-                ' Rows still below 2 are those whose add or remove call failed. A number still in
-                ' the NTCS list is inserted again as new on the next run.
-                dbGHOST.execSQL("delete from firmencompass where flag<2;", "", False)
+                ' Rows still at 1 are those whose add call failed. A number still in the NTCS list
+                ' is inserted again as new on the next run. Rows still at 0 stay, so their removal
+                ' is retried.
+                dbGHOST.execSQL("delete from firmencompass where flag=1;", "", False)
                 ' Every flag is 0 from here. The flag>0 query below finds only rows marked by the
                 ' calls made in between.
                 dbGHOST.execSQL("update firmencompass set flag=0;", "", False)
@@ -354,6 +356,10 @@ Partial Module TaskFX
 
                     fc.logout()
 
+                Else
+                    setTaskStatus(TaskID, "FEHLER!", "Firmencompass Loginfehler!", "stop", "")
+                    doLogErr("Loginfehler!", "Firmencompass", False, "Debug")
+                    Return False
                 End If
 
                 setTaskStatus(TaskID, "läuft", "Prüfe auf Änderungen...", "run", "")
@@ -532,10 +538,18 @@ Partial Module TaskFX
                         doLogErr("ACHTUNG! Verarbeitung fehlerhaft! Änderungen gefunden aber in Datenbank nicht markiert!", "Firmencompass", False, "Debug")
                     End If
 
+                Else
+                    setTaskStatus(TaskID, "FEHLER!", "NTCS Loginfehler!", "stop", "")
+                    doLogErr("NTCS Loginfehler!", "Firmencompass", False, "Debug")
+                    Return False
                 End If
+            Else
+                setTaskStatus(TaskID, "FEHLER!", "NTCS Loginfehler!", "stop", "")
+                doLogErr("NTCS Loginfehler!", "Firmencompass", False, "Debug")
+                Return False
             End If
 
-            ' This point is also reached when the first NTCS login fails, so that day is saved as
+            ' This point is reached only after the run has gone through, so that day is saved as
             ' done.
             rc = True
             ' FC_queryDate is today, so the next run starts its range tomorrow.

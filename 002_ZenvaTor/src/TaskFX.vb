@@ -282,7 +282,7 @@ Partial Module TaskFX
     End Function
 
     Function getTaskErrorTXT(ByVal TaskID As Long) As String
-        Dim rtn As String = ""
+        Dim rtn As Object = ""
         Dim rs As DataSet = dbGHOST.getDS("select errordescription from tasks where taskid='" & TaskID & "';")
         If Not rs Is Nothing Then rtn = rs.Tables(0).Rows(0).ItemArray(0)
         Return n2s(rtn)

@@ -126,7 +126,7 @@ Public Class WeBeKu
     Public Function getMessage() As messageDetails()
         Dim idx As Integer = -1
 
-        ' Holds at most six messages; idx is the last filled slot.
+        ' Grows as messages are added; idx is the last filled slot.
         Dim messages() As messageDetails = New messageDetails(5) {}
 
         Try
@@ -145,6 +145,7 @@ Public Class WeBeKu
 
                 If Not (msg.Contains("ID Austria") Or msg.Contains("umfrage") Or msg.Contains("Feedback")) Then
                     idx = idx + 1
+                    ReDim Preserve messages(idx)
                     messages(idx) = New messageDetails
 
                     ' An entry without a class attribute throws here; the catch below keeps
@@ -509,7 +510,7 @@ Public Class WeBeKu
         ' percent-encoded. The fields are then joined with the False flag of makeURLString,
         ' unlike the login form. Changing either the escaping or the flag changes what the
         ' portal receives.
-        SAMLResponse = SAMLResponse.Replace("+", "%2B").Replace("=", "%3B").Replace(vbCrLf, "%0D%0A")
+        SAMLResponse = SAMLResponse.Replace("+", "%2B").Replace("=", "%3D").Replace(vbCrLf, "%0D%0A")
 
         inet.setArrField(frmFields, "SAMLResponse", SAMLResponse, "")
         inet.setArrField(frmFields, "RelayState", "https%3A%2F%2Fwww.sozialversicherung.at%2Fwebeku%2F", "")

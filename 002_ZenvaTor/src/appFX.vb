@@ -93,8 +93,8 @@ Public Class appFX
             Do While True
 
                 ' Only the first row is used: the open or repeating, non-idle task with the
-                ' earliest start. Each call handles at most one task. tessql stays empty, so every
-                ' retry runs the same query.
+                ' earliest start. Each call handles at most one task. tessql collects tasks whose
+                ' details could not be read, so a retry skips them.
                 Dim prizwds As DataSet = dbGHOST.getDS($"select * from tasks where ((closedat Is Null or repeat>0) and state<>'idle' {tessql}) order by start asc;")
                 If prizwds Is Nothing Then Exit Do
 
@@ -105,6 +105,7 @@ Public Class appFX
                     Exit Do
                 Else
                     doLogErr("Details zu TaskID {" & TaskID & "} konnten nicht gelesen werden.", , , )
+                    tessql &= " and taskid<>'" & TaskID & "'"
                     ' Waits 1 millisecond before reading the queue again.
                     Thread.Sleep(1)
                 End If
@@ -222,6 +223,7 @@ Public Class appFX
 
                             ElseIf tp = "start_webeku_Beitragskonto" Then
                                 If arrFX.Length > 7 Then
+                                    arrFX = Split(FX & ";;;;", ";")
                                     Dim x = start_webeku_Beitragskonto24(TaskID, getLong(arrFX(1)), arrFX(2), arrFX(3), arrFX(4), arrFX(5), arrFX(6), arrFX(7), arrFX(8), arrFX(9), arrFX(10), arrFX(11))
                                 Else
                                     Dim x = start_webeku_Beitragskonto24(TaskID, getLong(arrFX(1)), arrFX(2), arrFX(3), arrFX(4), arrFX(5), arrFX(6), 0, "", "", "", "")
@@ -248,7 +250,8 @@ Public Class appFX
 
                             ElseIf tp = "start_finon_databox" Then
                                 Dim freq, dbxjahr As Object : freq = "" : dbxjahr = ""
-                                If arrFX.Length > 1 Then freq = arrFX(1) : dbxjahr = arrFX(2)
+                                If arrFX.Length > 1 Then freq = arrFX(1)
+                                If arrFX.Length > 2 Then dbxjahr = arrFX(2)
                                 Dim x = start_FinOn_Databox(TaskID, freq, dbxjahr, quelle)
 
 
@@ -261,14 +264,16 @@ Public Class appFX
 
                                 Else
                                     Dim freq, dbxjahr As Object : freq = "" : dbxjahr = ""
-                                    If arrFX.Length > 1 Then freq = arrFX(1) : dbxjahr = arrFX(2)
+                                    If arrFX.Length > 1 Then freq = arrFX(1)
+                                    If arrFX.Length > 2 Then dbxjahr = arrFX(2)
                                     Dim x = start_FinOn_databox_binfo(TaskID, freq, dbxjahr, quelle)
 
                                 End If
 
                             ElseIf tp = "start_finon_databox_pa" Then
                                 Dim freq, dbxjahr As Object : freq = "" : dbxjahr = ""
-                                If arrFX.Length > 1 Then freq = arrFX(1) : dbxjahr = arrFX(2)
+                                If arrFX.Length > 1 Then freq = arrFX(1)
+                                If arrFX.Length > 2 Then dbxjahr = arrFX(2)
                                 ' When BINFO is enabled it runs before the p.a. handler. The p.a.
                                 ' handler runs in either case.
                                 If finon_BINFO_DataboxPA Then

@@ -156,6 +156,15 @@ Public Class QueueJobTests
     End Sub
 
     <Fact>
+    Public Sub ProcessTasks_PassesOverATaskWhoseDetailsCannotBeRead()
+        Sql(dir, "insert into tasks (taskid,repeat,start,orgstart,fx,state) values('1',0,'2020-01-01 00:00:00','2020-01-01 00:00:00','start_readsettings','warten');")
+        Dim run As New Threading.Thread(Sub() Call New appFX().processTasks()) With {.IsBackground = True}
+        run.Start()
+        Assert.True(run.Join(30000))
+        Assert.Equal("warten", Sql(dir, "select state from tasks where taskid='1';"))
+    End Sub
+
+    <Fact>
     Public Sub WaitForNtcsTask_EndsOnceTheServerAnswers()
         Task_waitForNTCS()
         Call New appFX().processTasks()

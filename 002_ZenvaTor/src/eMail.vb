@@ -17,6 +17,7 @@ Public Class eMail
 
         If isvalidSetting(sys_smtp_user) = False Then
             doLogErr("SMTP User und/oder Passwort nicht ausgefüllt!", "", False, "Debug")
+            Message.Dispose()
             Return False
         End If
 
@@ -65,17 +66,20 @@ Public Class eMail
             Message.Body = mail_body
             Client.Send(Message)
             Message.Dispose()
+            Client.Dispose()
             doLogDbg("Mail erfolgreich versendet an " & xa & ".", "", "Debug", False)
             Return True
         Catch ex As SmtpException
             doLogErr("Exception:" & ex.Message, "", False, "Debug")
             If ex.InnerException IsNot Nothing AndAlso ex.InnerException.Message <> "" Then doLogErr("iException:" & ex.InnerException.Message, "", False, "Debug")
             Message.Dispose()
+            Client.Dispose()
             Return False
         Catch ex As Exception
             doLogErr("Exception:" & ex.Message, "", False, "Debug")
             If ex.InnerException IsNot Nothing AndAlso ex.InnerException.Message <> "" Then doLogErr("iException:" & ex.InnerException.Message, "", False, "Debug")
             Message.Dispose()
+            Client.Dispose()
             Return False
 
         End Try

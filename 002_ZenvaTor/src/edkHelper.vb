@@ -270,7 +270,7 @@ Public Class edkHelper
                     ortv = AdressVollstaendig(j).SubStr(5).Trim
                     streetw = cleanStreet(AdressVollstaendig(j - 1))
                     xi = streetw.IndexOf(",")
-                    If xi > -1 Then streetw = streetw.SubStr(0, xi - 1).Trim
+                    If xi > -1 Then streetw = streetw.SubStr(0, xi).Trim
                     akt = True
 
                 ElseIf akt = True AndAlso akt2 = False AndAlso _
@@ -299,7 +299,7 @@ Public Class edkHelper
                         Else
                             streetb = cleanStreet(AdressVollstaendig(j - 1))
                             xi = streetb.IndexOf(",")
-                            If xi > -1 Then streetb = streetb.SubStr(0, xi - 1).Trim
+                            If xi > -1 Then streetb = streetb.SubStr(0, xi).Trim
                             akt2 = True
                         End If
                     End If
@@ -334,7 +334,7 @@ Public Class edkHelper
         If j > -1 Then
             Dim j2 = AdrName.IndexOf(")", j, AdrName.Length - j)
             If j > 1 Then
-                AdrName = AdrName.SubStr(0, j - 2) & AdrName.SubStr(j2 + 1)
+                AdrName = AdrName.SubStr(0, j).TrimEnd & AdrName.SubStr(j2 + 1)
             Else
                 AdrName = AdrName.SubStr(j2 + 1)
             End If
@@ -348,7 +348,7 @@ Public Class edkHelper
         ' dropped.
         j = AdrName.IndexOf(",")
         If j > -1 Then
-            AdrName = AdrName.SubStr(0, j - 1).Trim
+            AdrName = AdrName.SubStr(0, j).Trim
         End If
 
 
@@ -358,7 +358,7 @@ Public Class edkHelper
             If j = 1 Then
                 streetw = streetw.SubStr(j2 + 1).Trim
             Else
-                streetw = streetw.SubStr(0, j - 2).Trim & streetw.SubStr(j2 + 1).Trim
+                streetw = (streetw.SubStr(0, j).Trim & " " & streetw.SubStr(j2 + 1).Trim).Trim
             End If
         End If
 
@@ -520,7 +520,9 @@ Public Class edkHelper
                     ElseIf Titel = "Vorname" Then
                         addr2 = Text
                         sHandle = sHandle & " " & BR2TZ(addr2)
-                        addr2 = addr2.SubStr(0, BR2TZ(addr2).IndexOf(";"))
+                        Dim vn = BR2TZ(addr2)
+                        addr2 = vn
+                        If vn.IndexOf(";") > -1 Then addr2 = vn.SubStr(0, vn.IndexOf(";"))
 
                     ElseIf Titel = "Masseverwalter" Then
                         MasseV = BR2TZ(Text)

@@ -44,6 +44,7 @@ Public Class EdikteFirmencompassTests
         Assert.True(start_edikte(id))
         Assert.Equal({"Alpen Bau KG", "Beispiel Anna", "Berger Franz"}, dbGHOST.getDS("select sname from edikte order by sname;").Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
         Assert.Equal("98765z", Sql(dir, "select fn from edikte where sname='Alpen Bau KG';"))
+        Assert.Equal("Landstraße 12", Sql(dir, "select strasse from edikte where sname='Beispiel Anna';"))
         Assert.Equal(Today.ToString("dd.MM.yyyy"), dbGHOST.getSetting("hide_sys_ds_edikte"))
         For Each f In {"e819_36S12_26k.pdf", "e451_5S88_26p.pdf", "e811_12S40_26w.pdf"}
             Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "edikte", f)))

@@ -202,8 +202,8 @@ Partial Public Class FinOn
         Dim fname As String = ""
         Dim i As Object = 0
         Dim dokart As String = "Bescheid"
-        Try
-            For i = 0 To filecount - 1
+        For i = 0 To filecount - 1
+            Try
                 If files.Item(i) <> "" Then
                     fname = files.Item(i)
                     Dim bI As New BescheidInfo
@@ -269,11 +269,11 @@ Partial Public Class FinOn
                         doLogErr(dokart & " kann nicht zugeordnet werden: {" & fname & "}", "", False, "Debug")
                     End If
                 End If
-            Next
-        Catch ex As Exception
-            doLogErr("Array i:" & i & " mf:" & filecount & "; " & ex.Message, "", True, "Debug")
-            doLogErr("Exception:" & ex.Message, "", False, "Debug")
-        End Try
+            Catch ex As Exception
+                doLogErr("Array i:" & i & " mf:" & filecount & "; " & ex.Message, "", True, "Debug")
+                doLogErr("Exception:" & ex.Message, "", False, "Debug")
+            End Try
+        Next
         ntcs_logout()
 
         Dim fcnt = False

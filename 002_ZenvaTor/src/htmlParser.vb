@@ -282,13 +282,14 @@ Public Class htmlParser
                 Else
                     tagInfo = New htmlTag
                 End If
-                tpos = InStr(tpos + 1, htmldata, ts, CompareMethod.Text)
-                If cspos IsNot Nothing Then
-                    cspos = cspos + tpos
+                gpos = InStr(tpos + 1, htmldata, ts & ">", CompareMethod.Text)
+                tpos = InStr(tpos + 1, htmldata, ts & " ", CompareMethod.Text)
+                If tpos = 0 Or (tpos > 0 And gpos > 0 And gpos < tpos) Then
+                    tpos = gpos
                 End If
             Loop
         End If
-        Return tagInfo
+        Return New htmlTag
     End Function
 
     Public Function getFormData(ByVal htmldata, formName)

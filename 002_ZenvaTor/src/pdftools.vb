@@ -401,8 +401,8 @@ Public Class pdftools
     Private Function getBlocks(ByRef PDFDoc As UglyToad.PdfPig.PdfDocument, ByVal pageNr As Integer)
         Try
             Dim page As UglyToad.PdfPig.Content.Page = PDFDoc.GetPage(pageNr)
-            Dim woerter As Object = UglyToad.PdfPig.DocumentLayoutAnalysis.WordExtractor.NearestNeighbourWordExtractor.Instance.GetWords(page.Letters)
-            If woerter.length > 0 Then
+            Dim woerter As IEnumerable(Of UglyToad.PdfPig.Content.Word) = UglyToad.PdfPig.DocumentLayoutAnalysis.WordExtractor.NearestNeighbourWordExtractor.Instance.GetWords(page.Letters)
+            If woerter.Any Then
                 Return UglyToad.PdfPig.DocumentLayoutAnalysis.PageSegmenter.DocstrumBoundingBoxes.Instance.GetBlocks(woerter)
             Else
                 Return Nothing

@@ -367,7 +367,7 @@ Public Class sqlApp
                             ' description counts as empty.
                             If sinfo <> tiptext Then
                                 doLogDbg($"Beschreibung von Setting {ekey} aktualisiert.", "", "Debug", False)
-                                execSQL($"update settings set info='{tipsql}' where(ekey like '{ekeysql}%');")
+                                execSQL($"update settings set info='{tipsql}' where(ekey like '{ekeysql}');")
                             End If
                         Else
                             'Nicht vorhanden, initialisieren...
@@ -678,7 +678,7 @@ Public Class sqlApp
         ' IIf yields the strings 'true' and 'false' here, not Booleans.
         sys_firmenbuch_historisch = IIf(mys = "ja", "true", "false")
         sys_firmenbuch_benutzer = LCase(getSetting("sys_firmenbuch_benutzer", "", False, "s", "Benutzer Firmenbuch"))
-        sys_firmenbuch_passwort = LCase(getSetting("sys_firmenbuch_passwort", "", True, "s", "Passwort Firmenbuch"))
+        sys_firmenbuch_passwort = getSetting("sys_firmenbuch_passwort", "", True, "s", "Passwort Firmenbuch")
 
         zu_databox_frist_dokkat = getSetting("zu_databox_frist_dokkat", "", False, "s", "Databox Aufgaben Dokumenten Kategorie")
         zu_databox_abfrage_art = getSetting("zu_databox_abfrage_art", "U", False, "s", "Databox Abfrageart (A-lle,U-ngelesen,G-elesen)")
@@ -1091,7 +1091,7 @@ Public Class sqlApp
             doStartLog("Dokumenten-Basispfad (" & dok_basispfad & ") prüfen...", False)
             ' An unusable document base path does not stop the start; it falls back to the
             ' application folder.
-            If checkDir(dok_basispfad) = False Then
+            If checkDir(dok_basispfad & "\") = False Then
                 dok_basispfad = getAppPath()
                 doStartLog("ACHTUNG: Dokumenten Basispfad/Laufwerk) ist ungültig! Wird auf Defaultwert {" & dok_basispfad & "} gesetzt!", False)
             End If

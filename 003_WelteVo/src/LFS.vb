@@ -58,7 +58,7 @@ Public Class LFS
             Else
                 MsgBox("Logdateien erfolgreich gesendet!" & vbNewLine & "Bitte setzen Sie sich für weitere Schritte mit dem Support in Verbindung!" & vbNewLine & "Es erfolgt KEINE automatische Kontaktaufnahme!", MsgBoxStyle.Information, "Logdateien senden")
             End If
-            sf = True
+            sf = p
         Catch ex As Exception
             doLog(ex.Message, False)
             Cursor.Current = Cursors.Default

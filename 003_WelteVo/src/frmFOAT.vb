@@ -46,6 +46,7 @@ Public Class frmFOAT
     ' Focus is restored by position, not by id, so after a sort or delete the same index can land
     ' on a different row.
     Dim foidx As Integer = -1
+    If Not dbConnected Then Exit Sub
 
     Try
       ' FocusedItem is Nothing until a row has had focus, so the error is ignored and foidx stays
@@ -55,6 +56,7 @@ Public Class frmFOAT
     End Try
 
     lv.BeginUpdate()
+    Try
     lv.Items.Clear()
 
     rs = sqlCom.ExecuteReader
@@ -84,11 +86,15 @@ Public Class frmFOAT
       lv.Items(foidx).Selected = True
       lv.Items(foidx).EnsureVisible()
     End If
-    lv.EndUpdate()
+    Finally
+      If rs IsNot Nothing Then rs.Close()
+      lv.EndUpdate()
+    End Try
 
 
   End Sub
   Private Sub lv_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lv.ColumnClick
+    If Not dbConnected Then Exit Sub
     Dim ColumnNumber As Integer = e.Column
     ' The column key, not the header text, must match the table's field name.
     Dim strSort As String = "`" + lv.Columns.Item(ColumnNumber).Name + "`"

@@ -1,7 +1,7 @@
 Public Class frmList
 
     Public zoomColumn = -1
-    Public mIntSelectedCol As Integer
+    Public mIntSelectedCol As Integer = -1
     Public enaDblClick As Boolean
 
     ''' <summary>
@@ -92,13 +92,14 @@ Public Class frmList
 
     Private Sub ZoomToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuZoom.Click
         ' Zoom does nothing until the caller sets zoomColumn to 0 or higher.
-        If zoomColumn > -1 Then
+        If zoomColumn > -1 And lv.SelectedItems.Count > 0 Then
             frmZoom.txt.Text = lv.SelectedItems(0).SubItems.Item(zoomColumn).text
             showMDI(frmZoom, True)
         End If
     End Sub
 
     Private Sub mnuAbgabenkonto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAbgabenkonto.Click
+        If lv.SelectedItems.Count = 0 Then Exit Sub
         Dim klnr As Object = Replace(Replace(lv.SelectedItems(0).SubItems(1).Text, "/", ""), " ", "")
         If soap_enabled Then
             taskID = GHOST.FinOnAbfrage(klnr)
@@ -118,7 +119,7 @@ Public Class frmList
                 Dim str As New IO.FileStream(fname, IO.FileMode.Create, IO.FileAccess.Write)
                 ' The file is written in Windows-1252 with a semicolon between fields and CRLF at
                 ' each line end.
-                Dim writer As New IO.StreamWriter(str, System.Text.Encoding.GetEncoding("Windows-1252"))
+                Using writer As New IO.StreamWriter(str, System.Text.Encoding.GetEncoding("Windows-1252"))
                 For Each ch As ColumnHeader In lv.Columns
                     ' Columns with width 0 are left out, in the header and in every row, so header
                     ' and values stay aligned.
@@ -145,12 +146,12 @@ Public Class frmList
                             Else
                                 row = True
                             End If
-                            writer.Write(lv.Items.Item(i).SubItems.item(c).text)
+                            If c < lv.Items.Item(i).SubItems.Count Then writer.Write(lv.Items.Item(i).SubItems.item(c).text)
                         End If
                     Next
                     writer.Write(Chr(13) & Chr(10))
                 Next
-                writer.Close()
+                End Using
                 MsgBox("Tabelle erfolgreich exportiert!", MsgBoxStyle.Information, "Export")
             End If
         End If
@@ -217,6 +218,7 @@ Public Class frmList
             str = str & vbCrLf
             str = ""
             ' Only the selected row is put on the clipboard, without the header line.
+            If lv.SelectedItems.Count = 0 Then Exit Sub
             Dim i = lv.SelectedItems(0).Index
 
             f = False

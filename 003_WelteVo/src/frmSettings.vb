@@ -278,7 +278,7 @@ Public Class frmSettings
         For i = 0 To rows.Length - 1
             Dim group As Object = rows(i).Item(0).ToString.Split("_")(0)
             ' SVS keys are shown by the fixed SVS tabs, so no tab is made for the SVS prefix.
-            If group <> "SVS" And group <> lastg Then
+            If group <> "SVS" And group <> lastg And Not mylist.Contains(CStr(group)) Then
                 mylist.Add(group)
             End If
             lastg = group
@@ -618,15 +618,14 @@ Public Class frmSettings
     End Sub
 
     ''' <summary>
-    ''' Copies an edit to the other copy of the row. From a category tab, that is the search tab.
-    ''' From the search tab, it is the first category tab holding the key. IndexOfKey works because
-    ''' each item's Name is its ekey.
+    ''' Copies an edit to the other copies of the row. From a category tab, that is the search tab
+    ''' and every category tab holding the key. From the search tab, it is every category tab
+    ''' holding the key. IndexOfKey works because each item's Name is its ekey.
     ''' </summary>
     Private Sub updateTabItem(ekey As String, tag As String, txt As String)
         Dim column As Integer = tc.TabPages.Count - 1
         Dim tabPge As Integer = 1
         If tc.SelectedIndex > 0 Then
-            column = 0
             tabPge = 0
         End If
         For y = tabPge To column
@@ -636,7 +635,6 @@ Public Class frmSettings
             If i > -1 Then
                 lvx.Items(i).SubItems(1).Tag = tag
                 lvx.Items(i).SubItems(1).Text = txt
-                Exit For
             End If
         Next
     End Sub

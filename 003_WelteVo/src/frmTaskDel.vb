@@ -75,7 +75,7 @@ Public Class frmTaskDel
             .Add(5000, "monatlich")
         End With
 
-        refreshList()
+        If dbConnected Then refreshList()
     End Sub
     Sub refreshList()
         Dim lastindex As Integer = -1
@@ -90,6 +90,7 @@ Public Class frmTaskDel
         End Try
         Me.Text = "Gelöschte Tasks (" & Format(Now, "HH:mm:ss") & ")" & addTitle
         lv.BeginUpdate()
+        Try
         lv.Items.Clear()
         rs = sqlCom.ExecuteReader
         Do While rs.Read
@@ -104,7 +105,7 @@ Public Class frmTaskDel
                     lvsi(i) = New ListViewItem.ListViewSubItem With {.Name = CStr(i + 1)}
                 Next
                 lvsi(1).Text = rs.Item("start")
-                lvsi(1).Tag = Format(lvsi(2).Text, "yyyy-MM-dd HH:mm")
+                lvsi(1).Tag = Format(rs.Item("start"), "yyyy-MM-dd HH:mm")
                 closedat = rs.Item("closedat")
                 If Not IsDBNull(closedat) Then
                     closedat = Format(closedat, "yyyy-MM-dd HH:mm")
@@ -134,11 +135,15 @@ Public Class frmTaskDel
             lv.Items.Item(lastindex).Selected = True
             lv.Items.Item(lastindex).EnsureVisible()
         End If
-        lv.EndUpdate()
+        Finally
+            If rs IsNot Nothing Then rs.Close()
+            lv.EndUpdate()
+        End Try
     End Sub
 
 
     Private Sub lv_ColumnClick(sender As Object, e As System.Windows.Forms.ColumnClickEventArgs) Handles lv.ColumnClick
+        If Not dbConnected Then Exit Sub
         Dim cx As Integer = e.Column
         ' Column names match the database field names, and backticks mark a column-click sort. The
         ' default sort has none, so the first click on any column always sorts ascending.

@@ -75,7 +75,7 @@ Public Class frmTasklist
         wdh.Add(168, "wöchentlich")
         wdh.Add(5000, "monatlich")
 
-        refreshList()
+        If dbConnected Then refreshList()
 
 
     End Sub
@@ -94,6 +94,7 @@ Public Class frmTasklist
         End Try
         Text = "Taskliste (" & Format(Now, "HH:mm:ss") & ")" & addTitle
         lv.BeginUpdate()
+        Try
         lv.Items.Clear()
         rs = sqlCom.ExecuteReader()
 
@@ -109,7 +110,7 @@ Public Class frmTasklist
                     lvsi(i) = New ListViewItem.ListViewSubItem With {.Name = CStr(i + 1)}
                 Next
                 lvsi(1).Text = rs("start")
-                lvsi(1).Tag = Format(lvsi(2).Text, "yyyy-MM-dd HH:mm")
+                lvsi(1).Tag = Format(rs("start"), "yyyy-MM-dd HH:mm")
                 closedat = rs("closedat")
                 If Not IsDBNull(closedat) Then
                     closedat = Format(closedat, "yyyy-MM-dd HH:mm")
@@ -141,7 +142,10 @@ Public Class frmTasklist
             lv.Items(fii).Selected = True
             lv.Items(fii).EnsureVisible()
         End If
-        lv.EndUpdate()
+        Finally
+            If rs IsNot Nothing Then rs.Close()
+            lv.EndUpdate()
+        End Try
 
     End Sub
 
@@ -149,7 +153,11 @@ Public Class frmTasklist
         ' Pausing keeps ticks from piling up behind a slow query; re-enabling restarts the full
         ' 3000 ms interval.
         TimerTasks.Enabled = False
-        refreshList()
+        Try
+            refreshList()
+        Catch ex As Exception
+            doLog(ex.Message, False)
+        End Try
         TimerTasks.Enabled = True
     End Sub
 
@@ -169,6 +177,7 @@ Public Class frmTasklist
     End Sub
 
     Private Sub lv_ColumnClick(sender As Object, e As ColumnClickEventArgs) Handles lv.ColumnClick
+        If Not dbConnected Then Exit Sub
         Dim col = e.Column
         ' Column keys from Load double as SQL field names.
         Dim col_sql = "`" & lv.Columns(col).Name & "`"

@@ -96,13 +96,15 @@ Public Class sqlApp
     End Function
 
     Public Function getSetting(ByVal ekey, Optional ByVal defval = " ", Optional ByVal crypted = False, Optional ByVal typ = "s", Optional ByVal tiptext = "")
+        Dim dbsc As OleDbCommand = Nothing
+        Dim sdr As OleDbDataReader = Nothing
         Try
             getSetting = ""
-            Dim dbsc = sqlBMDGHOST.CreateCommand
+            dbsc = sqlBMDGHOST.CreateCommand
             ' LIKE makes % and _ in the key act as wildcards.
             dbsc.CommandText = "select entry,crypt from settings WHERE(ekey like ?) ;"
             dbsc.Parameters.AddWithValue("?", "" & ekey)
-            Dim sdr = dbsc.ExecuteReader
+            sdr = dbsc.ExecuteReader
             If sdr.Read = True Then
                 If Not sdr.Item(1) = 0 Then
                     getSetting = minCrypt(sdr.Item(0), False)
@@ -111,8 +113,9 @@ Public Class sqlApp
                 End If
                 sdr.Close()
             Else
-                ' On a miss, the default is inserted and this call returns "", not the default.
+                ' On a miss, the default is inserted and this call returns the default.
                 Dim dbb
+                getSetting = Trim(defval)
                 dbb = IIf(crypted, 1, 0)
                 sdr.Close()
                 dbsc.Dispose()
@@ -123,6 +126,8 @@ Public Class sqlApp
             sdr.Close()
             dbsc.Dispose()
         Catch ex As Exception
+            If sdr IsNot Nothing Then sdr.Close()
+            If dbsc IsNot Nothing Then dbsc.Dispose()
             doLog("getSetting: " & ex.Message, False)
         End Try
     End Function
@@ -143,8 +148,7 @@ Public Class sqlApp
     End Function
 
     Function addTask(ByRef items() As Object, fx As String) As Long
-        ' Two calls within one tick get the same task id.
-        Dim stamp = Now.Ticks
+        Dim stamp = TaskFX.getnextTaskID
 
         dbGHOST.execSQL("insert into tasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress) values('" & stamp & "'," & sqlNumber(items(1)) & "," & dt2ts(items(2)) & "," & dt2ts(items(2)) & ",'" & sqlText(items(3)) & "','" & sqlText(items(4)) & "','" & sqlText(fx) & "','" & sqlText(items(0)) & "'," & TaskStates.TaskNew & "," & TaskFX.TaskErrors.ErrorNone & ",0)")
         Return stamp

@@ -44,7 +44,7 @@ Public Class SqlAppTests
 
     <Fact>
     Public Sub GetSetting_StoresAMissingKeyEncryptedAndReadsItPlain()
-        Assert.Equal("", db.getSetting("sys_smtp_pass", "geheim", True))
+        Assert.Equal("geheim", db.getSetting("sys_smtp_pass", "geheim", True))
         Assert.Equal(minCrypt("geheim", True), Sql(dir, "select entry from settings where ekey='sys_smtp_pass' and crypt"))
         Assert.Equal("geheim", db.getSetting("SYS_SMTP_PASS"))
         Sql(dir, "insert into settings (ekey,entry,crypt) values('sys_export_delim',' ; ',0)")

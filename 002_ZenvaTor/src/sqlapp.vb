@@ -100,7 +100,7 @@ Public Class sqlApp
                 If sql.StartsWith("version:") Then
                     Dim newversion = Trim(sql.Substring(8))
                     Dim akuversion = GhostLic.DBVersion
-                    If akuversion < newversion Then Continue For
+                    If VerCompare(newversion, akuversion) = ">" Then Continue For
                     doLogDbg("Aktualisierung ist bereits vorhanden. Aktuelle DBVersion: " + akuversion, "APP.SQL", "Debug", False)
                     Return False
                 ElseIf sql.StartsWith("ntcsversion:") Then

@@ -223,7 +223,7 @@ Public Class sqlApp
                         aktversion = Trim(myRs(0))
                     End If
                     myRs.Close()
-                    If aktversion >= dbversion Then
+                    If VerCompare(CStr(dbversion), CStr(aktversion)) <> ">" Then
                         doLogUpd("Datei: " & filename & " -> Aktualisierung ist bereits vorhanden. Aktuelle DBVersion: " & aktversion, "APP.SQL")
                         Return -1
                     Else

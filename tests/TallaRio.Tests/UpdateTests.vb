@@ -49,6 +49,14 @@ Public Class UpdateTests
     End Sub
 
     <Fact>
+    Public Sub ExecSQLFile_ComparesVersionsAsNumbers()
+        newInstall()
+        Sql(dir, "update settings set entry='9' where ekey='hide_sys_dbversion';")
+        runScript("version:10;" & vbCrLf & "update settings set entry='10' where ekey='hide_sys_dbversion';" & vbCrLf)
+        Assert.Equal("10", Sql(dir, "select entry from settings where ekey='hide_sys_dbversion';"))
+    End Sub
+
+    <Fact>
     Public Sub ExecSQLFile_StopsAtAFailingStatementUnlessQuiet()
         newInstall()
         Assert.Equal(0, runScript("@quiet@insert into nosuchtable values(1);" & vbCrLf &

@@ -249,7 +249,7 @@ notreichbar:
                         customer.AppID = xmlAppID
                         customer.AppVersion = xmlAppVersion
                         customer.DBVersion = xmlDBVersion
-                        customer.Message = IIf(doErreichbar = False, "success", "failed")
+                        customer.Message = "failed"
                         customer.License = xmlLicense
                         customer.TList = tList
                         Try

@@ -1,5 +1,5 @@
 ' Stand-in for the tax office's web services at http://127.0.0.1:1336/fon/ws/session and /fon/ws/databox (the
-' addresses in ZenvaTor.exe.config): SOAP 1.1 as 002's clients FinOn_Session and FinOn_Databox send it. login checks
+' addresses in ZenvaTor.exe.config): SOAP 1.1 as ZenvaTor's clients FinOn_Session and FinOn_Databox send it. login checks
 ' the web-service user and PIN of data/finon.xml and hands out a session id; getDatabox lists the teilnehmer's
 ' databox entries delivered in the asked period (and of the asked kind); getDataboxEntry hands out the entry's file as
 ' base64, made at request time by FinOnFiles. Wrong credentials or an unknown session answer a non-zero rc.

@@ -1,7 +1,7 @@
 ' Stand-in for the accounting server's SOAP interface IBMDSOAPGhost ("NTCS") at http://127.0.0.1:1222/soap/IBMDSOAPGhost
-' (setting sys_NTCS_SOAP_Service): RPC/encoded SOAP 1.1 as 002's proxy BMDNTCSSOAP sends it. It answers the operations
+' (setting sys_NTCS_SOAP_Service): RPC/encoded SOAP 1.1 as ZenvaTor's proxy BMDNTCSSOAP sends it. It answers the operations
 ' the code calls from data/ntcs.xml. Login hands out sessions; any other call without a valid one gets the fault
-' "1009: Keine Session". Credentials go out crypt99-encrypted (hex) with the login's password, as 002's bmdecrypt reads
+' "1009: Keine Session". Credentials go out crypt99-encrypted (hex) with the login's password, as ZenvaTor's bmdecrypt reads
 ' them. What the code creates or sends (tasks, documents, deadlines, batches, bookings, payments, address and power
 ' of attorney updates) is stored as OutDir/ntcs/<operation>_<n>.xml, a document's binary beside it. Licences: refused.
 Imports System.IO
@@ -189,7 +189,7 @@ Public Class NtcsServer
         Return f
     End Function
 
-    ' The hex form 002's bmdecrypt reads, made with the product's own GHCrypt99.
+    ' The hex form ZenvaTor's bmdecrypt reads, made with the product's own GHCrypt99.
     Private Shared Function crypt99(s As String, key As String) As String
         Dim r As Object = Nothing
         Call New ZenvaTor.GHCrypt99().crypt99(s, key, r, True)

@@ -1,9 +1,9 @@
-' Stand-in for the social-insurance portal hosts, served through HttpsProxy under the host names of 002's WeBeKu.vb:
+' Stand-in for the social-insurance portal hosts, served through HttpsProxy under the host names of ZenvaTor's WeBeKu.vb:
 ' the USP login (mein.usp.gv.at: participant/user/PIN or ID Austria), its hand-over to www.sozialversicherung.at
 ' (www.usp.gv.at applikation-flow: a form with a SAMLResponse), the contribution accounts of WEBEKU (bookings as page,
 ' CSV or PDF; headcount reports asked for and then fetched from the box) and the SVS cockpit (clients of an organisation,
 ' their balances and documents, as XML), and the logouts (www.usp.gv.at, sso.sozialversicherung.at). All answers are
-' computed from data/sozialversicherung.xml and the request; PDFs are made at request time with 002's PDF class.
+' computed from data/sozialversicherung.xml and the request; PDFs are made at request time with ZenvaTor's PDF class.
 Imports System.Globalization
 Imports System.Xml.Linq
 

@@ -40,7 +40,7 @@ Public Class ServiceHost
     End Sub
 End Class
 
-' The service's operations the 003 client has no method for, declared as that client declares its own.
+' The service's operations the WelteVo client has no method for, declared as that client declares its own.
 <WebServiceBinding(Name:="PelnoLiaSvcSoap", Namespace:="http://service.example/bmdghost")>
 Public Class ServerOnlyOps
     Inherits SoapHttpClientProtocol

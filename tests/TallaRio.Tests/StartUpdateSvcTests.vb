@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 Imports ZenvaTor
 
-' 002's startUpdateSvc starts TallaRio through the ServiceController stand-in, which looks for the service beside the
+' ZenvaTor's startUpdateSvc starts TallaRio through the ServiceController stand-in, which looks for the service beside the
 ' running ZenvaTor.exe. So it runs in an application domain whose program folder is the install folder (ZenvaTor.exe
 ' loads from there, as in the service), not in the test's bin.
 Public Class StartUpdateSvcTests

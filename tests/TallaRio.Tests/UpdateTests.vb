@@ -17,7 +17,7 @@ Public Class UpdateTests
         MakeDb(dir, "insert into settings (ekey,entry,crypt) values('hide_sys_dbversion','1',0);")
     End Sub
 
-    ' Runs a script through 004's sqlApp against the database in dir.
+    ' Runs a script through TallaRio's sqlApp against the database in dir.
     Private Function runScript(script As String) As Integer
         Ghostpfad = dir
         File.WriteAllText(Path.Combine(dir, "test.sql"), script)

@@ -3,7 +3,7 @@ Imports WelteVo
 Imports Xunit
 Imports ZenvaTor
 
-' 003's sqlApp.execSQL asks the ServiceController stand-in whether ZenvaTor runs; the stand-in looks for the service beside
+' WelteVo's sqlApp.execSQL asks the ServiceController stand-in whether ZenvaTor runs; the stand-in looks for the service beside
 ' the running WelteVo.exe. So the writes run in an application domain whose program folder is an install folder (its
 ' WelteVo.exe and ZenvaTor.exe load from there, as in the installed admin program), where ZenvaTor runs by the README command.
 Public Class ServiceControlTests

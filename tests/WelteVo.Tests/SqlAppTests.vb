@@ -6,7 +6,7 @@ Imports ZenvaTor
 ' The GUI tests share basix.dbGHOST and the database of the program folder with these: the classes run one after another.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-' 003 sqlApp through the Jet stand-in, each test on its own database made from the shipped schema. ZenvaTor is not
+' WelteVo's sqlApp through the Jet stand-in, each test on its own database made from the shipped schema. ZenvaTor is not
 ' running, so every write takes the direct path.
 Public Class SqlAppTests
     Implements IDisposable

@@ -3,7 +3,7 @@ Imports System.Threading
 Imports Xunit
 
 ' The service as installed: the built program copied into a temp install folder (database from the schema) and run by
-' mono-service; messages go to it as 001 sends them (DES with the system key, Base64, a datagram to sys_message_port).
+' mono-service; messages go to it as PelnoLia sends them (DES with the system key, Base64, a datagram to sys_message_port).
 Public Class ServiceTests
     Implements IDisposable
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "svc" & Guid.NewGuid.ToString("N"))
@@ -59,7 +59,7 @@ Public Class ServiceTests
         Return True
     End Function
 
-    ' As 001's SOAP.encrypt19 and enableTaskprocessing/execSQL send it.
+    ' As PelnoLia's SOAP.encrypt19 and enableTaskprocessing/execSQL send it.
     Private Sub Send(msg As String)
         Dim key = New GHCrypt99().decrypt99("7CA0E5E2B2D352D0B26069797B3809084A", "PelnoLia", True)
         Using udp As New Tiny.UDP.TinyServer With {.ClientPort = msgPort, .Encode = Tiny.UDP.EncodingType.ASCII}

@@ -85,7 +85,7 @@ Public Class SozialversicherungTests
                                                                  End Function).ToArray()
     End Function
 
-    ' The rows SVSCockpitStart (001) writes for a run over two clients of organisation 4711-01.
+    ' The rows SVSCockpitStart (PelnoLia) writes for a run over two clients of organisation 4711-01.
     Private Function svsStart(password As String) As String
         Dim id = add2TaskList({"warten", 0, Now, "SVS-Cockpit Initialisierung", "zur Taskliste hinzugefügt"}, "svs_cockpit_init;")
         Sql(dir, "insert into SVSTask values(?,?,?,'TN100200','KANZLEI1','4711-01',2024,1,0,0,0,1,1,0,1,'','','ghost',1,'M01','sb@example.org',1,'M01');", id, "kanzlei1@id-austria.example", password)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' 002 sqlApp through the Jet stand-in, each test on its own database made from the shipped schema.
+' ZenvaTor's sqlApp through the Jet stand-in, each test on its own database made from the shipped schema.
 Public Class SqlAppTests
     Implements IDisposable
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "sqlapp" & Guid.NewGuid.ToString("N"))

@@ -1,4 +1,4 @@
-' Data types of the web service that only the client proxy (003) holds as well; same XML names as there.
+' Data types of the web service that only the client proxy (WelteVo) holds as well; same XML names as there.
 <Xml.Serialization.XmlType(Namespace:="http://solnedex.net/bmdghost")>
 Public Class BusyTask
     Public TaskType As String

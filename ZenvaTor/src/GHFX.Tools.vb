@@ -1,7 +1,7 @@
 Imports System.Data.OleDb
 Imports ICSharpCode.SharpZipLib.Zip
 
-' File, mail, zip, md5 and crypto helpers of module GHFX (002, 003 and 004 call them).
+' File, mail, zip, md5 and crypto helpers of module GHFX (ZenvaTor, WelteVo and TallaRio call them).
 Partial Public Module GHFX
 
 #Region "Versionen"

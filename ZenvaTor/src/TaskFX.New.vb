@@ -1,5 +1,5 @@
 ' Task_new_* for the kinds the admin program (WelteVo frmNewTask) schedules, beside Task_new_Vollmachtsspiegel
-' (TaskFX.5.vb); each fx is one the dispatcher in appFX.vb runs.
+' (TaskFX.DataboxPASteuerakt.vb); each fx is one the dispatcher in appFX.vb runs.
 Partial Module TaskFX
     Public Sub Task_new_Firmencompass(ByVal sz As Date, ByVal wdh As Integer)
         add2TaskList({"warten", wdh, sz, "Firmencompass abgleichen", "zur Taskliste hinzugefügt"}, "start_firmencompass")

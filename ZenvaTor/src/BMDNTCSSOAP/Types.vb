@@ -9,7 +9,7 @@ Namespace BMDNTCSSOAP
     ' the members the code reads. Element names are the field names.
 
     <System.Xml.Serialization.SoapTypeAttribute([Namespace]:="http://www.bmd.at/soap")>  _
-    Public Enum TBMDSOAPTaskStatus ' states before stsFinished mean still running (FinOn.15.vb)
+    Public Enum TBMDSOAPTaskStatus ' states before stsFinished mean still running (FinOn.AutoverbuchenExe.vb)
         stsRunning
         stsFinished
         stsError

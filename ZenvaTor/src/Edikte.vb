@@ -47,7 +47,7 @@ Public Class Edikte
         If Not inet.getURL(url) Then
             doLogErr("Fehler bei Initialisierung!")
             setTaskStatus(TaskID, "FEHLER!", "Fehler bei Initialisierung!", "stop")
-            updateTaskError(TaskID, 8)
+            updateTaskError(TaskID, TaskErrors.ErrorEdikte)
 
             ReturnValue = False
         Else
@@ -73,7 +73,7 @@ Public Class Edikte
             If Not inet.getURL(url) Then
                 doLogErr("Fehler beim Abrufen Der Bekanntmachungen!")
                 setTaskStatus(TaskID, "FEHLER!", "Fehler beim Abrufen Der Bekanntmachungen!", "stop")
-                updateTaskError(TaskID, 8)
+                updateTaskError(TaskID, TaskErrors.ErrorEdikte)
 
                 ReturnValue = False
                 GoTo failedexit

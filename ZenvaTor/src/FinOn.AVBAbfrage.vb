@@ -8,7 +8,7 @@ Partial Public Class FinOn
         taskCount()
         If GHFX.dbGHOST.getDS("SELECT fastnr from gesperrteabgabenkonten where fastnr like '" & Replace(CStr(klStNr), "'", "''") & "'") IsNot Nothing Then
             'einträge wurden gefunden! Kein zugriff!
-            TaskFX.updateTaskError(TaskID, 1, "Keine Berechtigung zur Abgabenkontenabfrage für dieses Steuernummer!")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Keine Berechtigung zur Abgabenkontenabfrage für dieses Steuernummer!")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Berechtigungs Fehler.", "stop", "")
             GHFX.doLogErr("Keine Berechtigung zur Abfrage der Steuernummer {" & GHFX.hideLast(klStNr, 3) & "}")
             Return False
@@ -127,7 +127,7 @@ Partial Public Class FinOn
 
             If startDate = Nothing Then
                 ' kein gültiges Startdatum für die Verbuchung vorhanden.
-                TaskFX.updateTaskError(TaskID, 1, "Kein gültiges Initialisierungsdatum vorhanden.")
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Kein gültiges Initialisierungsdatum vorhanden.")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "Kein gültiges Initialisierungsdatum vorhanden.", "stop")
                 GHFX.doLogErr("Kein gültiges Initialisierungsdatum vorhanden!")
 
@@ -188,7 +188,7 @@ Partial Public Class FinOn
             If inet.httpStatusCode = Net.HttpStatusCode.Unauthorized Then output401Error(kontoUrl)
 
             GHFX.doLogErr("Abfrage Fehler 1")
-            TaskFX.updateTaskError(TaskID, 4)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             ' A value of 0 or less means no retry, and the task stays stopped.
@@ -209,7 +209,7 @@ Partial Public Class FinOn
             ' masked tax number and a timestamp.
             GHFX.saveDoc(inet.httpResponse, GHFX.getAppPath() & "\log\finon_avabfrage_" & GHFX.hideLast(kst, 3) & "_" & GHFX.dt2ts(Now()) & ".htm")
             GHFX.doLogErr("Formulardaten nicht gefunden!")
-            TaskFX.updateTaskError(TaskID, 4)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             taskSetNewStartzeit(TaskID, finon_retry_bundesrechenzentrum)
@@ -236,7 +236,7 @@ Partial Public Class FinOn
             ' Fehler beim aufruf.
             GHFX.doLogErr("Abfrage Fehler")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
-            TaskFX.updateTaskError(TaskID, 4)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             finon_logout()
             taskSetNewStartzeit(TaskID, finon_retry_bundesrechenzentrum)
             GHFX.doLogDbg("Task Restart...")
@@ -271,7 +271,7 @@ Partial Public Class FinOn
         If Not finon_Abfrage_scanPage(kst, autoverbuchen_verzeichnis, fibu5x_valnenex_verzeichnis, False, isAutoverbuchenEin) Then
             'Nur bei einem fehler von finon_Abfrage_ScanPage wird abgebrochen.
             'Keine neuen Buchungszeilen bei dem Aufruf führt nicht zu einem Abbruch!
-            TaskFX.updateTaskError(TaskID, 1, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn AVBAbfrage abgebrochen.", "stop")
             Exit Function
         End If
@@ -340,7 +340,7 @@ Partial Public Class FinOn
                             End If
                         End If
 
-                        TaskFX.updateTaskError(TaskID, 1)
+                        TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther)
                         ' Posting failed, so the result becomes False even though the query itself
                         ' succeeded.
                         finon_AVBAbfrage = False

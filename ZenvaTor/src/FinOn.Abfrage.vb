@@ -23,12 +23,12 @@ Partial Public Class FinOn
         agk_saldo_date = DateTime.Now
 
         If Trim(klStNr) = "" Then
-            TaskFX.updateTaskError(TaskID, 1, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "Fehlende Steuernummer! Abfrage kann nicht durchgeführt werden!", "stop")
             Return fret
         End If
         If dbGHOST.getDS("SELECT fastnr from gesperrteabgabenkonten where fastnr like '" & Replace(CStr(klStNr), "'", "''") & "'") IsNot Nothing Then
-            TaskFX.updateTaskError(TaskID, 1, "Keine Berechtigung zur Abgabenkontenabfrage für dieses Steuernummer!")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Keine Berechtigung zur Abgabenkontenabfrage für dieses Steuernummer!")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Berechtigungs Fehler.", "stop")
             doLogErr("Keine Berechtigung zur Abfrage der Steuernummer {" & hideLast(klStNr, 3) & "}")
             Return False
@@ -61,7 +61,7 @@ Partial Public Class FinOn
                 doLogErr("Exception:" & ex.Message)
             End Try
         Else
-            TaskFX.updateTaskError(TaskID, 1, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Zugangsdaten konnten nicht ermittelt werden.", "stop")
             doLogErr("Firma zur Steuernummer {" & hideLast(klStNr, 3) & "} nicht ermittelbar. (§90a BAO)")
             Return False
@@ -94,7 +94,7 @@ Partial Public Class FinOn
                 output401Error(kontoUrl)
             End If
             doLogErr("Abfrage Fehler bei Initialisierung")
-            TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage)
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             Return fret
@@ -105,7 +105,7 @@ Partial Public Class FinOn
             ' The page is saved so that a changed portal layout can be inspected later.
             saveDoc(inet.httpResponse, getAppPath() & "\log\finon_abfrage_" & hideLast(abfrageStNr, 3) & "_" & dt2ts(Now()) & ".htm")
             doLogErr("Formulardaten nicht gefunden!")
-            TaskFX.updateTaskError(TaskID, 4, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             Return fret
@@ -141,7 +141,7 @@ Partial Public Class FinOn
                 ' checked for one.
                 If getFinOnErrorsDIV(False) Then
                     doLogDbg("FinOnError", "finon_abfrage")
-                    TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage)
+                    TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage)
                     TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
                     finon_logout()
                     Return fret
@@ -149,7 +149,7 @@ Partial Public Class FinOn
 
             Else
                 doLogErr("Abfrage Fehler")
-                TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage)
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
                 finon_logout()
                 Return fret

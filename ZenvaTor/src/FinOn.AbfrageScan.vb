@@ -60,12 +60,12 @@ Partial Public Class FinOn
 
         If IsNothing(BuchungsListeTbl) Then
             doLogErr("Keine Buchungen gefunden zur Steuernummer {" & StNr & "}", "", False, "Debug")
-            updateTaskError(TaskID, 0, "Keine Buchungen gefunden.")
+            updateTaskError(TaskID, TaskErrors.ErrorNone, "Keine Buchungen gefunden.")
             updateTaskProgressVal(TaskID, 100)
         Else
             If BuchungsListeTbl.SelectSingleNode("./div[@class='panel-body']").InnerHtml.Contains("Keine entsprechenden Daten vorhanden") Then
                 doLogDbg(hideLast(StNr, 3) & " => Keine entsprechenden Daten vorhanden!", "", "Debug", False)
-                updateTaskError(TaskID, 0, "Keine Buchungen gefunden.")
+                updateTaskError(TaskID, TaskErrors.ErrorNone, "Keine Buchungen gefunden.")
                 updateTaskProgressVal(TaskID, 100)
                 retval = True
             Else
@@ -149,7 +149,7 @@ Partial Public Class FinOn
                     If Not checkDir(csv_Kl_Pfad) Then
                         doLogErr("Fehler bei Pfadzugriff!", "", False, "Debug")
                         setTaskStatus(TaskID, "FEHLER!", "Fehler bei Pfadzugriff!", "stop", "")
-                        updateTaskError(TaskID, 1, "")
+                        updateTaskError(TaskID, TaskErrors.ErrorOther, "")
                         retval = False
                         Return retval
                     End If
@@ -362,7 +362,7 @@ Partial Public Class FinOn
                                 fs.Close()
 
                                 updateTaskProgressVal(TaskID, 100)
-                                updateTaskError(TaskID, 1, "")
+                                updateTaskError(TaskID, TaskErrors.ErrorOther, "")
                                 setTaskStatus(TaskID, "FEHLER!", "Bitte Debuglog kontrollieren!", "stop", "")
 
                                 retval = False

@@ -175,7 +175,7 @@ Partial Public Class FinOn
 				Dim pwcheck = isValidFinOnPW(finon_PIN)
 				If pwcheck <> "" Then
 					ErrorMessage = "Ungültiges Passwort bei Firma {" & finon_firma & "} (" & pwcheck & ")"
-					updateTaskError(TaskID, 5, ErrorMessage)
+					updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, ErrorMessage)
 					doLogErr(ErrorMessage, "", False, "Debug")
 					setTaskStatus(TaskID, "FEHLER!", "FinOn fehlerhafte Zugangsdaten!", "stop", "")
 					' The task is only created when checkSaveMD5 returns False for this
@@ -213,7 +213,7 @@ Partial Public Class FinOn
 					Dim pwcheck = isValidFinOnPW(finon_PIN)
 					If pwcheck <> "" Then
 						ErrorMessage = "Ungültiges Passwort bei Firma {" & finon_firma & "} (" & pwcheck & ")"
-						updateTaskError(TaskID, 5, ErrorMessage)
+						updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, ErrorMessage)
 						doLogErr(ErrorMessage, "", False, "Debug")
 						setTaskStatus(TaskID, "FEHLER!", "FinOn fehlerhafte Zugangsdaten!", "stop", "")
 						If klStNr <> "" And checkSaveMD5("FOPW", finon_Teilnehmer & finon_Benutzer, 1) = False Then
@@ -233,7 +233,7 @@ Partial Public Class FinOn
 					End If
 				Else
 					ErrorMessage = "Keine Zugangsdaten zu Firma {" & finon_firma & "} gefunden!"
-					updateTaskError(TaskID, 5, ErrorMessage)
+					updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, ErrorMessage)
 					doLogErr(ErrorMessage, "", False, "Debug")
 					setTaskStatus(TaskID, "FEHLER!", "FinOn keine Zugangsdaten!", "stop", "")
 					SOAP_NTCS.ntcs_logout()
@@ -242,7 +242,7 @@ Partial Public Class FinOn
 				End If
 			Else
 				' NTCS login failed. The function value is never set here, so it returns False.
-				updateTaskError(TaskID, 1, "")
+				updateTaskError(TaskID, TaskErrors.ErrorOther, "")
 			End If
 		Else
 			getFinOnLogin = True
@@ -280,7 +280,7 @@ Partial Public Class FinOn
 				Continue For
 			End If
 			If InStr(FinOnErrorMessage, "Daten werden im Bundesrechenzentrum verwendet", CompareMethod.Text) > 0 Then
-				updateTaskError(TaskID, 7, FinOnErrorMessage)
+				updateTaskError(TaskID, TaskErrors.ErrorFinOnBRZ, FinOnErrorMessage)
 				Return 1
 			End If
 			If InStr(FinOnErrorMessage, "ist bereits ein Quotenvertreter", CompareMethod.Text) > 0 Or InStr(FinOnErrorMessage, "ist bereits ein Zustellungsbevollm", CompareMethod.Text) > 0 Then
@@ -288,15 +288,15 @@ Partial Public Class FinOn
 				Return 4
 			End If
 			If InStr(FinOnErrorMessage, "wurde diese Sitzung beendet", CompareMethod.Text) > 0 Then
-				updateTaskError(TaskID, 6, FinOnErrorMessage)
+				updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, FinOnErrorMessage)
 				Return 3
 			End If
 			If InStr(FinOnErrorMessage, "Die TeilnehmerID muss eingegeben werden", CompareMethod.Text) > 0 Then
-				updateTaskError(TaskID, 5, FinOnErrorMessage)
+				updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, FinOnErrorMessage)
 				Return 3
 			End If
 			If InStr(FinOnErrorMessage, "LOGIN gesperrt", CompareMethod.Text) > 0 Then
-				updateTaskError(TaskID, 6, FinOnErrorMessage)
+				updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, FinOnErrorMessage)
 				Return 3
 			End If
 			If InStr(FinOnErrorMessage, "Verarbeitung konnte nicht", CompareMethod.Text) > 0 Then
@@ -338,7 +338,7 @@ Partial Public Class FinOn
 			If Code = 0 Then
 				Return True
 			Else
-				updateTaskError(TaskID, 6, ErrorMessage)
+				updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, ErrorMessage)
 				doLogErr(ErrorMessage, "", False, "Debug")
 				Return False
 			End If
@@ -346,7 +346,7 @@ Partial Public Class FinOn
 			ErrorMessage = exsoap.Message
 			doLogErr("Exception (WS-SOAP):" & ErrorMessage, "", False, "Debug")
 			setTaskStatus(TaskID, "FEHLER!", "FinOn Webservice-Fehler bei Firma: " & finon_firma, "stop", "")
-			updateTaskError(TaskID, 4, "")
+			updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
 			Return False
 		Catch ex As Exception
 			ErrorMessage = ex.Message
@@ -355,7 +355,7 @@ Partial Public Class FinOn
 				doLogErr("iException (WS):" & ex.InnerException.Message, "", False, "Debug")
 			End If
 			setTaskStatus(TaskID, "FEHLER!", "FinOn Webservice-Fehler bei Firma: " & finon_firma, "stop", "")
-			updateTaskError(TaskID, 4, "")
+			updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
 			Return False
 		End Try
 	End Function
@@ -370,7 +370,7 @@ Partial Public Class FinOn
 			If resp = 0 Then
 				Return True
 			Else
-				updateTaskError(TaskID, 6, ErrorMessage)
+				updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, ErrorMessage)
 				doLogErr(ErrorMessage, "", False, "Debug")
 				Return False
 			End If
@@ -378,13 +378,13 @@ Partial Public Class FinOn
 			ErrorMessage = exsoap.Message
 			doLogErr("Exception (WS-SOAP):" & ErrorMessage, "", False, "Debug")
 			setTaskStatus(TaskID, "FEHLER!", "FinOn Webservice-Fehler bei Firma: " & finon_firma, "stop", "")
-			updateTaskError(TaskID, 4, "")
+			updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
 			Return False
 		Catch ex As Exception
 			ErrorMessage = ex.Message
 			doLogErr("Exception (WS):" & ErrorMessage, "", False, "Debug")
 			setTaskStatus(TaskID, "FEHLER!", "FinOn Webservice-Fehler bei Firma: " & finon_firma, "stop", "")
-			updateTaskError(TaskID, 4, "")
+			updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
 			Return False
 		End Try
 	End Function

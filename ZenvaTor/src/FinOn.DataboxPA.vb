@@ -87,7 +87,7 @@ Partial Public Class FinOn
             If inet.httpStatusCode = HttpStatusCode.Unauthorized Then
                 output401Error(INFO_url)
             End If
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "Stop")
             finon_logout()
             finon_Databox_PA = False
@@ -98,7 +98,7 @@ Partial Public Class FinOn
         ' again.
         If getFinOnErrorsDIV(False) Then
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "Stop")
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             finon_logout()
             finon_Databox_PA = False
             Exit Function
@@ -131,7 +131,7 @@ Partial Public Class FinOn
             saveDoc(inet.httpResponse, getAppPath() & "\log\finon_databox_pa_" & finon_firma & "_err_" & dt2ts(Now) & ".htm")
 
             doLogErr("Erwartete Inhaltsseite nicht gefunden!")
-            updateTaskError(TaskID, 1)
+            updateTaskError(TaskID, TaskErrors.ErrorOther)
             setTaskStatus(TaskID, "FEHLER!", "Databox  p.a. Fehler.", "Stop")
             finon_logout()
             finon_Databox_PA = False
@@ -143,7 +143,7 @@ Partial Public Class FinOn
         If Not checkDir(databoxPath) Then
             doLogErr("Fehler bei Pfadzugriff! {" & databoxPath & "}")
             setTaskStatus(TaskID, "FEHLER!", "Fehler bei Pfadzugriff!", "Stop")
-            updateTaskError(TaskID, 1)
+            updateTaskError(TaskID, TaskErrors.ErrorOther)
             finon_logout()
             finon_Databox_PA = False
             Exit Function
@@ -158,7 +158,7 @@ Partial Public Class FinOn
         If Not inet.getURL(ZIPPageURL, "", "", databoxZipFN, "", "") Then
             doLogErr("Fehler bei Databox p.a. Inhalten!")
             setTaskStatus(TaskID, "FEHLER!", "Fehler bei Databox p.a. Inhalten!", "Stop")
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             finon_logout()
             finon_Databox_PA = False
             Exit Function
@@ -187,7 +187,7 @@ Partial Public Class FinOn
             If Not inet.getURL(ZIPPageURL, "", "", databoxZipFN, "", "") Then
                 doLogErr("Fehler bei Databox p.a. Inhalten!")
                 setTaskStatus(TaskID, "FEHLER!", "Fehler bei Databox p.a. Inhalten!", "Stop")
-                updateTaskError(TaskID, 4)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                 finon_logout()
                 finon_Databox_PA = False
                 Exit Function
@@ -206,7 +206,7 @@ Partial Public Class FinOn
 
                 doLogErr("Ghost konnte keine gültige ZIP Datei empfangen!")
                 setTaskStatus(TaskID, "FEHLER!", "Fehler beim Databox P.A. Download!", "Stop")
-                updateTaskError(TaskID, 4)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                 If getFileType(databoxZipFN) = "HTML" Then
                     Rename(databoxZipFN, databoxZipFN & ".htm")
                     databoxZipFN = databoxZipFN & ".htm"

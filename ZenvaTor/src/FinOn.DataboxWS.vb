@@ -20,7 +20,7 @@ Partial Public Class FinOn
         If checkDir(dok_basispfad & "\databox\") = False Then
             doLogErr("Fehler bei Pfadzugriff!", "", False, "Debug")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "Fehler bei Pfadzugriff!", "stop", "")
-            TaskFX.updateTaskError(TaskID, 1, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             finon_logout()
             Exit Function
         End If

@@ -48,7 +48,7 @@ Partial Public Class FinOn
                 output401Error(url)
             End If
             doLogErr("Seite konnte nicht aufgerufen werden.", "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 4, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "run", "")
             finon_logout()
             Exit Function
@@ -56,7 +56,7 @@ Partial Public Class FinOn
 
         If getFinOnErrorsDIV(False) Then
             doLogErr("Fehlermeldung auf Seite gefunden.", "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 4, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "run", "")
             finon_logout()
             Exit Function
@@ -78,7 +78,7 @@ Partial Public Class FinOn
         Dim hp As New htmlParser
         If Not InStrings(hp.getTitle(sd), "Ersuchen,Erg", ",") Then
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "ABBRUCH! Fehler bei Seitenabfrage!", "run", "")
-            TaskFX.updateTaskError(TaskID, 4, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             finon_logout()
             Exit Function
         End If
@@ -146,13 +146,13 @@ Partial Public Class FinOn
                     output401Error(url)
                 End If
                 doLogErr("Abfrage Fehler", "", False, "Debug")
-                TaskFX.updateTaskError(TaskID, 4, "")
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "run", "")
                 Continue For
             End If
 
             If getFinOnErrorsDIV(False) Then
-                TaskFX.updateTaskError(TaskID, 4, "")
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "run", "")
                 Continue For
             End If
@@ -160,7 +160,7 @@ Partial Public Class FinOn
             If Not InStrings(hp.getTitle(inet.httpResponse), "Abfragen Veranlagungsakt", ",") Then
                 saveDoc(inet.httpResponse, getAppPath() & "\log\finon_stakt_" & hideLast(fn2, 3) & "_err_" & dt2ts(Now()) & ".htm")
                 doLogErr("Erwartete Inhaltsseite nicht gefunden!", "", False, "Debug")
-                TaskFX.updateTaskError(TaskID, 4, "")
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
                 finon_logout()
                 Exit Function
@@ -244,7 +244,7 @@ Partial Public Class FinOn
                                         doLogErr("Fehler bei Ergänzungsersuchen Inhalten!", "", False, "Debug")
                                         doLogDbg("URL:" & url, "", "Debug", False)
                                         file = ""
-                                        TaskFX.updateTaskError(TaskID, 4, "")
+                                        TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                                     Else
                                         Dim tmpTYP = getFileType(file)
 
@@ -255,7 +255,7 @@ Partial Public Class FinOn
                                             End If
 
                                             doLogErr("Fehler bei Ergänzungsersuchen Download (PDF)! Bitte um Überprüfung der Datei: {" & file & "}", "", False, "Debug")
-                                            TaskFX.updateTaskError(TaskID, 4, "")
+                                            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                                             doLogDbg("PDF-URL: " & url, "", "Debug", False)
                                         Else
 

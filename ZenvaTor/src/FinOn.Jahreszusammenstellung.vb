@@ -8,10 +8,10 @@ Partial Public Class FinOn
         finon_Jahreszusammenstellung = False
         taskCount()
         If Trim(klStNr) = "" Then
-            TaskFX.updateTaskError(TaskID, 1, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "Fehlende Steuernummer! Abfrage kann nicht durchgeführt werden!", "stop", "")
         ElseIf dbGHOST.getDS("SELECT fastnr from gesperrteabgabenkonten where fastnr like '" & Replace(CStr(klStNr), "'", "''") & "'") IsNot Nothing Then
-            TaskFX.updateTaskError(TaskID, 1, "Keine Berechtigung zur Jahreszusammenstellung für dieses Steuernummer!")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Keine Berechtigung zur Jahreszusammenstellung für dieses Steuernummer!")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Berechtigungs Fehler.", "stop", "")
             doLogErr("Keine Berechtigung zur Abfrage der Steuernummer {" & hideLast(klStNr, 3) & "}", "", False, "Debug")
             Return False
@@ -26,7 +26,7 @@ Partial Public Class FinOn
                 ' ignored.
                 finon_firma = ds.Tables(0).Rows(0).Item("firma")
             Else
-                TaskFX.updateTaskError(TaskID, 1, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Zugangsdaten konnten nicht ermittelt werden.", "stop", "")
                 doLogErr("Firma zur Steuernummer {" & hideLast(klStNr, 3) & "} nicht ermittelbar. (§90a BAO)", "", False, "Debug")
                 Return False
@@ -44,7 +44,7 @@ Partial Public Class FinOn
                     If inet.httpStatusCode = HttpStatusCode.Unauthorized Then output401Error(finon_url)
                     ' After a successful login every failure path calls finon_logout, so no portal
                     ' session is left open.
-                    doLogErr("Jahreszusammenstellung Fehler #1", "", False, "Debug") : TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage) : TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "") : finon_logout()
+                    doLogErr("Jahreszusammenstellung Fehler #1", "", False, "Debug") : TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage) : TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "") : finon_logout()
                     Exit Function
                 Else
                     Dim arrFormFields As Object = inet.getFormFields(inet.httpResponse, "kontoCommand", "")
@@ -53,7 +53,7 @@ Partial Public Class FinOn
                         ' be inspected later.
                         saveDoc(inet.httpResponse, getAppPath() & "\log\finon_jahreszusammenstellung_" & hideLast(myKlStNr, 3) & "_" & dt2ts(Now()) & ".htm")
                         doLogErr("Formulardaten nicht gefunden!", "", False, "Debug")
-                        TaskFX.updateTaskError(TaskID, 4, "")
+                        TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                         TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
                         finon_logout()
                         Exit Function
@@ -72,13 +72,13 @@ Partial Public Class FinOn
                         Dim sendData As Object = inet.makeURLString(arrFormFields, True)
                         TaskFX.setTaskStatus(TaskID, "läuft", "Abfrage Jahreszusammenstellung " & hideLast(myKlStNr, 3) & "...", "run", "")
                         If Not inet.getURL(finon_url, "", "", "", sendData, "") Then
-                            doLogErr("Jahreszusammenstellung Fehler", "", False, "Debug") : TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage) : TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "") : finon_logout()
+                            doLogErr("Jahreszusammenstellung Fehler", "", False, "Debug") : TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage) : TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "") : finon_logout()
                             Exit Function
                         Else
                             If sys_debug_html Then saveDoc(inet.httpResponse, getAppPath() & "\log\finon_Jahreszusammenstellung_" & hideLast(myKlStNr, 3) & "_" & dt2ts(Now()) & ".htm")
                             If getFinOnErrorsDIV(False) <> 0 Then
                                 doLogDbg("FinOnError", "finon_Jahreszusammenstellung", "Debug", False)
-                                TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage) : TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "") : finon_logout()
+                                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage) : TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "") : finon_logout()
                                 Exit Function
                             Else
                                 ' The response is kept in saveWebpage before logout because the

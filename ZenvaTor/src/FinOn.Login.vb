@@ -23,7 +23,7 @@ Partial Public Class FinOn
         ' A missing user or PIN stops before any request is sent. The Teilnehmer may be empty.
         If Trim(finon_Benutzer) = "" Or Trim(finon_PIN) = "" Then
             Dim errmsg = "Fehlende Zugangsdaten zu Firma {" & finon_firma & "}"
-            updateTaskError(TaskID, 5, errmsg)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, errmsg)
             doLogErr(errmsg)
             setTaskStatus(TaskID, "FEHLER!", "FinOn Zugangsdaten Fehler.", "stop")
             Exit Function
@@ -50,7 +50,7 @@ Partial Public Class FinOn
 
             If Not inet.getURL(wait_ts) Then
                 doLogErr("Login Error1 bei Firma {" & finon_firma & "}")
-                updateTaskError(TaskID, 6)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin)
                 GoTo exit1
             End If
             htmlresult = inet.httpResponse
@@ -64,7 +64,7 @@ Partial Public Class FinOn
                 Dim ip = InStr(1, htmlresult, "Wartungsarbeiten", CompareMethod.Text)
                 If ip > 0 Then errmsg = "FinanzOnline stellt derzeit aufgrund von Wartungsarbeiten kein Login zur Verfügung!"
                 If FinOnErrorMessage <> "" Then errmsg = FinOnErrorMessage
-                updateTaskError(TaskID, 6, errmsg)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, errmsg)
                 doLogErr(errmsg)
                 If sys_debug_html Then
                     saveDoc(removeLoginDetails(inet.httpResponse), getAppPath() & "\log\finon_login_err2_" & finon_firma & "_" & dt2ts(Now) & ".htm")
@@ -78,7 +78,7 @@ Partial Public Class FinOn
             If useUIDLogin Then loginFormID = "loginUIDForm"
             Dim formtmp As Object = inet.getFormFields(htmlresult, loginFormID)
             If formtmp Is Nothing Then
-                updateTaskError(TaskID, 6, "Kein Loginformular gefunden.")
+                updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, "Kein Loginformular gefunden.")
                 doLogErr("Kein Loginformular gefunden.")
                 If sys_debug_html Then
                     saveDoc(removeLoginDetails(inet.httpResponse), getAppPath() & "\log\finon_login_err_form_" & finon_firma & "_" & dt2ts(Now) & ".htm")
@@ -108,7 +108,7 @@ Partial Public Class FinOn
             setTaskStatus(TaskID, "läuft", "Sende FinOn Logindaten (Firma " & finon_firma & ")...", "run")
             If Not inet.getURL(wait_ts,,,, postdata, referer_url) Then
                 doLogErr("Login Retry Error {" & i & "}")
-                updateTaskError(TaskID, 6)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin)
                 If sys_debug_html Then saveDoc(removeLoginDetails(inet.httpResponse), getAppPath() & "\log\finon_login_err0(l)_" & finon_firma & "_" & dt2ts(Now) & ".htm")
                 GoTo exit1
             End If
@@ -118,7 +118,7 @@ Partial Public Class FinOn
             ' the same credentials are not posted again.
             If getFinOnErrorsDIV(False) <> 0 Then
                 setTaskStatus(TaskID, "FEHLER!", "FinOn Login Fehler bei Firma: " & finon_firma, "stop")
-                updateTaskError(TaskID, 6)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin)
                 Dim msgList() As FinOn.FinOnMeldung = getMeldungen(htmlresult)
                 For Each m As FinOn.FinOnMeldung In msgList
                     If m.Typ = FinOnMeldungTyp.Fehler Then
@@ -348,7 +348,7 @@ Partial Public Class FinOn
 
         If ErrCount <> 0 Or InStrings(htp.getTitle(htmlresult), "error", ",") = True Then
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler bei Firma: " & finon_firma, "stop")
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             If sys_debug_html Then saveDoc(removeLoginDetails(htmlresult), getAppPath() & "\log\finon_login_err1(e)_" & finon_firma & "_" & dt2ts(Now) & ".htm")
         Else
             ' personifizierung runs once more on a final page that has a form. An unknown screen

@@ -27,7 +27,7 @@ Partial Public Class FinOn
         Dim fastei As String = Left(klStNr, 2) & " " & Mid(klStNr, 3, 3) & "/" & Right(klStNr, 4)
         If Trim(klStNr) = "" Then
             updateTaskProgressVal(TaskID, 100)
-            updateTaskError(TaskID, 1, "")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             setTaskStatus(TaskID, "FEHLER!", "Fehlende Steuernummer! Abfrage kann nicht durchgeführt werden!", "stop", "")
             Return False
         End If
@@ -38,7 +38,7 @@ Partial Public Class FinOn
         ' portal login.
         Dim dsperrliste = dbGHOST.getDS("SELECT fastnr from gesperrteabgabenkonten where fastnr Like '" & Replace(CStr(klStNr), "'", "''") & "'")
         If dsperrliste IsNot Nothing Then
-            updateTaskError(TaskID, 1, "Keine Berechtigung zur LohnzettelAbfrage für dieses Steuernummer!")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "Keine Berechtigung zur LohnzettelAbfrage für dieses Steuernummer!")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Berechtigungs Fehler.", "stop", "")
             doLogErr("Keine Berechtigung zur Abfrage der Steuernummer {" & hideLast(klStNr, 3) & "}", "", False, "Debug")
             updateTaskProgressVal(TaskID, 100)
@@ -52,7 +52,7 @@ Partial Public Class FinOn
         If dsf IsNot Nothing Then
             finon_firma = dsf.Tables(0).Rows(0).Item("firma")
         Else
-            updateTaskError(TaskID, 1, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Zugangsdaten konnten nicht ermittelt werden.", "stop", "")
             doLogErr("Firma zur Steuernummer {" & hideLast(klStNr, 3) & "} nicht ermittelbar. (§90a BAO)", "", False, "Debug")
             updateTaskProgressVal(TaskID, 100)
@@ -98,7 +98,7 @@ Partial Public Class FinOn
             If inet.httpStatusCode = HttpStatusCode.Unauthorized Then
                 output401Error(tmp_url)
             End If
-            updateTaskError(TaskID, 4, "")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
             finon_logout()
             updateTaskProgressVal(TaskID, 100)
@@ -106,7 +106,7 @@ Partial Public Class FinOn
         End If
         Dim err = getFinOnErrorsDIV(False)
         If err <> 0 Then
-            updateTaskError(TaskID, 4, "")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
             finon_logout()
             updateTaskProgressVal(TaskID, 100)
@@ -188,7 +188,7 @@ Partial Public Class FinOn
                 ' The query page is passed along with the print view request.
                 If inet.getURL(tmp_url, "", "", "", "", finon_page) = False Then
                     doLogErr("Druckansicht Abfrage Fehler", "", False, "Debug")
-                    updateTaskError(TaskID, 4, "")
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     setTaskStatus(TaskID, "FEHLER!", "FinOn Druckansicht Fehler.", "stop", "")
                     finon_logout()
                     updateTaskProgressVal(TaskID, 100)
@@ -363,7 +363,7 @@ Partial Public Class FinOn
                 End If
             Next
         Else
-            updateTaskError(TaskID, 4, "")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
             doLogErr("Kein Lohnzettellink im Steuerakt {" & hideLast(klStNr, 3) & "/" & Jahr & "} gefunden.", "", False, "Debug")
             finon_logout()

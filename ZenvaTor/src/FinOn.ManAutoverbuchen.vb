@@ -37,7 +37,7 @@ Partial Public Class FinOn
         ' Any row found means this tax number is blocked, so the run stops before contacting the
         ' portal or NTCS. The tax number is matched with LIKE, and quotes are doubled.
         If Not (GHFX.dbGHOST.getDS("SELECT fastnr from gesperrteabgabenkonten where fastnr Like '" & (klStNr & "").Replace("'", "''") & "'") Is Nothing) Then
-            TaskFX.updateTaskError(TaskID, 1, "Keine Berechtigung zur Abgabenkontenabfrage für dieses Steuernummer!")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Keine Berechtigung zur Abgabenkontenabfrage für dieses Steuernummer!")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Berechtigungs Fehler.", "stop")
             GHFX.doLogErr("Keine Berechtigung zur Abfrage der Steuernummer {" & GHFX.hideLast(klStNr, 3) & "}", "")
             finon_manuelles_Autoverbuchen = False
@@ -87,7 +87,7 @@ Partial Public Class FinOn
         End If
 
         If [cdate] = Nothing Then
-            TaskFX.updateTaskError(TaskID, 1, "Kein gültiges Initialisierungsdatum vorhanden.")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Kein gültiges Initialisierungsdatum vorhanden.")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "Kein gültiges Initialisierungsdatum vorhanden.", "stop")
             GHFX.doLogErr("Kein gültiges Initialisierungsdatum vorhanden!")
             finon_manuelles_Autoverbuchen = False
@@ -191,7 +191,7 @@ Partial Public Class FinOn
                     output401Error(strBelegUrl)
                 End If
                 GHFX.doLogErr("Abfrage Fehler 1", "")
-                TaskFX.updateTaskError(TaskID, 4)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
                 finon_logout()
                 finon_manuelles_Autoverbuchen = False
@@ -204,7 +204,7 @@ Partial Public Class FinOn
                 ' The page that lacks the form is saved to the log folder for diagnosis.
                 GHFX.saveDoc(inet.httpResponse, GHFX.getAppPath() & "\log\finon_manavabfrage_" & GHFX.hideLast(verktr, 3) & "_" & GHFX.dt2ts(Now) & ".htm")
                 GHFX.doLogErr("Formulardaten nicht gefunden!", "")
-                TaskFX.updateTaskError(TaskID, 4)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
                 finon_logout()
                 finon_manuelles_Autoverbuchen = False
@@ -224,7 +224,7 @@ Partial Public Class FinOn
             If Not abfresult Then
                 GHFX.doLogErr("Abfrage Fehler", "")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
-                TaskFX.updateTaskError(TaskID, 4)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                 finon_logout()
                 finon_manuelles_Autoverbuchen = False
                 Exit Function
@@ -235,7 +235,7 @@ Partial Public Class FinOn
             If Not (retVal = 0) Then
                 GHFX.doLogDbg("FinOnError 2", "finon_abfrage")
                 TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
-                TaskFX.updateTaskError(TaskID, 4)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                 finon_logout()
                 finon_manuelles_Autoverbuchen = False
                 Exit Function

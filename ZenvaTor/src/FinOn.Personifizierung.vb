@@ -125,7 +125,7 @@ Partial Public Class FinOn
                     ' The task is marked as stopped, and FinOnErrorMessage "exit" signals that the
                     ' run must end.
                     TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler bei Firma: " & finon_firma, "stop", "")
-                    TaskFX.updateTaskError(TaskID, 4, "")
+                    TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     FinOnErrorMessage = "exit"
                     Return False
                 End If

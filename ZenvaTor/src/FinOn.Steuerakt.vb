@@ -74,7 +74,7 @@ Partial Public Class FinOn
       ' With both BeschArt and BeschDat empty, the suffix would read " (,)" and is dropped.
       If Trim(weitereInfos) = "(,)" Then weitereInfos = ""
       Dim msg As String = "Nicht unterstützte Art übergeben: " & BArt & weitereInfos & ", Steuerakt wird nicht auf Erstbescheid überprüft!"
-      updateTaskError(Me.TaskID, 1, msg)
+      updateTaskError(Me.TaskID, TaskErrors.ErrorOther, msg)
       doLogDbg(msg, "", "Debug", False)
       setTaskStatus(Me.TaskID, "FEHLER!", "FinOn Abfrage Fehler.", "stop", "")
       Return -1
@@ -106,7 +106,7 @@ Partial Public Class FinOn
           output401Error(urlString)
         End If
 
-        updateTaskError(Me.TaskID, 4, "")
+        updateTaskError(Me.TaskID, TaskErrors.ErrorFinOn, "")
         setTaskStatus(Me.TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
         ' Every exit after a successful login logs out first.
@@ -124,7 +124,7 @@ Partial Public Class FinOn
 
         'darstellen der ParseError
         If Me.getFinOnErrorsDIV(False) Then
-          updateTaskError(Me.TaskID, 4, "")
+          updateTaskError(Me.TaskID, TaskErrors.ErrorFinOn, "")
           setTaskStatus(Me.TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
           finon_logout()
@@ -139,7 +139,7 @@ Partial Public Class FinOn
           ' are parsed.
           If Not InStrings(testtitle, "Abfragen Veranlagungsakt", ",") Then
             doLogErr("Erwartete Inhaltsseite nicht gefunden!", "", False, "Debug")
-            updateTaskError(Me.TaskID, 4, "")
+            updateTaskError(Me.TaskID, TaskErrors.ErrorFinOn, "")
             setTaskStatus(Me.TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
             finon_logout()

@@ -55,7 +55,7 @@ Partial Class FinOn
                 ' A 412 ends the loop with -1 unless xBart is empty. Any other failure ends it
                 ' with 0. Each recognised message adds 1, and an empty message list leaves 0.
                 If inet.httpStatusCode = HttpStatusCode.PreconditionFailed Then
-                    updateTaskError(TaskID, 4, "")
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     doLogErr("Fehler bei Bescheidanforderung {Erstbescheid " & xBart & ", Jahr:" & ZRab & ", StNr:" & uklStNr & ",Firma:" & finon_firma & " (" & cverfnr & ")}", "", False, "Debug")
                     If xBart = "" Then Exit Do
                     retval -= 1

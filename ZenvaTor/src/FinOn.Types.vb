@@ -375,7 +375,7 @@ Partial Public Class FinOn
             If inet.httpStatusCode = HttpStatusCode.Unauthorized Then
                 output401Error(url)
             End If
-            updateTaskError(TaskID, 4, "")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
             finon_logout()
@@ -427,7 +427,7 @@ Partial Public Class FinOn
 
 
         If Not checkDir(fpath) Then
-            updateTaskError(TaskID, 1, "")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             setTaskStatus(TaskID, "FEHLER!", "ungültiger Pfad {" & fpath & "}.", "stop", "")
 
             finon_logout()

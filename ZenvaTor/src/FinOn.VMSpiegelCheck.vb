@@ -54,7 +54,7 @@ Partial Public Class FinOn
         If inet.getURL(target, "", "", "", reqdata & finon_postdataAdd, "") = False Then
             If inet.httpStatusCode = System.Net.HttpStatusCode.Unauthorized Then output401Error(target)
             doLogErr("Databox Fehler", "", False, "Debug")
-            updateTaskError(TaskID, 4, "")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
             finon_logout()
             Exit Function
@@ -92,7 +92,7 @@ Partial Public Class FinOn
                         'Timeout:
                         doLogErr("Timeout (15min) beim Warten auf Databox Inhalte!", "", False, "Debug")
                         setTaskStatus(TaskID, "FEHLER!", "Timeout beim Warten auf Databox Inhalte!", "stop", "")
-                        updateTaskError(TaskID, 4, "")
+                        updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     End If
                 End If
 
@@ -110,7 +110,7 @@ Partial Public Class FinOn
             If checkDir(dok_basispfad & "\databox\") = False Then
                 doLogErr("Fehler bei Pfadzugriff!", "", False, "Debug")
                 setTaskStatus(TaskID, "FEHLER!", "Fehler bei Pfadzugriff!", "stop", "")
-                updateTaskError(TaskID, 1, "")
+                updateTaskError(TaskID, TaskErrors.ErrorOther, "")
                 finon_logout()
                 Exit Function
             End If
@@ -123,7 +123,7 @@ Partial Public Class FinOn
             If inet.getURL(target, "", "", databoxPath, "", "") = False Then
                 doLogErr("Fehler bei Databox Inhalten!", "", False, "Debug")
                 setTaskStatus(TaskID, "FEHLER!", "Fehler bei Databox Inhalten!", "stop", "")
-                updateTaskError(TaskID, 4, "")
+                updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                 finon_logout()
                 Exit Function
             End If
@@ -158,7 +158,7 @@ Partial Public Class FinOn
                         'Timeout:
                         doLogErr("Timeout beim Warten auf Databox Inhalte!", "", False, "Debug")
                         setTaskStatus(TaskID, "FEHLER!", "Timeout beim Warten auf Databox Inhalte!", "stop", "")
-                        updateTaskError(TaskID, 4, "")
+                        updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     End If
                 End If
                 finon_logout()
@@ -183,7 +183,7 @@ Partial Public Class FinOn
                 If inet.getURL(target, "", "", databoxPath, "", "") = False Then
                     doLogErr("Fehler bei Databox Inhalten!", "", False, "Debug")
                     setTaskStatus(TaskID, "FEHLER!", "Fehler bei Databox Inhalten!", "stop", "")
-                    updateTaskError(TaskID, 4, "")
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     finon_logout()
                     Exit Function
                 End If
@@ -201,7 +201,7 @@ Partial Public Class FinOn
                     doLogErr("Ghost konnte keine gültige ZIP Datei empfangen!", "", False, "Debug")
                     setTaskStatus(TaskID, "FEHLER!", "Fehler beim Databox Download!", "stop", "")
                     finon_VMSpiegel_Databox_check = False
-                    updateTaskError(TaskID, 4, "")
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                     finon_logout()
                     ' The portal can send an HTML page instead of a ZIP. It is renamed to .htm so
                     ' the attachment opens as a page, and its error text goes into the log and the
@@ -372,7 +372,7 @@ Partial Public Class FinOn
                                             ' setting allows it, the run goes on with the
                                             ' addresses parsed from the XML instead of stopping.
                                             If GHFX.finon_ZustAdr_XML = False Then
-                                                updateTaskError(TaskID, 4, "")
+                                                updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                                                 doLogErr("Update Zustelladressen Fehler bei Firma {" & finon_firma & "}", "", False, "Debug")
                                                 setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
                                                 If sys_debug_html Then

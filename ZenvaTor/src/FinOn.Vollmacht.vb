@@ -61,7 +61,7 @@ Partial Public Class FinOn
             doLogErr("Vollmachtsstatus Fehler bei Initialisierung!")
 
 
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
             finon_logout()
@@ -78,7 +78,7 @@ Partial Public Class FinOn
             doLogErr("Formulardaten nicht gefunden!")
 
 
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
             finon_logout()
@@ -98,7 +98,7 @@ Partial Public Class FinOn
         If Not inet.getURL(CStr(pagesite), , , , CStr(FormData)) Then
             doLogErr("Vollmacht Fehler")
 
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
@@ -119,7 +119,7 @@ Partial Public Class FinOn
             If fatshs = FinOnError.Bevollmaechtigter Then
                 If sys_vquoteanm_override = False Then
 
-                    updateTaskError(TaskID, 4)
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
                     Dim vmsp_kanzlei_email = zu_vmspiegel_kanzlei_email
 
@@ -156,7 +156,7 @@ Partial Public Class FinOn
         ' the task stops with error 4.
         Dim pos = InStr(1, VMHTM, "Finanzamt:", CompareMethod.Text)
         If pos = 0 Then
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
             setTaskStatus(TaskID, "FEHLER!", "ABBRUCH! Kein Abfrageergebnis!", "stop", "")
             finon_logout()
@@ -178,7 +178,7 @@ Partial Public Class FinOn
             saveDoc(inet.httpResponse, getAppPath() & "\log\finon_vollmacht_" & hideLast(klStNr) & "_" & dt2ts(Now) & ".htm")
             doLogErr("Formulardaten nicht gefunden!")
 
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
             finon_logout()
@@ -228,13 +228,13 @@ Partial Public Class FinOn
 
                             doLogErr("Vollmacht Fehler")
 
-                            updateTaskError(TaskID, 4)
+                            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
                             finon_logout()
                             updateTaskProgressVal(TaskID, 100)
 
-                            updateTaskError(TaskID, 4)
+                            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
                             setTaskStatus(TaskID, "FEHLER!", "Fehler bei der Vollmachtsänderung!", "stop", "")
                             Exit Function
@@ -251,7 +251,7 @@ Partial Public Class FinOn
 
                     doLogErr(quote_fehler, "Vollmacht")
                     updateTaskProgressVal(TaskID, 100)
-                    updateTaskError(TaskID, 4)
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                     finon_logout()
 
                     setTaskStatus(TaskID, "FEHLER!", "Fehler bei der Vollmachtsänderung!", "stop", "")
@@ -336,7 +336,7 @@ Partial Public Class FinOn
                                     doLogErr("Zustelladresse konnte nicht eruiert werden! {FAStNr: " & StrNr & ", " & ghostvmreq.ZustellAdrIDFinOn & ", " & ghostvmreq.ZustellAdrID & "}")
                                     setTaskStatus(TaskID, "FEHLER!", "Fehler bei ZustelladressenID.", "stop", "")
 
-                                    updateTaskError(TaskID, 1)
+                                    updateTaskError(TaskID, TaskErrors.ErrorOther)
                                     Exit Function
 
                                 End If
@@ -346,7 +346,7 @@ Partial Public Class FinOn
                                 doLogErr("Keine Zustelladresse vorhanden! {FAStNr: " & StrNr & "}")
                                 setTaskStatus(TaskID, "FEHLER!", "Fehler bei ZustelladressenID.", "stop", "")
 
-                                updateTaskError(TaskID, 1)
+                                updateTaskError(TaskID, TaskErrors.ErrorOther)
                                 Exit Function
 
                             End If
@@ -392,13 +392,13 @@ Partial Public Class FinOn
 
                             doLogErr("Vollmacht Fehler")
 
-                            updateTaskError(TaskID, 4)
+                            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
                             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
                             finon_logout()
                             updateTaskProgressVal(TaskID, 100)
 
-                            updateTaskError(TaskID, 4)
+                            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
                             setTaskStatus(TaskID, "FEHLER!", "Fehler bei der Vollmachtsänderung!", "stop", "")
                             Exit Function
@@ -420,7 +420,7 @@ Partial Public Class FinOn
                     doLogErr(quote_fehler, "Vollmacht")
 
                     updateTaskProgressVal(TaskID, 100)
-                    updateTaskError(TaskID, 4)
+                    updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
                     finon_logout()
                     setTaskStatus(TaskID, "FEHLER!", "Fehler bei der Vollmachtsänderung!", "stop", "")
@@ -503,7 +503,7 @@ do_vollmacht:
             If Not inet.getURL(CStr(pagesite), , , , CStr(FormData)) Then
                 doLogErr("Vollmacht Fehler")
 
-                updateTaskError(TaskID, 4)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
                 setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop", "")
 
@@ -532,7 +532,7 @@ do_vollmacht:
                 saveDoc(inet.httpResponse, getAppPath() & "\log\finon_vollmacht_nicht geändert_" & finon_firma & "_" & dt2ts(Now) & ".htm")
 
                 updateTaskProgressVal(TaskID, 100)
-                updateTaskError(TaskID, 4)
+                updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
                 doLogErr("Vollmachtsdaten wurde nicht geändert.")
                 finon_logout()
@@ -593,7 +593,7 @@ do_vollmacht:
             End If
 
             updateTaskProgressVal(TaskID, 100)
-            updateTaskError(TaskID, 4)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn)
 
             doLogErr(FinOnErrorMessage)
 

@@ -16,7 +16,7 @@ Partial Public Class FinOn
         ' Any matching row in gesperrteabgabenkonten stops the run before any portal login is
         ' attempted.
         If GHFX.dbGHOST.getDS("SELECT fastnr from gesperrteabgabenkonten where fastnr like '" & sqlStNr & "'") IsNot Nothing Then
-            TaskFX.updateTaskError(TaskID, 1, "Keine Berechtigung zur Zahlungsplan für dieses Steuernummer!")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, "Keine Berechtigung zur Zahlungsplan für dieses Steuernummer!")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Berechtigungs Fehler.", "stop")
             GHFX.doLogErr("Keine Berechtigung zur Abfrage der Steuernummer {" & GHFX.hideLast(klStNr, 3) & "}", , , "Debug")
             Return False
@@ -37,7 +37,7 @@ Partial Public Class FinOn
         If Not (inet.getURL(page)) Then
             If (inet.httpStatusCode = HttpStatusCode.Unauthorized) Then Call output401Error(page)
             GHFX.doLogErr("Zahlungsplan Fehler bei Initialisierung",,, "Debug")
-            TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage)
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             Return False
@@ -49,7 +49,7 @@ Partial Public Class FinOn
             ' unexpected portal page can be inspected later.
             GHFX.saveDoc(inet.httpResponse, GHFX.getAppPath & "\log\finon_zahlungsplan_" & GHFX.hideLast(tmp_klStNr, 3) & "_" & GHFX.dt2ts(Now) & ".htm")
             GHFX.doLogErr("Formulardaten nicht gefunden!",,, "Debug")
-            TaskFX.updateTaskError(TaskID, 4, "")
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             Return False
@@ -86,7 +86,7 @@ Partial Public Class FinOn
         TaskFX.setTaskStatus(TaskID, "läuft", "Abfrage Zahlungsplan " & GHFX.hideLast(tmp_klStNr, 3) & "...", "run")
         If Not (inet.getURL(page,,,, fdata)) Then
             GHFX.doLogErr("Zahlungsplan Fehler",, , "Debug")
-            TaskFX.updateTaskError(TaskID, 4, FinOnErrorMessage)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage)
             TaskFX.setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "stop")
             finon_logout()
             Return False

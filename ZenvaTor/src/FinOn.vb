@@ -24,7 +24,7 @@ Partial Public Class FinOn
             ' The employee lookup must succeed before anything is sent; NTCS is logged out on both
             ' paths.
             If getMitarbeiter(FAStNrMan, zu_uebertragungsantrag_zu_mitarb_bereich, False) = False Then
-                updateTaskError(TaskID, 1, "NTCS Mitarbeiter nicht gefunden!")
+                updateTaskError(TaskID, TaskErrors.ErrorOther, "NTCS Mitarbeiter nicht gefunden!")
                 setTaskStatus(TaskID, "ERROR!", "NTCS Mitarbeiter nicht gefunden!", "stop", "")
                 doLogErr("NTCS Mitarbeiter nicht gefunden!", "", False, "Debug")
                 ntcs_logout()
@@ -32,7 +32,7 @@ Partial Public Class FinOn
             End If
             ntcs_logout()
         Else
-            updateTaskError(TaskID, 1, "NTCS Login nicht möglich!")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "NTCS Login nicht möglich!")
             setTaskStatus(TaskID, "ERROR!", "NTCS Login nicht möglich!", "stop", "")
             doLogErr("NTCS Login nicht möglich!", "", False, "Debug")
             Return False
@@ -53,7 +53,7 @@ Partial Public Class FinOn
 
         Else
 
-            updateTaskError(TaskID, 1, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "FinOn Zugangsdaten konnten nicht ermittelt werden.")
             setTaskStatus(TaskID, "FEHLER!", "FinOn Zugangsdaten konnten nicht ermittelt werden.", "stop", "")
             doLogErr("Firma zur Steuernummer {" & hideLast(FAStNrMan, 3) & "} nicht ermittelbar.", "", False, "Debug")
             Return False
@@ -64,7 +64,7 @@ Partial Public Class FinOn
         ' ends as an error.
         If Not onvmanmadne Then
             doLogErr("Keine Geldvollmacht für " & hideLast(FAStNrMan, 3) & " vorhanden!", "", False, "Debug")
-            updateTaskError(TaskID, 1, "")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             If ntcs_login() Then
                 SOAP_NTCS.ntcs_createAufgabe("Die in FinanzOnline hinterlegte Vollmacht der eigenen Firma " + finon_firma + " um Mandant " + FAStNrManX + " ermöglicht keine Übertragung des Guthabens innerhalb der Finanzverwaltung auf das Abgabenkonto der Kanzlei. Bitte veranlassen Sie die Überarbeitung der Einstellungen der Vollmacht in FinanzOnline", zu_databox_BEN_aufgabe_kategorienr, 2, zu_databox_BEN_aufgabe_erinnerungtage, "GR", 1, 500, "", zu_databox_BEN_dokkat, "", "", False)
                 ntcs_logout()
@@ -77,7 +77,7 @@ Partial Public Class FinOn
 
         If IsNothing(FAStNrZuX) Then
             doLogErr("Keine FAStNr zu Firma " & finon_firma & " gefunden!", "", False, "Debug")
-            updateTaskError(TaskID, 1, "")
+            updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             setTaskStatus(TaskID, "ERROR!", "Keine FAStNr zu Firma " & finon_firma & " gefunden!", "stop", "")
             Return False
         End If
@@ -101,7 +101,7 @@ Partial Public Class FinOn
         Dim url As String = finon_base_url & finon_page_uebertragungsantrag.Replace("@reqkey@", finon_reqkey)
         If Not inet.getURL(url, "", "", "", postdata + finon_postdataAdd, "") Then
             doLogErr("Fehler bei Seitenaufruf!", "", False, "Debug")
-            updateTaskError(TaskID, 4, "Fehler bei Seitenaufruf.")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "Fehler bei Seitenaufruf.")
             ' Debug copies of the response are named per firm, so each run overwrites the last
             ' copy for that firm.
             If sys_debug_html Then saveDoc(inet.httpResponse, getAppPath() & "\log\finon_uebertrantrag_err1_" & finon_firma & ".htm")
@@ -116,7 +116,7 @@ Partial Public Class FinOn
         If IsNothing(reqUebschritt1) Then
             If sys_debug_html Then saveDoc(inet.httpResponse, getAppPath() & "\log\finon_uebertrantrag_err2_" & finon_firma & ".htm")
             doLogErr("Formular nicht gefunden!", "", False, "Debug")
-            updateTaskError(TaskID, 4, "Formular nicht gefunden.")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "Formular nicht gefunden.")
             setTaskStatus(TaskID, "FEHLER!", "Fehler bei Seiteninhalt!", "stop", "")
             finon_logout()
             Return False
@@ -136,7 +136,7 @@ Partial Public Class FinOn
 
         If Not inet.getURL(url, "", "", "", postdata, "") Then
             doLogErr("Fehler bei Seitenaufruf!", "", False, "Debug")
-            updateTaskError(TaskID, 4, "Fehler bei Seitenaufruf.")
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, "Fehler bei Seitenaufruf.")
             If sys_debug_html Then saveDoc(inet.httpResponse, getAppPath() & "\log\finon_uebertrantrag_err3_" & finon_firma & ".htm")
             finon_logout()
             setTaskStatus(TaskID, "FEHLER!", "Fehler bei Seitenaufruf!", "stop", "")
@@ -200,7 +200,7 @@ Partial Public Class FinOn
                 ntcs_logout()
                 If dokok Then
 
-                    updateTaskError(TaskID, 0, FinOnErrorMessage)
+                    updateTaskError(TaskID, TaskErrors.ErrorNone, FinOnErrorMessage)
                     setTaskStatus(TaskID, "beendet", "FinOn Übertragungsantrag erfolgreich eingebracht.", "success", "")
                     delfile(tmp & pdffilena)
                     Return True
@@ -222,7 +222,7 @@ Partial Public Class FinOn
 
             sendMail(stnremailx, ptitle, "Der Übertragungsantrag von " + FAStNrManX + " zu " + fastnrzu + "  über € " + ubetrag + " wurde erfolgreich eingebracht!", tmp & pdffilena, False, "", False)
 
-            updateTaskError(TaskID, 0, mailbodytxt)
+            updateTaskError(TaskID, TaskErrors.ErrorNone, mailbodytxt)
             setTaskStatus(TaskID, "beendet", "FinOn Übertragungsantrag erfolgreich eingebracht.", "success", "")
             delfile(tmp & pdffilena)
             Return True
@@ -234,7 +234,7 @@ Partial Public Class FinOn
 
 
             doLogErr("Antrag wurde nicht erfolgreich eingebacht!", "", False, "Debug")
-            updateTaskError(TaskID, 4, FinOnErrorMessage)
+            updateTaskError(TaskID, TaskErrors.ErrorFinOn, FinOnErrorMessage)
             If sys_debug_html Then saveDoc(inet.httpResponse, getAppPath() & "\log\finon_uebertrantrag_err4_" & finon_firma & ".htm")
             finon_logout()
             setTaskStatus(TaskID, "FEHLER!", "Antrag wurde NICHT erfolgreich eingebracht!", "stop", "")

@@ -599,7 +599,7 @@ Public Class Firmencompass
             End If
             If inet.getURLnetdl(fb_auszug, "", "", dest, webserviceUrl, "") = False Then
                 GHFX.doLogErr("Auszug für {" & fbnum & "} konnte nicht abgerufen werden!", "", 0, "Debug")
-                TaskFX.updateTaskError(TaskID, 10, "")
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFirmenbuchLogin, "")
                 logout_fb()
                 Return False
             End If
@@ -608,7 +608,7 @@ Public Class Firmencompass
             Else
                 If GHFX.getFileType(FBFullfilename) <> "PDF" Then
                     GHFX.doLogErr("Auszug für {" & fbnum & "} konnte nicht abgerufen werden! (kein PDF)", "", 0, "Debug")
-                    TaskFX.updateTaskError(TaskID, 9, "")
+                    TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFirmenbuch, "")
                     logout_fb()
                     Return False
                 End If

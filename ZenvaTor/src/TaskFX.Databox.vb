@@ -66,7 +66,7 @@ Partial Module TaskFX
                         Dim PWchk As String = FinOn.isValidFinOnPW(FinOn.finon_PIN)
                         If PWchk <> "" Then
                             Dim ErrStr As String = "Ungültiges Passwort bei Firma {" + CStr(getFinonLogin(Firma).FirmenNr) + "} (" + PWchk + ")"
-                            updateTaskError(TaskID, 5, ErrStr)
+                            updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, ErrStr)
                             doLogErr(ErrStr)
                             Continue For
                         End If

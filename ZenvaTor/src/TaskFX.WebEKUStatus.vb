@@ -73,7 +73,7 @@ Partial Module TaskFX
                                 doLogDbg(title, "WeBeKu[Beitragskonto]", "Debug", False)
                                 Dim ok As Boolean = getMitarbeiter(faStNrMan, zu_WEBEKU_zu_mitarb_bereich, False)
                                 If ok = False Then
-                                    updateTaskError(taskId, 1, "NTCS Mitarbeiter nicht gefunden!")
+                                    updateTaskError(taskId, TaskErrors.ErrorOther, "NTCS Mitarbeiter nicht gefunden!")
                                     setTaskStatus(taskId, "ERROR!", "NTCS Mitarbeiter nicht gefunden!", "stop", "")
                                     doLogErr("NTCS Mitarbeiter nicht gefunden!", "WeBeKu", False, "Debug")
                                     ntcs_logout()
@@ -183,7 +183,7 @@ Partial Module TaskFX
                     End If
                 ElseIf progress.Topic = "BOX" Then
                     If progress.Data = "empty" Then
-                        updateTaskError(taskId, 0, "Das Dokument befindet sich derzeit noch nicht in der WeBeKu-Box. Zur Abholung wurde ein gesonderter Task angelegt, welcher in Kürze das Dokument abgeholt und in Ihrem Archiv ablegt.")
+                        updateTaskError(taskId, TaskErrors.ErrorNone, "Das Dokument befindet sich derzeit noch nicht in der WeBeKu-Box. Zur Abholung wurde ein gesonderter Task angelegt, welcher in Kürze das Dokument abgeholt und in Ihrem Archiv ablegt.")
                         doLogDbg("Neuer Task zur Abholung des Dokumentes aus der WeBeKu-Box wird angelegt...", "WeBeKu[Beschaeftigtenstand]", "Debug", True)
                         Dim taskData() As Object = {"warten", 0, DateAdd(DateInterval.Minute, 5, Now), $"GKK Beschäftigtenstand aus WeBeKu-Box holen ({beitragskontoNr})", "zur Taskliste hinzugefügt"}
                         boxTaskId = add2TaskList(taskData, $"start_webeku_Beschaeftigtenstand;{firmenNr.ToString};{beitragskontoNr};{faStNrMan};{stichtag};{finOnTeilnehmer};{finOnBenutzer};{finOnPin};1", False, "", False, False, "ghost")
@@ -203,7 +203,7 @@ Partial Module TaskFX
                         If ntcs_login() Then
                             Dim ok As Boolean = getMitarbeiter(faStNrMan, zu_WEBEKU_zu_mitarb_bereich, False)
                             If ok = False Then
-                                updateTaskError(taskId, 1, "NTCS Mitarbeiter nicht gefunden!")
+                                updateTaskError(taskId, TaskErrors.ErrorOther, "NTCS Mitarbeiter nicht gefunden!")
                                 setTaskStatus(taskId, "ERROR!", "NTCS Mitarbeiter nicht gefunden!", "stop", "")
                                 doLogErr("NTCS Mitarbeiter nicht gefunden!", "WeBeKu", False, "Debug")
                                 ntcs_logout()

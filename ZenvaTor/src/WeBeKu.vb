@@ -385,7 +385,7 @@ Public Class WeBeKu
         If inet.getURL(uri, "", "", "", "", "") = False Then
             Dim msg As String = "USP-Login-URL konnte nicht aufgerufen werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             Return False
         Else
             responseURL = inet.responseURL
@@ -397,7 +397,7 @@ Public Class WeBeKu
         If frmFields Is Nothing Then
             Dim msg As String = "USP-Login-Formular konnte nicht gefunden werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             GHFX.saveDoc(htmlpage, GHFX.getAppPath & "\log\WeBeKu_USP Anmeldung (1) Fehler.htm")
             Return False
         End If
@@ -420,7 +420,7 @@ Public Class WeBeKu
         If inet.getURL(uri, "", "", "", urlpostdaten, responseURL) = False Then
             Dim msg As String = "USP-Login-Formular konnte nicht gefunden werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             Return False
         Else
             htmlpage = inet.httpResponse
@@ -431,7 +431,7 @@ Public Class WeBeKu
                 GHFX.saveDoc(htmlpage, GHFX.getAppPath & "\log\WeBeKu_LOGIN_ERROR.htm")
                 Dim msg As String = "USP-Login fehlgeschlagen."
                 GHFX.doLogErr(msg, "", False, "Debug")
-                TaskFX.updateTaskError(TaskID, 1, msg)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
                 Return False
             End If
         End If
@@ -484,7 +484,7 @@ Public Class WeBeKu
         If inet.getURL(uri, "", "", "", "", "") = False Then
             Dim msg As String = "WeBeKu konnte nicht aufgerufen werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             Return False
         Else
             responseURL = inet.responseURL
@@ -496,7 +496,7 @@ Public Class WeBeKu
         If frmFields Is Nothing Then
             Dim msg As String = "WeBeKu Auswahlformular konnte nicht gefunden werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             GHFX.saveDoc(htmlpage, GHFX.getAppPath & "\log\WeBeKu_" & BeitragskontoNr & "_NoJavaScript.htm")
             Return False
         End If
@@ -520,7 +520,7 @@ Public Class WeBeKu
         If inet.getURL(uri, "", "", "", urlpostdaten, responseURL) = False Then
             Dim msg As String = "WeBeKu Authentifizierung konnte nicht aufgerufen werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             Return False
         End If
 
@@ -543,7 +543,7 @@ Public Class WeBeKu
         If getTitle() = "Kontoübersicht" Then
             Dim msg As String = "WeBeKu erfolgreich aufgerufen."
             GHFX.doLogDbg(msg, "", "Debug", False)
-            TaskFX.updateTaskError(TaskID, 0, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorNone, msg)
 
             ' User is read here because getBoxItemID later filters inbox rows by it.
             Me.getUser()
@@ -551,7 +551,7 @@ Public Class WeBeKu
         Else
             Dim msg As String = "WeBeKu Kontoübersicht ist nicht vorhanden."
             GHFX.doLogDbg(msg, "", "Debug", False)
-            TaskFX.updateTaskError(TaskID, 0, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorNone, msg)
             GHFX.saveDoc(inet.httpResponse, GHFX.getAppPath & "\log\WeBeKu_" & BeitragskontoNr & "_Kontoübersicht Fehler.htm")
         End If
 
@@ -686,7 +686,7 @@ Public Class WeBeKu
 
             Dim msg As String = "Kontoinformation für die abgefragte Beitragskontonummer konnte in WEBEKU nicht aufgerufen werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             Return False
         End If
 
@@ -706,7 +706,7 @@ Public Class WeBeKu
 
                 Dim msg As String = "Die abgefragte Beitragskontonummer wurde in WEBEKU nicht gefunden. Nummer kontrollieren und/oder Vollmacht anmelden."
                 GHFX.doLogErr(msg, "", False, "Debug")
-                TaskFX.updateTaskError(TaskID, 1, msg)
+                TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
                 Return False
             End If
         End If
@@ -1059,7 +1059,7 @@ Public Class WeBeKu
             End If
             Dim msg As String = "Buchungen für die abgefragte Beitragskontonummer konnten in WEBEKU nicht aufgerufen werden."
             GHFX.doLogErr(msg, "", False, "Debug")
-            TaskFX.updateTaskError(TaskID, 1, msg)
+            TaskFX.updateTaskError(TaskID, TaskErrors.ErrorOther, msg)
             Return False
         End If
 

@@ -65,7 +65,7 @@ Partial Public Class FinOn
         Else
             If getFinOnErrorsDIV(False) Then
                 setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler.", "Stop", "")
-                updateTaskError(TaskID, 4, "")
+                updateTaskError(TaskID, TaskErrors.ErrorFinOn, "")
                 finon_logout()
                 finon_Databox = False
                 Exit Function

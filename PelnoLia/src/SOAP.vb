@@ -224,7 +224,7 @@ Public Class SOAP
         tsr.Progress = 0
         tsr.ErrorDescription = "no database connection"
 
-        Dim ds As DataSet = getDS("select fx,taskstate,progress,errorcode,errordescription from tasks where(taskstate=" & 2 & ");", "tasks")
+        Dim ds As DataSet = getDS("select fx,taskstate,progress,errorcode,errordescription from tasks where(taskstate=" & TaskStates.TaskRunning & ");", "tasks")
         If ds IsNot Nothing Then
             res.TaskType = ds.Tables(0).Rows(0).ItemArray(0).ToString.Split(";")(0).Replace("start_", "")
             tsr.State = ds.Tables(0).Rows(0).ItemArray(1).ToString

@@ -223,7 +223,7 @@ Public Class frmTaskDel
                     Dim sql As String = "insert into tasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress) " _
                                         & "select '" & newtaskid & "' as taskid,0,#" _
                                         & Format(Now, "yyyy-MM-dd HH:mm:ss") & "#,#" _
-                                        & Format(Now, "yyyy-MM-dd HH:mm:ss") & "#,aufgabe,'Wiederhergestellter Task',fx,'warten'," & 1 & ",0,0 from deltasks where(taskid='" & taskid & "');"
+                                        & Format(Now, "yyyy-MM-dd HH:mm:ss") & "#,aufgabe,'Wiederhergestellter Task',fx,'warten'," & TaskStates.TaskNew & ",0,0 from deltasks where(taskid='" & taskid & "');"
                     dbGHOST.execSQL(sql, False)
                 End With
             Next

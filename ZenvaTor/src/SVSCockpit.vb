@@ -579,7 +579,7 @@ Public Module SVSCockpit
             Dim datstr As String = dt2str(DateAdd(DateInterval.Minute, SVS_SubTasks_Gap, Now))
             ' The task row is reused. The start is moved SVS_SubTasks_Gap minutes ahead, and
             ' taskstate is set back to 2 for the next subtask.
-            dbGHOST.execSQL($"update tasks set closedat=NULL,fx='svs_cockpit_teiltask;',start={datstr},aufgabe='SVS-Cockpit Teiltask Abfrage ({TeilTaskCurrent}/{TeilTaskTotal})',ausgabe='Teiltask ({TeilTaskCurrent}/{TeilTaskTotal}) angelegt',state='warten',taskstate=" & 2 & $",progress=0,errorcode=0 where taskid='{sqlEsc(TaskID)}';")
+            dbGHOST.execSQL($"update tasks set closedat=NULL,fx='svs_cockpit_teiltask;',start={datstr},aufgabe='SVS-Cockpit Teiltask Abfrage ({TeilTaskCurrent}/{TeilTaskTotal})',ausgabe='Teiltask ({TeilTaskCurrent}/{TeilTaskTotal}) angelegt',state='warten',taskstate=" & TaskStates.TaskRunning & $",progress=0,errorcode=0 where taskid='{sqlEsc(TaskID)}';")
             ' Interim reports are sent at most once per SVS_ZwischenAufgabe_Stunden hours. A value
             ' of 0 turns them off.
             If SVS_ZwischenAufgabe_Stunden > 0 Then
@@ -1029,8 +1029,8 @@ Public Module SVSCockpit
 
         'cleanup
         If Not TaskID = "" Then
-            dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & 4 & ",closedat=" & dt2str(Now) & $" where taskid <> '{sqlEsc(TaskID)}' and fx like 'svs_cockpit_teiltask%'")
-            dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & 4 & ",closedat=" & dt2str(Now) & $" where taskid <> '{sqlEsc(TaskID)}' and fx like 'svs_cockpit_init%'")
+            dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & TaskStates.TaskError & ",closedat=" & dt2str(Now) & $" where taskid <> '{sqlEsc(TaskID)}' and fx like 'svs_cockpit_teiltask%'")
+            dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & TaskStates.TaskError & ",closedat=" & dt2str(Now) & $" where taskid <> '{sqlEsc(TaskID)}' and fx like 'svs_cockpit_init%'")
             If IsNothing(SVS) Then Return True
             doLogDbg("Vorherige SVS-Sitzung noch aktiv > beenden...")
         End If
@@ -1104,7 +1104,7 @@ Public Module SVSCockpit
 
         ' Only one run may be active. Any other init or subtask task with taskstate 2 blocks this
         ' one.
-        Dim ds As DataSet = dbGHOST.getDS("select taskid from tasks where taskid<>'" & sqlEsc(TaskID) & "' and (fx like 'svs_cockpit_teiltask%' or fx like 'svs_cockpit_init%') and taskstate=" & 2 & ";")
+        Dim ds As DataSet = dbGHOST.getDS("select taskid from tasks where taskid<>'" & sqlEsc(TaskID) & "' and (fx like 'svs_cockpit_teiltask%' or fx like 'svs_cockpit_init%') and taskstate=" & TaskStates.TaskRunning & ";")
         If Not ds Is Nothing Then
             Dim foundTask As String = ds.Tables(0).Rows(0).Item(0)
             doLogErr($"Ein anderer Task ({foundTask}) läuft bereits! Abbruch!")
@@ -1134,7 +1134,7 @@ Public Module SVSCockpit
         AbgefragteKlienten = 0
         VerbleibendeKlienten = 0
 
-        dbGHOST.execSQL("update tasks set orgstart=now(),state='läuft',taskstate=" & 2 & " where taskid='" & sqlEsc(TaskID) & "'")
+        dbGHOST.execSQL("update tasks set orgstart=now(),state='läuft',taskstate=" & TaskStates.TaskRunning & " where taskid='" & sqlEsc(TaskID) & "'")
 
         If Not isvalidSetting(SVS_DokKat) Then
             doLogErr($"SVS DokKat Einstellung muss ausgefüllt sein! Aktuell: {SVS_DokKat}")
@@ -1364,7 +1364,7 @@ Public Module SVSCockpit
             End If
 
             ' The same task row becomes subtask 1 by switching fx to svs_cockpit_teiltask.
-            dbGHOST.execSQL($"update tasks set closedat=NULL,fx='svs_cockpit_teiltask;',start={StartTimeStr},aufgabe='SVS-Cockpit Teiltask Abfrage ({TeilTaskCurrent}/{TeilTaskTotal})',ausgabe='Teiltask ({TeilTaskCurrent}/{TeilTaskTotal}) angelegt',state='warten',taskstate=" & 2 & $",progress=0,errorcode=0 where taskid='{sqlEsc(TaskID)}';")
+            dbGHOST.execSQL($"update tasks set closedat=NULL,fx='svs_cockpit_teiltask;',start={StartTimeStr},aufgabe='SVS-Cockpit Teiltask Abfrage ({TeilTaskCurrent}/{TeilTaskTotal})',ausgabe='Teiltask ({TeilTaskCurrent}/{TeilTaskTotal}) angelegt',state='warten',taskstate=" & TaskStates.TaskRunning & $",progress=0,errorcode=0 where taskid='{sqlEsc(TaskID)}';")
             enaTasks(True, True)
             Return True
         End If

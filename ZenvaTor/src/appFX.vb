@@ -142,7 +142,7 @@ Public Class appFX
                             End If
                             orgstart2 = Start
                         Loop
-                        dbGHOST.execSQL("update tasks set orgstart=" & dt2str(Start) & ",start=" & dt2str(Start) & ",state='warten',taskstate=" & 0 & " where taskid='" & TaskID & "'")
+                        dbGHOST.execSQL("update tasks set orgstart=" & dt2str(Start) & ",start=" & dt2str(Start) & ",state='warten',taskstate=" & TaskStates.TaskNone & " where taskid='" & TaskID & "'")
 
                     ElseIf Closedat <> #12:00:00 AM# Then
 
@@ -153,13 +153,13 @@ Public Class appFX
                         If mtc >= sys_task_remove Then
                             dbGHOST.execSQL("delete from tasks where taskid='" & TaskID & "'")
                         Else
-                            dbGHOST.execSQL("update tasks set taskstate=" & 3 & " where taskid='" & TaskID & "'")
+                            dbGHOST.execSQL("update tasks set taskstate=" & TaskStates.TaskFinished & " where taskid='" & TaskID & "'")
                         End If
 
                     Else
                         ' First pass after finishing: closedat is stamped now, which starts the
                         ' removal countdown on later passes.
-                        dbGHOST.execSQL("update tasks set taskstate=" & 3 & ",closedat=" & dt2str(Now) & " where taskid='" & TaskID & "'")
+                        dbGHOST.execSQL("update tasks set taskstate=" & TaskStates.TaskFinished & ",closedat=" & dt2str(Now) & " where taskid='" & TaskID & "'")
                     End If
 
 
@@ -167,12 +167,12 @@ Public Class appFX
                     doLogErr("TaskError: " & Aufgabe & " {ID:" & TaskID & "}", , , )
                     ' Failed tasks become finished with taskstate 4 and a close time. Later passes
                     ' then treat them like any finished task.
-                    dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & 4 & ",closedat=" & dt2str(Now) & " where taskid='" & TaskID & "'")
+                    dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & TaskStates.TaskError & ",closedat=" & dt2str(Now) & " where taskid='" & TaskID & "'")
 
                 ElseIf State Like "standby" Then
                     doLogDbg("Task im Standby: " & Aufgabe & ", " & State & ", " & TaskID & ", " & FX, "TASKS")
                     ' Standby tasks go straight back to waiting with taskstate 0.
-                    dbGHOST.execSQL("update tasks set state='warten',taskstate=" & 0 & " where taskid='" & TaskID & "'")
+                    dbGHOST.execSQL("update tasks set state='warten',taskstate=" & TaskStates.TaskNone & " where taskid='" & TaskID & "'")
 
                 ElseIf State Like "warten" Then
 
@@ -195,7 +195,7 @@ Public Class appFX
 
                             ' taskstate 2 and a cleared error code are written before the handler
                             ' runs, so a handler may overwrite them.
-                            dbGHOST.execSQL("update tasks set taskstate=" & 2 & ",errorcode=" & 0 & " where taskid='" & TaskID & "'")
+                            dbGHOST.execSQL("update tasks set taskstate=" & TaskStates.TaskRunning & ",errorcode=" & TaskErrors.ErrorNone & " where taskid='" & TaskID & "'")
 
                             If tp = "start_readsettings" Then
                                 Dim x = readMainSettings(TaskID)
@@ -260,7 +260,7 @@ Public Class appFX
                                 ' without calling the handler.
                                 If Not finon_BINFO_DataboxPA Then
                                     doLogDbg("BINFO zu Databox p.a. nicht aktiviert!", "TASKS")
-                                    dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & 0 & " where taskid='" & TaskID & "'")
+                                    dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & TaskStates.TaskNone & " where taskid='" & TaskID & "'")
 
                                 Else
                                     Dim freq, dbxjahr As Object : freq = "" : dbxjahr = ""
@@ -395,7 +395,7 @@ Public Class appFX
                 Else
                     ' Any state not handled above is finished with taskstate 0.
                     doLogDbg("Task ELSE: " & Aufgabe & ", " & State & ", " & TaskID & ", " & FX, "TASKS")
-                    dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & 0 & " where taskid='" & TaskID & "'")
+                    dbGHOST.execSQL("update tasks set state='beendet',taskstate=" & TaskStates.TaskNone & " where taskid='" & TaskID & "'")
 
                 End If
             End If
@@ -412,7 +412,7 @@ Public Class appFX
             Else
                 ' Every other task is closed as an error with taskstate 4, and the error branch
                 ' finishes it on a later pass.
-                dbGHOST.execSQL("update tasks set taskstate=" & 4 & ",closedat=" & dt2str(Now) & ",ausgabe='Bitte Fehlerlog kontrollieren!',state='FEHLER!' where taskid='" & task.TaskID & "'")
+                dbGHOST.execSQL("update tasks set taskstate=" & TaskStates.TaskError & ",closedat=" & dt2str(Now) & ",ausgabe='Bitte Fehlerlog kontrollieren!',state='FEHLER!' where taskid='" & task.TaskID & "'")
 
             End If
 

@@ -215,7 +215,7 @@ Partial Public Class FinOn
                         ' This path is taken when neither "frist" nor "aufgabe" is configured, and
                         ' also when no staff member was found. The notice is then only filed as a
                         ' document.
-                        zustKanzlei = SOAP_NTCS.ntcs_createDokument(prozesstext, aufgabedatei, zu_databox_SOND_dokkat, bi.Bezugsjahr, -1, Nothing, False, "")
+                        zustKanzlei = SOAP_NTCS.ntcs_createDokument(prozesstext, aufgabedatei, zu_databox_SOND_dokkat, bi.Bezugsjahr, Postkennzeichen.KeinPoststück, Nothing, False, "")
                         processOK = zustKanzlei
                     End If
                 ElseIf bi.anbringen = "WIEREGER" Then

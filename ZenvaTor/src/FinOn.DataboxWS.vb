@@ -360,7 +360,7 @@ Partial Public Class FinOn
                                             ElseIf zu_databox_SONST_workflow = "aufgabe" Or (zu_databox_SONST_workflow = "frist" And myPDFProps.Frist = "") Then
                                                 SONSTST_ComputerDoks_Response = ntcs_createAufgabe(SONSTST_ComputerDoks_Betreff, zu_databox_SONST_aufgabe_kategorienr, 2, zu_databox_SONST_aufgabe_erinnerungtage, "GR", 1, 500, localFilename, zu_databox_SONST_dokkat, SONSTST_ComputerDoks_Betreff, "", False)
                                             Else
-                                                SONSTST_ComputerDoks_Response = ntcs_createDokument(SONSTST_ComputerDoks_Betreff, localFilename, zu_databox_SONST_dokkat, objAuftrag.Bezugsjahr, -1, Nothing, False, "")
+                                                SONSTST_ComputerDoks_Response = ntcs_createDokument(SONSTST_ComputerDoks_Betreff, localFilename, zu_databox_SONST_dokkat, objAuftrag.Bezugsjahr, Postkennzeichen.KeinPoststück, Nothing, False, "")
                                             End If
                                             If CBool(SONSTST_ComputerDoks_Response) Then checkBeschMD5("BESCH", BescheidID, True)
 

@@ -404,7 +404,7 @@ Partial Public Class FinOn
                     If zu_lohnzettel_aufgabe_kontrolle = "ja" Then
                         ntcs_createAufgabe("Kontrolle Lohnzettel " & Jahr, CInt(zu_lohnzettel_zu_mitarb_bereich), 2, CInt(zu_lohnzettel_aufgabe_erinnerungtage), "GR", 1, 500, pdf_stor, CStr(zu_lohnzettel_aufgabe_dokkat), "Lohnzettel " & Jahr & " (Abfragedatum " & Format(Now, "dd.MM.yyyy") & ")", "", False)
                     ElseIf zu_lohnzettel_aufgabe_kontrolle = "dok" Then
-                        ntcs_createDokument("Lohnzettel " & Jahr & " (Abfragedatum " & Format(Now, "dd.MM.yyyy") & ")", pdf_stor, CStr(zu_lohnzettel_aufgabe_dokkat), CInt(Jahr), -1, Nothing, False, "")
+                        ntcs_createDokument("Lohnzettel " & Jahr & " (Abfragedatum " & Format(Now, "dd.MM.yyyy") & ")", pdf_stor, CStr(zu_lohnzettel_aufgabe_dokkat), CInt(Jahr), Postkennzeichen.KeinPoststück, Nothing, False, "")
                     End If
                 End If
                 ntcs_logout()

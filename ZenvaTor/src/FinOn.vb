@@ -196,7 +196,7 @@ Partial Public Class FinOn
             If ntcs_login() Then
                 ' The current year is filed as the document year.
                 Dim jahr = getInt(Format(Date.Today, "yyyy"), 0)
-                Dim dokok = ntcs_createDokument(ptitle, tmp & pdffilena, zu_uebertragungsantrag_dokument_dokkat, jahr, 1, zu_uebertragungsantrag_dokument_versandartnummer, False, "")
+                Dim dokok = ntcs_createDokument(ptitle, tmp & pdffilena, zu_uebertragungsantrag_dokument_dokkat, jahr, Postkennzeichen.Postausgang, zu_uebertragungsantrag_dokument_versandartnummer, False, "")
                 ntcs_logout()
                 If dokok Then
 

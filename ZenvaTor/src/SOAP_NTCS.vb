@@ -652,7 +652,7 @@ Retry:
 
 #Region "VALNENEX_add"
     ''' <summary>
-    ''' Values for the PostKz parameter of ntcs_createDokument, whose default -1 matches
+    ''' Values for the PostKz parameter of ntcs_createDokument, whose default matches
     ''' KeinPoststück.
     ''' </summary>
     Public Enum Postkennzeichen
@@ -1303,7 +1303,7 @@ Retry:
     ''' Requires version 2013.16.22 or later. IstSVS is only sent from 2024.27.25 on, and
     ''' VersandartNr only when a value is given.
     ''' </summary>
-    Public Function ntcs_createDokument(betreff As String, dokfilename As String, DokKat As String, BezugsJahr As Integer, Optional PostKZ As Integer = -1, Optional VersArtNr As Integer? = Nothing, Optional IstSVS As Boolean? = False, Optional Notiztext As String = "") As Boolean
+    Public Function ntcs_createDokument(betreff As String, dokfilename As String, DokKat As String, BezugsJahr As Integer, Optional PostKZ As Integer = Postkennzeichen.KeinPoststück, Optional VersArtNr As Integer? = Nothing, Optional IstSVS As Boolean? = False, Optional Notiztext As String = "") As Boolean
         '###################################################################################
         NTCSnotAvailable = False
         'SOAP FUNKTION :Dokument ERSTELLEN  im NTCS ##########################################

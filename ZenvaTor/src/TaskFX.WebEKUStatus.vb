@@ -88,7 +88,7 @@ Partial Module TaskFX
                                     Else
                                         Dim year As Integer = Now.Year
                                         If helper.Settings.BuDatBis.Length = 10 Then year = getInt(helper.Settings.BuDatBis.SubStr(helper.Settings.BuDatBis.Length - 4), 0)
-                                        ok = ntcs_createDokument(title, fn, zu_WEBEKU_dokkat, year, -1, Nothing, False, "")
+                                        ok = ntcs_createDokument(title, fn, zu_WEBEKU_dokkat, year, Postkennzeichen.KeinPoststück, Nothing, False, "")
                                     End If
                                     If ok = False Then
                                         doLogErr("Aufgabe/Dokument konnte nicht erstellt werden!", "WeBeKu[Beitragskonto]", False, "Debug")
@@ -216,7 +216,7 @@ Partial Module TaskFX
                                 If zu_WEBEKU_beschaeftigtenstand_workflow = "aufgabe" Then
                                     ok = ntcs_createAufgabe($"Beschäftigtenstand per {New Date(CInt(stichtag.SubStr(0, 4)), CInt(stichtag.SubStr(4, 2)), CInt(stichtag.SubStr(6, 2))).ToShortDateString} (Beitragsnummer {beitragskontoNr}) im Anhang.", zu_WEBEKU_aufgabe_kategorienr, 2, zu_WEBEKU_aufgabe_erinnerungtage, "GR", 1, 500, fn, zu_WEBEKU_dokkat, "", "", False)
                                 Else
-                                    ok = ntcs_createDokument($"Beschäftigtenstand per {New Date(CInt(stichtag.SubStr(0, 4)), CInt(stichtag.SubStr(4, 2)), CInt(stichtag.SubStr(6, 2))).ToShortDateString} (Beitragsnummer {beitragskontoNr})", fn, zu_WEBEKU_dokkat, New Date(CInt(stichtag.SubStr(0, 4)), CInt(stichtag.SubStr(4, 2)), CInt(stichtag.SubStr(6, 2))).Year, -1, Nothing, False, "")
+                                    ok = ntcs_createDokument($"Beschäftigtenstand per {New Date(CInt(stichtag.SubStr(0, 4)), CInt(stichtag.SubStr(4, 2)), CInt(stichtag.SubStr(6, 2))).ToShortDateString} (Beitragsnummer {beitragskontoNr})", fn, zu_WEBEKU_dokkat, New Date(CInt(stichtag.SubStr(0, 4)), CInt(stichtag.SubStr(4, 2)), CInt(stichtag.SubStr(6, 2))).Year, Postkennzeichen.KeinPoststück, Nothing, False, "")
                                 End If
                                 If ok = False Then
                                     doLogErr("Aufgabe/Dokument konnte nicht erstellt werden!", "WeBeKu[Beschaeftigtenstand]", False, "Debug")

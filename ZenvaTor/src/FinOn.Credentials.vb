@@ -256,14 +256,14 @@ Partial Public Class FinOn
 	''' representative is registered.
 	''' </summary>
 	Public Function getFinOnErrorsDIV(Optional checkinfo = False) As Integer
-		Dim rc = 0
+		Dim rc = FinOnError.none
 		FinOnErrorMessage = ""
 		Dim doc As New HtmlAgilityPack.HtmlDocument()
 		doc.LoadHtml(inet.httpResponse)
 		Dim divNodes = doc.DocumentNode.SelectNodes("//div[contains(@class, 'alert')]") ' a3-form-error Das Passwort entspricht nicht den Passwortrichtlinien
-		If IsNothing(divNodes) Then Return 0
+		If IsNothing(divNodes) Then Return FinOnError.none
 		For Each divNode In divNodes
-			If IsNothing(divNode) Then Return 0
+			If IsNothing(divNode) Then Return FinOnError.none
 			' Example: "alert alert-success" becomes "success".
 			Dim divClass = divNode.Attributes("class").Value.Replace("alert", "").Replace("-", "").Trim
 			FinOnErrorMessage = html2text(divNode.InnerText.Trim).Replace(vbCrLf, "|")
@@ -274,34 +274,34 @@ Partial Public Class FinOn
 			If InStr(FinOnErrorMessage, "Sie haben ungelesene Inhalte in der DataBox", CompareMethod.Text) > 0 Then Continue For
 			If InStr(FinOnErrorMessage, "Login-Verfahren vereinfacht", CompareMethod.Text) > 0 Then Continue For
 			' - Ihr Passwort entspricht nicht den Richtlinien. Bitte vergeben Sie ein neues Passwort. - Passwort ... wiederholen
-			If InStr(FinOnErrorMessage, "Passwort entspricht nicht", CompareMethod.Text) > 0 Then Return 3
+			If InStr(FinOnErrorMessage, "Passwort entspricht nicht", CompareMethod.Text) > 0 Then Return FinOnError.Login
 			If InStr(FinOnErrorMessage, "Wegen Wartungsarbeiten ", CompareMethod.Text) > 0 Then
 				TaskFX.setTaskValue(TaskID, "errordescription", FinOnErrorMessage)
 				Continue For
 			End If
 			If InStr(FinOnErrorMessage, "Daten werden im Bundesrechenzentrum verwendet", CompareMethod.Text) > 0 Then
 				updateTaskError(TaskID, TaskErrors.ErrorFinOnBRZ, FinOnErrorMessage)
-				Return 1
+				Return FinOnError.Bundesrechenzentrum
 			End If
 			If InStr(FinOnErrorMessage, "ist bereits ein Quotenvertreter", CompareMethod.Text) > 0 Or InStr(FinOnErrorMessage, "ist bereits ein Zustellungsbevollm", CompareMethod.Text) > 0 Then
 				TaskFX.setTaskValue(TaskID, "errordescription", FinOnErrorMessage)
-				Return 4
+				Return FinOnError.Bevollmaechtigter
 			End If
 			If InStr(FinOnErrorMessage, "wurde diese Sitzung beendet", CompareMethod.Text) > 0 Then
 				updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, FinOnErrorMessage)
-				Return 3
+				Return FinOnError.Login
 			End If
 			If InStr(FinOnErrorMessage, "Die TeilnehmerID muss eingegeben werden", CompareMethod.Text) > 0 Then
 				updateTaskError(TaskID, TaskErrors.ErrorFinOnLoginMissing, FinOnErrorMessage)
-				Return 3
+				Return FinOnError.Login
 			End If
 			If InStr(FinOnErrorMessage, "LOGIN gesperrt", CompareMethod.Text) > 0 Then
 				updateTaskError(TaskID, TaskErrors.ErrorFinOnLogin, FinOnErrorMessage)
-				Return 3
+				Return FinOnError.Login
 			End If
 			If InStr(FinOnErrorMessage, "Verarbeitung konnte nicht", CompareMethod.Text) > 0 Then
 				TaskFX.setTaskValue(TaskID, "errordescription", FinOnErrorMessage)
-				Return 2
+				Return FinOnError.sonstiges
 			End If
 			If InStr(FinOnErrorMessage, "Die Vollmachtsdaten wurden", CompareMethod.Text) > 0 Then
 				TaskFX.setTaskValue(TaskID, "errordescription", FinOnErrorMessage)
@@ -310,14 +310,14 @@ Partial Public Class FinOn
 			If checkinfo = True AndAlso (InStr(FinOnErrorMessage, "ist bereits ein Quotenvertreter", CompareMethod.Text) > 0 Or InStr(FinOnErrorMessage, "ist bereits ein Zustellungsbevollmächtigter", CompareMethod.Text) > 0) Then
 				doLogErr("Vollmacht nicht angelegt, weil anderer steuerlicher Vertreter in FinanzOnline hinterlegt - bitte Änderung manuell durchführen!", "", False, "Debug")
 				TaskFX.setTaskValue(TaskID, "errordescription", FinOnErrorMessage)
-				Return 4
+				Return FinOnError.Bevollmaechtigter
 			End If
 			' Each div that gets this far overwrites errordescription, so the last one is kept.
 			TaskFX.setTaskValue(TaskID, "errordescription", FinOnErrorMessage)
 
 			' Once rc is 2 it stays 2, even if later divs are success or info.
 			If divClass <> "success" And divClass <> "info" Then
-				rc = 2
+				rc = FinOnError.sonstiges
 			End If
 		Next
 		Return rc

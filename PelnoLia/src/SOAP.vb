@@ -256,10 +256,10 @@ Public Class SOAP
     End Sub
 
     Public Function quitTask(ByVal TaskID As String) As Boolean
-        Dim tists As DataSet = getDS("select taskstate from tasks where taskid='" & sqlEsc(TaskID) & "'", "tasks")
+        Dim stateDs As DataSet = getDS("select taskstate from tasks where taskid='" & sqlEsc(TaskID) & "'", "tasks")
 
-        If tists IsNot Nothing Then
-            Dim tt = tists.Tables(0).Rows(0).ItemArray(0).ToString
+        If stateDs IsNot Nothing Then
+            Dim tt = stateDs.Tables(0).Rows(0).ItemArray(0).ToString
 
             If tt = TaskStates.TaskFinished Or tt = TaskStates.TaskError Then
                 Return False

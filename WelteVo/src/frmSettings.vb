@@ -251,8 +251,8 @@ Public Class frmSettings
         Dim lvx As ListView
         Dim mylist As New List(Of String)
 
-        Dim olaTasks As New OleDbDataAdapter("select * from settings where(ekey not like 'hide_%') order by ekey;", dbGHOST.sqlBMDGHOST)
-        olaTasks.Fill(settingsDS, "settingsDS")
+        Dim settingsAdapter As New OleDbDataAdapter("select * from settings where(ekey not like 'hide_%') order by ekey;", dbGHOST.sqlBMDGHOST)
+        settingsAdapter.Fill(settingsDS, "settingsDS")
 
         ' Rows come back ordered by ekey, so comparing with the previous prefix is enough to skip
         ' repeated groups.
@@ -390,7 +390,7 @@ Public Class frmSettings
         tc.TabPages.RemoveAt(0)
         ' All values have already been copied into the lists.
         settingsDS.Dispose()
-        olaTasks.Dispose()
+        settingsAdapter.Dispose()
         tc.SelectTab(1)
     End Sub
 

@@ -343,10 +343,10 @@ Partial Public Class FinOn
         ' The fingerprint for checkSaveMD5 is taken from the page after removePageVariables, not
         ' from the raw page.
         Dim cleanedDoc As String = removePageVariables(htmlresult)
-        Dim ErrCount As Integer = getFinOnErrorsDIV(False)
+        Dim finOnErr As Integer = getFinOnErrorsDIV(False)
 
 
-        If ErrCount <> 0 Or InStrings(htp.getTitle(htmlresult), "error", ",") = True Then
+        If finOnErr <> 0 Or InStrings(htp.getTitle(htmlresult), "error", ",") = True Then
             setTaskStatus(TaskID, "FEHLER!", "FinOn Fehler bei Firma: " & finon_firma, "stop")
             updateTaskError(TaskID, TaskErrors.ErrorFinOn)
             If sys_debug_html Then saveDoc(removeLoginDetails(htmlresult), getAppPath() & "\log\finon_login_err1(e)_" & finon_firma & "_" & dt2ts(Now) & ".htm")

@@ -386,9 +386,9 @@ Partial Public Class FinOn
         Dim htmlp As New htmlParser
         Dim suc As String = ""
         ' The "well" box summarises the query. Only its part from "Logeinträge vom" on is logged.
-        Dim xsuc As htmlParser.htmlTag = htmlp.findTag(saveWebpage, "div", "", True, "well", Nothing)
-        If Not xsuc.tagData = "" Then
-            suc = cleanString(stripHTML(html2text(xsuc.tagData)), False)
+        Dim wellTag As htmlParser.htmlTag = htmlp.findTag(saveWebpage, "div", "", True, "well", Nothing)
+        If Not wellTag.tagData = "" Then
+            suc = cleanString(stripHTML(html2text(wellTag.tagData)), False)
 
             Dim idx As Integer = suc.IndexOf("Logeinträge vom")
             If idx > 0 Then

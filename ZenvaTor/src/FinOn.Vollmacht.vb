@@ -111,12 +111,12 @@ Partial Public Class FinOn
 
         updateTaskProgressVal(TaskID, 30)
 
-        Dim fatshs = getFinOnErrorsDIV()
+        Dim finOnErr = getFinOnErrorsDIV()
 
         ' Only the "already represented" error stops here, and only without the override. With the
         ' override, and for every other error, processing continues to the result page.
-        If fatshs <> FinOnError.none Then
-            If fatshs = FinOnError.Bevollmaechtigter Then
+        If finOnErr <> FinOnError.none Then
+            If finOnErr = FinOnError.Bevollmaechtigter Then
                 If sys_vquoteanm_override = False Then
 
                     updateTaskError(TaskID, TaskErrors.ErrorFinOn)

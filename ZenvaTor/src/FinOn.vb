@@ -45,11 +45,11 @@ Partial Public Class FinOn
         ' Only rows whose p90 starts with J count. The first such row gives the firm and its money
         ' power. Single quotes are doubled because the value is built into the SQL text.
         Dim ds = dbGHOST.getDS("SELECT firma,geld from vollmachtsspiegel where fastnr like '" & FAStNrManX.Replace("'", "''") & "' and p90 like 'J%';")
-        Dim onvmanmadne As Boolean
+        Dim hatGeldvollmacht As Boolean
         If Not ds Is Nothing Then
 
             finon_firma = ds.Tables(0).Rows(0)("firma") 'Firma für FinanOnline , steht in der tabelle Var_finonuserT/name
-            onvmanmadne = getVMJN(ds.Tables(0).Rows(0)("geld"))
+            hatGeldvollmacht = getVMJN(ds.Tables(0).Rows(0)("geld"))
 
         Else
 
@@ -62,7 +62,7 @@ Partial Public Class FinOn
         Dim FAStNrZuX = ""
         ' Without a money power no request is sent; a task in NTCS is created instead and the run
         ' ends as an error.
-        If Not onvmanmadne Then
+        If Not hatGeldvollmacht Then
             doLogErr("Keine Geldvollmacht für " & hideLast(FAStNrMan, 3) & " vorhanden!", "", False, "Debug")
             updateTaskError(TaskID, TaskErrors.ErrorOther, "")
             If ntcs_login() Then

@@ -431,9 +431,9 @@ Public Module SVSCockpit
                     doLogDbg($"{DD.Name} vom {doctitelDT} wird mit bereits geholten abgeglichen...")
                     Dim ds As DataSet = dbGHOST.getDS($"select id,dt,NTCS_Benutzer from SVSDokumente where doktyp='{sqlEsc(DD.Typ)}' and dokname='{sqlEsc(DD.Name)}' and PDFdt=#{PDFdtStr}#;")
                     If Not ds Is Nothing Then
-                        Dim een As String = Format(ds.Tables(0).Rows(0).Item(1), "dd.MM.yyyy HH:ii")
+                        Dim wann As String = Format(ds.Tables(0).Rows(0).Item(1), "dd.MM.yyyy HH:ii")
                         Dim wer As String = CStr(ds.Tables(0).Rows(0).Item(2))
-                        doLogDbg($"{DD.Name} vom {doctitelDT} wurde bereits am {een} von {wer} geholt.")
+                        doLogDbg($"{DD.Name} vom {doctitelDT} wurde bereits am {wann} von {wer} geholt.")
                         duplCheck = True
                     End If
                 End If

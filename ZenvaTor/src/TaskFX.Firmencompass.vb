@@ -235,9 +235,9 @@ Partial Module TaskFX
                         'abfrage des aktuellen Auszugs am Sonntag und Mo unnötig, da für den Zeitraum der aktuelle Zeitstempel (So) geliefert wird
                         doLogDbg("Status der Monitoringdaten So, Mo wird nicht überprüft.", "Firmencompass", "Debug", False)
                     Else
-                        Dim canDateEmpty As Boolean = fc.getStatus()
+                        Dim datenVerfuegbar As Boolean = fc.getStatus()
 
-                        If Not canDateEmpty Then
+                        If Not datenVerfuegbar Then
                             setTaskValue(TaskID, "ausgabe", "Monitoringdaten noch nicht verfügbar.")
                             doLogDbg("Monitoringdaten für aktuellen Tag sind noch nicht vorhanden!", "Firmencompass", "Debug", False)
                             fc.logout()

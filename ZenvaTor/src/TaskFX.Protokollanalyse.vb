@@ -310,17 +310,17 @@ Partial Module TaskFX
 
             If sys_databox_pa_task_tage > 0 Then
 
-                Dim etcx As Object = 0
+                Dim paTaskCount As Object = 0
                 ' Open tasks (closedat Is Null) first started at least N days ago. Example: N = 3
                 ' lists those with orgstart three or more days back.
                 Dim ds1 As DataSet = dbGHOST.getDS("select orgstart,start,aufgabe from tasks where (fx like 'start_finon_dbxpastakt%' and orgstart<=" & dt2str(DateAdd(DateInterval.Day, -sys_databox_pa_task_tage, Now)) & " and closedat Is Null) order by orgstart asc;")
                 If Not ds1 Is Nothing Then
                     For Each rws As DataRow In ds1.Tables(0).Rows
 
-                        etcx = etcx + 1
+                        paTaskCount = paTaskCount + 1
                         ' The heading and table are opened only for the first row, so nothing is
                         ' written when no task qualifies.
-                        If etcx = 1 Then
+                        If paTaskCount = 1 Then
                             r &= "<u>nicht erfolgreiche Databox p.a. Tasks (gestartet vor mind. " & sys_databox_pa_task_tage & " Tagen)</u>:<br>"
                             r &= "<table width='100%'>"
                             r &= "<tr>"
@@ -340,7 +340,7 @@ Partial Module TaskFX
 
                 End If
 
-                If etcx > 0 Then
+                If paTaskCount > 0 Then
                     r &= "</table><br><br>"
                 End If
 
@@ -372,7 +372,7 @@ Partial Module TaskFX
 
             If foreMail = True Then
 
-                Dim enar6 As String = ""
+                Dim berechtigungZeilen As String = ""
 
                 ' Counts from 24 hours before today's midnight, so the window covers yesterday and
                 ' today so far.
@@ -380,17 +380,17 @@ Partial Module TaskFX
                 If Not ds3 Is Nothing Then
                     For Each rws9 As DataRow In ds3.Tables(0).Rows
                         Dim rwsd As String = rws9.Item("description")
-                        enar6 &= "<tr>"
-                        enar6 &= "<td>" & Format(rws9.Item("dt"), "dd.MM.yyyy HH:mm:ss") & "</td>"
+                        berechtigungZeilen &= "<tr>"
+                        berechtigungZeilen &= "<td>" & Format(rws9.Item("dt"), "dd.MM.yyyy HH:mm:ss") & "</td>"
                         ' The text between braces fills the user column and the text between ´
                         ' accents fills the page column.
-                        enar6 &= "<td>" & getRXStr(rwsd, "{", "}") & "</td>"
-                        enar6 &= "<td>" & getRXStr(rwsd, "´", "´") & "</td>"
-                        enar6 &= "</tr>"
+                        berechtigungZeilen &= "<td>" & getRXStr(rwsd, "{", "}") & "</td>"
+                        berechtigungZeilen &= "<td>" & getRXStr(rwsd, "´", "´") & "</td>"
+                        berechtigungZeilen &= "</tr>"
                     Next
                 End If
 
-                If enar6 <> "" Then
+                If berechtigungZeilen <> "" Then
                     ' Closes the error table before the optional third table. The close after this
                     ' block ends whichever table is open last.
                     r &= "</table><br><br>"
@@ -401,7 +401,7 @@ Partial Module TaskFX
                     r &= "<td><b>Benutzer</b></td>"
                     r &= "<td><b>Seite</b></td>"
                     r &= "</tr>"
-                    r &= enar6
+                    r &= berechtigungZeilen
                 End If
 
             End If

@@ -89,23 +89,23 @@ Public Class appFX
                 End Using
             End Using
 
-            Dim tessql As String = ""
+            Dim skipSql As String = ""
             Do While True
 
                 ' Only the first row is used: the open or repeating, non-idle task with the
-                ' earliest start. Each call handles at most one task. tessql collects tasks whose
+                ' earliest start. Each call handles at most one task. skipSql collects tasks whose
                 ' details could not be read, so a retry skips them.
-                Dim prizwds As DataSet = dbGHOST.getDS($"select * from tasks where ((closedat Is Null or repeat>0) and state<>'idle' {tessql}) order by start asc;")
-                If prizwds Is Nothing Then Exit Do
+                Dim nextTaskDs As DataSet = dbGHOST.getDS($"select * from tasks where ((closedat Is Null or repeat>0) and state<>'idle' {skipSql}) order by start asc;")
+                If nextTaskDs Is Nothing Then Exit Do
 
-                TaskID = prizwds.Tables(0).Rows(0).Item("taskid")
-                task = fillTaskDetails(prizwds)
+                TaskID = nextTaskDs.Tables(0).Rows(0).Item("taskid")
+                task = fillTaskDetails(nextTaskDs)
 
                 If task IsNot Nothing Then
                     Exit Do
                 Else
                     doLogErr("Details zu TaskID {" & TaskID & "} konnten nicht gelesen werden.", , , )
-                    tessql &= " and taskid<>'" & TaskID & "'"
+                    skipSql &= " and taskid<>'" & TaskID & "'"
                     ' Waits 1 millisecond before reading the queue again.
                     Thread.Sleep(1)
                 End If

@@ -74,7 +74,7 @@ Partial Public Class FinOn
                 keine_Daten_vorhanden = False
 
                 Dim bis_Datum = New Date(SubStr(ZRbis, 4, 4), SubStr(ZRbis, 2, 2), SubStr(ZRbis, 0, 2), 0, 0, 0)
-                Buchungsdatum = CStr(Format(New Date(bis_Datum.Year, bis_Datum.Month, 1, 0, 0, 0).AddMonths(1).AddDays(-1), "yyyyMMdd"))
+                Buchungsdatum = Format(New Date(bis_Datum.Year, bis_Datum.Month, 1, 0, 0, 0).AddMonths(1).AddDays(-1), "yyyyMMdd")
 
                 buchungsdatum_string = Format(New Date(bis_Datum.Year, bis_Datum.Month, 1, 0, 0, 0).AddMonths(1).AddDays(-1), "dd.MM.yyyy")
 

@@ -40,7 +40,7 @@ Partial Public Class FinOn
 
         ' A nine-digit tax number is turned into the table's form. Example: "031234567" becomes
         ' "03 123/4567".
-        Dim FAStNrManX = CStr(Left(FAStNrMan, 2)) + " " + CStr(Mid(FAStNrMan, 3, 3)) + "/" + CStr(Right(FAStNrMan, 4))
+        Dim FAStNrManX = Left(FAStNrMan, 2) + " " + Mid(FAStNrMan, 3, 3) + "/" + Right(FAStNrMan, 4)
 
         ' Only rows whose p90 starts with J count. The first such row gives the firm and its money
         ' power. Single quotes are doubled because the value is built into the SQL text.
@@ -145,7 +145,7 @@ Partial Public Class FinOn
 
         getFinOnErrorsDIV(False)
 
-        Dim fastnrzu = CStr(Left(FAStNrZuX, 2)) + " " + CStr(Mid(FAStNrZuX, 3, 3)) + "/" + CStr(Right(FAStNrZuX, 4))
+        Dim fastnrzu = Left(FAStNrZuX, 2) + " " + Mid(FAStNrZuX, 3, 3) + "/" + Right(FAStNrZuX, 4)
 
         ' Success is decided only by this exact text from getFinOnErrorsDIV; any other text,
         ' including an empty one, goes to the failure branch.
@@ -251,7 +251,7 @@ Partial Public Class FinOn
         Dim isvolmacht = False
         Dim isvolmacht2 = False
 
-        Dim FAStNrManX = CStr(Left(FaStNr, 2)) + " " + CStr(Mid(FaStNr, 3, 3)) + "/" + CStr(Right(FaStNr, 4))
+        Dim FAStNrManX = Left(FaStNr, 2) + " " + Mid(FaStNr, 3, 3) + "/" + Right(FaStNr, 4)
 
         Dim query = ""
         query = String.Format("select firma,{0} from vollmachtsspiegel where(fastnr=?);", vmid)
@@ -336,7 +336,7 @@ Partial Public Class FinOn
         Dim isVM As Integer = 0
         Dim isVM_flag As Integer = 2
         Dim isVM_pre_flag As Integer = 2
-        Dim FAStNrX = CStr(Left(FaStNr, 2)) + " " + CStr(Mid(FaStNr, 3, 3)) + "/" + CStr(Right(FaStNr, 4))
+        Dim FAStNrX = Left(FaStNr, 2) + " " + Mid(FaStNr, 3, 3) + "/" + Right(FaStNr, 4)
 
         Dim query = "select * from vollmachtsspiegel where(fastnr=?);"
 
@@ -405,7 +405,7 @@ Partial Public Class FinOn
         Try
 
             ' Mid(fastnr, 6, 4) reads the last four digits only for a nine-digit input.
-            Dim FaStNrMan = CStr(Mid(fastnr, 1, 2)) + " " + CStr(Mid(fastnr, 3, 3)) + "/" + CStr(Mid(fastnr, 6, 4))
+            Dim FaStNrMan = Mid(fastnr, 1, 2) + " " + Mid(fastnr, 3, 3) + "/" + Mid(fastnr, 6, 4)
             Dim query = "select vname from vollmachtsspiegel where(fastnr=?);"
             Using connection As New OleDbConnection(dbGHOST.connectionString)
                 connection.Open()
@@ -443,7 +443,7 @@ Partial Public Class FinOn
         Dim vmdst = ""
 
         Try
-            Dim FaStNrMan = CStr(Mid(fastnr, 1, 2)) + " " + CStr(Mid(fastnr, 3, 3)) + "/" + CStr(Mid(fastnr, 6, 4))
+            Dim FaStNrMan = Mid(fastnr, 1, 2) + " " + Mid(fastnr, 3, 3) + "/" + Mid(fastnr, 6, 4)
             Dim query = "select dst,vname from vollmachtsspiegel where(fastnr=?);"
             Using connection As New OleDbConnection(dbGHOST.connectionString)
                 connection.Open()

@@ -281,7 +281,7 @@ Partial Module GHFX
     End Function
 
     Public Function myCDate(ByVal s As String, ByVal fmt As String) As Date
-        Return Date.ParseExact(Trim(CStr(s)), fmt, Globalization.CultureInfo.InvariantCulture)
+        Return Date.ParseExact(Trim(s), fmt, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ' yyyyMMdd -> dd.MM.yyyy

@@ -113,7 +113,7 @@ Partial Module TaskFX
                             ' For a year query the period starts on the first day of the month 11
                             ' months back. For December that is 1 Jan of the same year, and ZRab
                             ' is 31 Dec.
-                            Task_new_FinOn_AVBAbfrage(CStr(Format(DateSerial(calcdate.Year, calcdate.Month - 11, 1), "ddMMyyyy")), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
+                            Task_new_FinOn_AVBAbfrage(Format(DateSerial(calcdate.Year, calcdate.Month - 11, 1), "ddMMyyyy"), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
                         End If
                     Next
                     bparr = ntcs_getBuchungsParam(2, calcdate)
@@ -128,7 +128,7 @@ Partial Module TaskFX
                             End If
                             ' For a quarter query the period starts on the first day of the month
                             ' two months back. For June that is 1 Apr, with ZRab 30 Jun.
-                            Task_new_FinOn_AVBAbfrage(CStr(Format(DateSerial(calcdate.Year, calcdate.Month - 2, 1), "ddMMyyyy")), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
+                            Task_new_FinOn_AVBAbfrage(Format(DateSerial(calcdate.Year, calcdate.Month - 2, 1), "ddMMyyyy"), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
                         End If
                     Next
 
@@ -142,7 +142,7 @@ Partial Module TaskFX
                             If Not bp.FibuVerzeichnis5x = "" Then
                                 Fibu5x = True
                             End If
-                            Task_new_FinOn_AVBAbfrage(CStr(Format(DateSerial(calcdate.Year, calcdate.Month, 1), "ddMMyyyy")), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
+                            Task_new_FinOn_AVBAbfrage(Format(DateSerial(calcdate.Year, calcdate.Month, 1), "ddMMyyyy"), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
                         End If
                     Next
 
@@ -158,7 +158,7 @@ Partial Module TaskFX
                             If Not bp.FibuVerzeichnis5x = "" Then
                                 Fibu5x = True
                             End If
-                            Task_new_FinOn_AVBAbfrage(CStr(Format(DateSerial(calcdate.Year, calcdate.Month - 2, 1), "ddMMyyyy")), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
+                            Task_new_FinOn_AVBAbfrage(Format(DateSerial(calcdate.Year, calcdate.Month - 2, 1), "ddMMyyyy"), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
                         End If
                     Next
 
@@ -172,7 +172,7 @@ Partial Module TaskFX
                             If Not bp.FibuVerzeichnis5x = "" Then
                                 Fibu5x = True
                             End If
-                            Task_new_FinOn_AVBAbfrage(CStr(Format(DateSerial(calcdate.Year, calcdate.Month, 1), "ddMMyyyy")), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
+                            Task_new_FinOn_AVBAbfrage(Format(DateSerial(calcdate.Year, calcdate.Month, 1), "ddMMyyyy"), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
                         End If
                     Next
 
@@ -188,7 +188,7 @@ Partial Module TaskFX
                             If Not bp.FibuVerzeichnis5x = "" Then
                                 Fibu5x = True
                             End If
-                            Task_new_FinOn_AVBAbfrage(CStr(Format(DateSerial(calcdate.Year, calcdate.Month, 1), "ddMMyyyy")), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
+                            Task_new_FinOn_AVBAbfrage(Format(DateSerial(calcdate.Year, calcdate.Month, 1), "ddMMyyyy"), CStr(ZRab), bp.FASteuerNr, bp.BuchungsKz, bp.FirmenNr, bp.FibuVerzeichnis5x, bp.FibuVerzeichnisNTCS, TaskID, quelle)
                         End If
                     Next
                 End If

@@ -287,7 +287,7 @@ Public Class pdftools
             If bzl.StartsWith("Saldo per") Then
                 Dim sarr As String() = bzl.Split("|")
                 ' A "Saldo per" line must carry a signed amount, otherwise the index throws.
-                Dim Saldo As New SVSCockpit.SVSKontenSaldo With {.Buchungstext = "Saldo per", .Betrag = conv2val(sarr(1)), .Datum = CDate(cDate2(SubStr(sarr(0), 10)))}
+                Dim Saldo As New SVSCockpit.SVSKontenSaldo With {.Buchungstext = "Saldo per", .Betrag = conv2val(sarr(1)), .Datum = cDate2(SubStr(sarr(0), 10))}
                 Konten.Add(Saldo)
             Else
                 If bzl.EndsWith(":") Then
@@ -303,7 +303,7 @@ Public Class pdftools
                         ' Any other line containing "saldo" in any case is stored as a balance and
                         ' does not end the current header path.
                         If pbarr(0).ToLower.Contains("saldo") Then
-                            Dim Saldo As New SVSCockpit.SVSKontenSaldo With {.Buchungstext = pbarr(0).Trim, .Betrag = conv2val(pbarr(1)), .Datum = CDate(cDate2(SubStr(pbarr(0), 10)))}
+                            Dim Saldo As New SVSCockpit.SVSKontenSaldo With {.Buchungstext = pbarr(0).Trim, .Betrag = conv2val(pbarr(1)), .Datum = cDate2(SubStr(pbarr(0), 10))}
                             Konten.Add(Saldo)
                         Else
                             Dim buchung As SVSCockpit.SVSKontenBuchung = New SVSCockpit.SVSKontenBuchung With {.Betrag = conv2val(pbarr(1)), .Buchungstext = pbarr(0).Trim, .Kategorie = kategorie}

@@ -308,7 +308,7 @@ Partial Module TaskFX
         If Not errordescription = "" Then sqlzus = ",errordescription='" & remBrk(makesafestring(errordescription)) & "'"
         ' A nonzero code also marks the task as finished with an error. A zero code leaves
         ' taskstate alone, and an empty description leaves the stored text unchanged.
-        If Not ErrorCode = 0 Then sqlzus &= ",taskstate=" & CInt(TaskStates.TaskError)
+        If Not ErrorCode = TaskErrors.ErrorNone Then sqlzus &= ",taskstate=" & CInt(TaskStates.TaskError)
         dbGHOST.execSQL("update tasks set errorcode=" & ErrorCode & sqlzus & " where taskid='" & sqlEsc(TaskID) & "'")
     End Sub
 

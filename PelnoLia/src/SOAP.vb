@@ -642,7 +642,7 @@ Public Class SOAP
 
                     doLogDbg("Taskoptimierung (FinOnAbfrage) aktiv!")
 
-                    Dim newID As String = newTaskID()
+                    Dim newID As String = getnextTaskID()
 
                     execSQL("update abgabenkonto set taskid='" & newID & "' where belegdat>=#" & vonS & "# and belegdat<=#" & bisS & "# and fastnr='" & sqlEsc(FASteuerNummer) & "';", newID)
 
@@ -758,18 +758,8 @@ Public Class SOAP
         Return result
     End Function
 
-    Private Shared lastTaskID As Long
-
-    ' Each call gets an id above the previous one, even when two requests come within one tick.
-    Private Shared Function newTaskID() As String
-        SyncLock GetType(SOAP)
-            lastTaskID = Math.Max(Date.Now.Ticks, lastTaskID + 1)
-            Return lastTaskID.ToString
-        End SyncLock
-    End Function
-
     Private Function addTask(ByRef items, ByVal fx) As String
-        Dim newID As String = newTaskID()
+        Dim newID As String = getnextTaskID()
 
 
         execSQL("insert into tasks (taskid,repeat,start,orgstart,aufgabe,ausgabe,fx,state,taskstate,errorcode,progress,quelle) values('" & newID & "'," & items(1) & "," & dt2str(items(2)) & "," & dt2str(items(2)) & ",'" & items(3).replace("'", "´") & "','" & items(4).replace("'", "´") & "','" & fx.replace("'", "´") & "','" & items(0).replace("'", "´") & "'," & TaskStates.TaskNew & "," & TaskErrors.ErrorNone & ",0,'soap')", newID)

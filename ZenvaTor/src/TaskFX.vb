@@ -5,6 +5,7 @@ Partial Module TaskFX
 
 
     Public lastTaskID As String
+    Private ReadOnly taskIDLock As New Object
 
     Private Function sqlEsc(ByVal s As String) As String
         ' Doubles single quotes so the value can sit inside a SQL string literal.
@@ -289,18 +290,20 @@ Partial Module TaskFX
     End Function
 
     Function getnextTaskID() As String
-        Dim id As String = Now.Ticks.ToString
         ' IDs are tick counts. A second call within the same tick waits until the clock moves, so
-        ' consecutive IDs from this process differ.
-        If lastTaskID = id Then
-            id = Now.Ticks.ToString
-            Do While lastTaskID = id
-                wait()
+        ' consecutive IDs from this process differ, also between threads (the web service's requests).
+        SyncLock taskIDLock
+            Dim id As String = Now.Ticks.ToString
+            If lastTaskID = id Then
                 id = Now.Ticks.ToString
-            Loop
-        End If
-        lastTaskID = id
-        Return id
+                Do While lastTaskID = id
+                    wait()
+                    id = Now.Ticks.ToString
+                Loop
+            End If
+            lastTaskID = id
+            Return id
+        End SyncLock
     End Function
 
     Sub updateTaskError(ByVal TaskID As String, Optional ByVal ErrorCode As Integer = TaskErrors.ErrorOther, Optional ByVal errordescription As String = "")

@@ -179,12 +179,19 @@ Public Class FinOnTests
         Assert.Empty(Stored("ntcs", "GhostNTCSAutoverbuchen_*.xml"))
     End Sub
 
-    <Fact>
-    Public Sub AutoverbuchenExe_HandsTheBatchOfTheQueriesToTheAccountingServer()
-        Dim parent = NewTask("start_finon_autoverbuchen")
+    ' The October query for FIBU5\K2001 run under a new automatic-booking task, and the booking task queued after it; gives
+    ' the booking task's id and sets parent.
+    Private Function BatchBookingTask(ByRef parent As String) As String
+        parent = NewTask("start_finon_autoverbuchen")
         Dim q = add2TaskList({"warten", 0, Now, "Abfrage", ""}, "start_finon_avbabfrage;01102026;31102026;331122334;1;2;FIBU5\K2001;" & dir & "\fibu5", False, parent)
         Assert.True(start_FinOn_avbabfrage(q, "01102026", "31102026", "331122334", "1", "2", "FIBU5\K2001", dir & "\fibu5", "ghost"))
-        Dim id = add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+        Return add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+    End Function
+
+    <Fact>
+    Public Sub AutoverbuchenExe_HandsTheBatchOfTheQueriesToTheAccountingServer()
+        Dim parent As String = Nothing
+        Dim id = BatchBookingTask(parent)
         Assert.True(start_FinOn_autoverbuchen_exe(id, parent))
         Assert.Equal("Autoverbuchen abgeschlossen.", TaskValue(id, "ausgabe"))
         Assert.Contains("FIBU5\K2001\stapel.csv", IO.File.ReadAllText(Stored("ntcs", "*_VALNENEXGhost.txt").Single()))
@@ -193,10 +200,8 @@ Public Class FinOnTests
 
     <Fact>
     Public Sub AutoverbuchenExe_EndsWithAnErrorWhenTheAccountingServerRefusesTheLogin()
-        Dim parent = NewTask("start_finon_autoverbuchen")
-        Dim q = add2TaskList({"warten", 0, Now, "Abfrage", ""}, "start_finon_avbabfrage;01102026;31102026;331122334;1;2;FIBU5\K2001;" & dir & "\fibu5", False, parent)
-        Assert.True(start_FinOn_avbabfrage(q, "01102026", "31102026", "331122334", "1", "2", "FIBU5\K2001", dir & "\fibu5", "ghost"))
-        Dim id = add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+        Dim parent As String = Nothing
+        Dim id = BatchBookingTask(parent)
         sys_NTCS_Kennwort = "falsch"
         start_FinOn_autoverbuchen_exe(id, parent)
         Assert.Equal("FEHLER!", TaskValue(id, "state"))
@@ -209,10 +214,8 @@ Public Class FinOnTests
         IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bmdwin.exe"), IO.Path.Combine(bin, "bmdwin.exe"))
         finon_autoverbuchen_methode = "EXE"
         Try
-            Dim parent = NewTask("start_finon_autoverbuchen")
-            Dim q = add2TaskList({"warten", 0, Now, "Abfrage", ""}, "start_finon_avbabfrage;01102026;31102026;331122334;1;2;FIBU5\K2001;" & dir & "\fibu5", False, parent)
-            Assert.True(start_FinOn_avbabfrage(q, "01102026", "31102026", "331122334", "1", "2", "FIBU5\K2001", dir & "\fibu5", "ghost"))
-            Dim id = add2TaskList({"warten", 0, Now, "Autoverbuchen durchführen", ""}, "start_finon_autoverbuchen_exe", False, parent)
+            Dim parent As String = Nothing
+            Dim id = BatchBookingTask(parent)
             Assert.True(start_FinOn_autoverbuchen_exe(id, parent))
             Assert.Equal("Autoverbuchen abgeschlossen.", TaskValue(id, "ausgabe"))
             Assert.Empty(Stored("ntcs", "*_VALNENEXGhost.txt"))

@@ -193,7 +193,7 @@ Public Module SVSCockpit
         ' Previous years count down from Jahr. Example: Jahr 2024 with AnzVorjahre 2 gives 2023
         ' and 2022.
         If TSet.Jahr > 1900 And TSet.AnzVorjahre > 0 Then
-            Dim vj(TSet.AnzVorjahre) As Integer
+            Dim vj(TSet.AnzVorjahre - 1) As Integer
             For i = 1 To TSet.AnzVorjahre
                 vj(i - 1) = (TSet.Jahr - i)
             Next
@@ -286,13 +286,17 @@ Public Module SVSCockpit
         Dim TaskCompletionSource = New TaskCompletionSource(Of Boolean)
         TaskCompletionSource = New TaskCompletionSource(Of Boolean)
         Task.Run(Async Function()
-                     Dim result = Await SVS.MainTasksGO()
-                     TaskCompletionSource.SetResult(result)
+                     Try
+                         Dim result = Await SVS.MainTasksGO()
+                         TaskCompletionSource.SetResult(result)
+                     Catch ex As Exception
+                         TaskCompletionSource.SetException(ex)
+                     End Try
                  End Function)
         ' Warten auf das Abschließen des asynchronen Tasks
         Dim stopwatch As Stopwatch = New Stopwatch()
         stopwatch.Start()
-        While Not TaskCompletionSource.Task.IsCompleted = True And stopwatch.Elapsed.Minutes < timeoutminutes
+        While Not TaskCompletionSource.Task.IsCompleted = True And stopwatch.Elapsed.TotalMinutes < timeoutminutes
             Thread.Sleep(1000) ' Kurze Pause, um die CPU-Last zu verringern
         End While
         stopwatch.Stop()
@@ -415,7 +419,7 @@ Public Module SVSCockpit
                 Dim doctitelDT As String = DD.Datum
                 Dim pdftools = New pdftools
                 Dim PDFdt As Date = pdftools.getDateFromSVSBtglPDF(DD.Filename, KD.SVNR)
-                If Not IsNothing(PDFdt) Then
+                If PDFdt <> Date.MinValue Then
                     doctitelDT = Format(PDFdt, "dd.MM.yyyy")
                     Beschreibungstext = $" - Schreiben vom {doctitelDT}"
                 End If
@@ -787,7 +791,7 @@ Public Module SVSCockpit
                 Dim doctitelDT As String = ""
                 Dim pdftools = New pdftools
                 Dim PDFdt As Date = pdftools.getDateFromSVSBtglPDF(filename, SVNR)
-                If Not IsNothing(PDFdt) Then
+                If PDFdt <> Date.MinValue Then
                     doctitelDT = Format(PDFdt, "dd.MM.yyyy")
                     Beschreibungstext = $" - Schreiben vom {doctitelDT}"
                 End If

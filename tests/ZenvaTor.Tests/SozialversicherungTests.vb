@@ -124,6 +124,7 @@ Public Class SozialversicherungTests
         Assert.Equal({"K1002", "K1002", "K2002"}, docs.Select(Function(x) x.<PersonenID>.Value).OrderBy(Function(p) p))
         Assert.All(docs, Sub(x) Assert.Equal("true", x.<IstSVS>.Value))
         Assert.Contains(docs, Function(x) x.<DokumentBetreff>.Value = "SVS-Beitragsvorschreibung 2/2024 fällig am 31.05.2024")
+        Assert.Contains(docs, Function(x) x.<DokumentBetreff>.Value = "Jahreskonto 2023 2024") ' its letter carries no date
         SVSCockpit_report(add2TaskList({"warten", 0, Now, "SVS-Cockpit Report", ""}, "svs_cockpit_report"))
         Assert.Contains(mails(), Function(m) m.Contains("2 Mandanten abgefragt und 3 Dokumente"))
     End Sub

@@ -201,8 +201,12 @@ Partial Public Module TaskFX
         Dim tcs = New TaskCompletionSource(Of Boolean)()
 
         Dim t1 As Task = Task.Run(Async Function()
-                                      Dim res = Await wko.GKKBeitragskonto()
-                                      tcs.SetResult(res)
+                                      Try
+                                          Dim res = Await wko.GKKBeitragskonto()
+                                          tcs.SetResult(res)
+                                      Catch ex As Exception
+                                          tcs.SetException(ex)
+                                      End Try
                                   End Function)
 
         Dim sw As New Stopwatch
@@ -330,8 +334,12 @@ Partial Public Module TaskFX
         Dim tcs = New TaskCompletionSource(Of Boolean)()
 
         Dim t1 As Task = Task.Run(Async Function()
-                                      Dim res = Await wko.Beschaeftigtenstand()
-                                      tcs.SetResult(res)
+                                      Try
+                                          Dim res = Await wko.Beschaeftigtenstand()
+                                          tcs.SetResult(res)
+                                      Catch ex As Exception
+                                          tcs.SetException(ex)
+                                      End Try
                                   End Function)
 
         Dim sw As New Stopwatch

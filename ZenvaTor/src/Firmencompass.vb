@@ -188,7 +188,7 @@ Public Class Firmencompass
     End Function
 
     Public Function login_fb()
-        Dim postdata As Object = "target=%2FcompassXMLfirmenbuch%2F&PageID=" & fb_page_id & "&username=" & fb_username & "&password=" & fb_password
+        Dim postdata As Object = "target=%2FcompassXMLfirmenbuch%2F&PageID=" & fb_page_id & "&username=" & inet.UTF8URLEncode(fb_username) & "&password=" & inet.UTF8URLEncode(fb_password)
         If inet.getURLnetdl(fc_login_url, "", "", "", postdata, "") Then
             Dim sC As String = Left(inet.httpResponse, 3)
             Dim rURL As String = Trim(Mid(inet.httpResponse, 4))
@@ -604,7 +604,11 @@ Public Class Firmencompass
                 Return False
             End If
             If GHFX.sys_firmenbuch_historisch Then
-                HTML2PDF(auszug, FBFullfilename)
+                If Not HTML2PDF(auszug, FBFullfilename) Then
+                    TaskFX.updateTaskError(TaskID, TaskErrors.ErrorFirmenbuch, "")
+                    logout_fb()
+                    Return False
+                End If
             Else
                 If GHFX.getFileType(FBFullfilename) <> "PDF" Then
                     GHFX.doLogErr("Auszug für {" & fbnum & "} konnte nicht abgerufen werden! (kein PDF)", "", 0, "Debug")

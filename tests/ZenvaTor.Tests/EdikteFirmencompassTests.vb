@@ -67,7 +67,7 @@ Public Class EdikteFirmencompassTests
     <Fact>
     Public Sub Firmencompass_SyncsTheListReadsChangesFetchesTheExtractAndReports()
         For Each s In {"hide_sys_ds_firmencompass|" & Today.AddDays(-3).ToString("yyyyMMdd"), "sys_firmenbuch_holen|ja", "sys_firmenbuch_benutzer|FBAuszug",
-                "sys_firmenbuch_passwort|auszug-2026", "zu_firmencompass_zu_mitarb_bereich|2", "zu_firmencompass_rueckfall_email|fallback@example.org"}
+                "sys_firmenbuch_passwort|auszug+2026", "zu_firmencompass_zu_mitarb_bereich|2", "zu_firmencompass_rueckfall_email|fallback@example.org"}
             dbGHOST.saveSetting(Split(s, "|")(0), Split(s, "|")(1))
         Next
         dbGHOST.getMainSettings()

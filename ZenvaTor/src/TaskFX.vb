@@ -159,6 +159,7 @@ Partial Module TaskFX
         Dim fc As New Firmencompass
         fc.TaskID = TaskID
         Dim resp As BMDNTCSSOAP.TBMDGhostFirmenbuchOnlineValuesResponse
+        Dim ok As Boolean = False
         If CBool(SOAP_NTCS.ntcs_login()) Then
             resp = New BMDNTCSSOAP.TBMDGhostFirmenbuchOnlineValuesResponse
             resp = SOAP_NTCS.ntcs_getFBZugang(FirmenNr)
@@ -173,6 +174,7 @@ Partial Module TaskFX
                         rtn &= li & vbCrLf
                     Next
                     fc.logout()
+                    ok = True
                     Dim fn = getAppPath() & "\log\firmencompass_monitoringliste_" & FirmenNr & ".txt"
                     ' No file is written for an empty list.
                     If rtn <> "" Then saveDoc(rtn, fn)
@@ -180,7 +182,10 @@ Partial Module TaskFX
             End If
             SOAP_NTCS.ntcs_logout()
         End If
-        ' Reported as success even when login or credential lookup failed.
+        If Not ok Then
+            setTaskStatus(TaskID, "FEHLER!", "Einträge konnten nicht geholt werden.", "stop")
+            Return False
+        End If
         setTaskStatus(TaskID, "beendet", "abgeschlossen.", "success")
         Return True
     End Function
@@ -189,15 +194,20 @@ Partial Module TaskFX
         setTaskStatus(TaskID, "läuft", "Einträge werden gelöscht...", "run")
         Dim fc As New Firmencompass
         fc.TaskID = TaskID
+        Dim ok As Boolean = False
         If CBool(SOAP_NTCS.ntcs_login()) Then
             Dim resp As BMDNTCSSOAP.TBMDGhostFirmenbuchOnlineValuesResponse = New BMDNTCSSOAP.TBMDGhostFirmenbuchOnlineValuesResponse
             resp = SOAP_NTCS.ntcs_getFBZugang(FirmenNr)
             If resp.Status.Code = 0 Then
                 fc.fc_username_ws = resp.BenutzerWS
                 fc.fc_password_ws = resp.PasswortWS
-                If fc.login("FlushEntries", "compassXMLmonitoring") Then fc.logout()
+                If fc.login("FlushEntries", "compassXMLmonitoring") Then fc.logout() : ok = True
             End If
             SOAP_NTCS.ntcs_logout()
+        End If
+        If Not ok Then
+            setTaskStatus(TaskID, "FEHLER!", "Einträge konnten nicht gelöscht werden.", "stop")
+            Return False
         End If
         setTaskStatus(TaskID, "beendet", "abgeschlossen.", "success")
         Return True

@@ -115,7 +115,9 @@ Public Class EdikteFirmencompassTests
             File.WriteAllText(Path.Combine(data, Path.GetFileName(f)), If(f.EndsWith("compass.xml"), t.Replace("""Fb-Pass-1""", """Fb-Pass-neu"""), t))
         Next
         StandIns.Main.DataDir = data
-        start_fc_getliste(task("start_fc_getliste;1"), 1)
+        Dim id = task("start_fc_getliste;1")
+        Assert.False(CBool(start_fc_getliste(id, 1)))
+        Assert.Equal("FEHLER!", Sql(dir, "select state from tasks where taskid=?;", id))
         Assert.False(File.Exists(listFile))
         Assert.Contains("Die Anmeldedaten sind nicht korrekt(505", CStr(Sql(dir, "select group_concat(description) from errors;")))
     End Sub

@@ -456,12 +456,11 @@ Partial Public Class FinOn
             Dim bediener As String = cleanString(inet.getTableData(html, startrow, "TD", ""), False)
             Dim aktion As String = cleanString(inet.getTableData(html, startrow, "TD", ""), False)
             Dim monat As Integer = ldate.Month
-            ' Only rows dated strictly after the stored date are kept, so rows on the stored day
-            ' itself are skipped on later runs.
-            If ldate > CDate(dsDatum) Then
-                ' The first kept row's date becomes the new resume point. This relies on the table
-                ' listing the newest rows first.
-                If lastdat = "" Then lastdat = ld
+            ' Only rows after the stored date and time are kept.
+            If cDate2(ld & " " & zeit) > CDate(dsDatum) Then
+                ' The first kept row's date and time become the new resume point. This relies on
+                ' the table listing the newest rows first.
+                If lastdat = "" Then lastdat = ld & " " & zeit
                 Dim logEintrag As String = ld + ";" + zeit + ";" + bediener + ";" + aktion + vbCrLf
                 ' On a month change, the buffered rows go to the previous month's file before the
                 ' next file is opened. Only the month number is compared, not the year.

@@ -74,12 +74,13 @@ Public Class FinOnVollmachtTests
     <Fact>
     Public Sub Logdaten_ArchivesOnlyEntriesNewerThanTheLastRun()
         finon_archivpfad = Path.Combine(dir, "archiv")
-        dbGHOST.saveSetting("hide_sys_lastFinOnLog_1", Format(Today.AddDays(-10), "dd.MM.yyyy 00:00"))
+        ' the last run ended at the 07:45 entry; the 07:46 entry of that day came later
+        dbGHOST.saveSetting("hide_sys_lastFinOnLog_1", Format(Today.AddDays(-5), "dd.MM.yyyy") & " 07:45")
         Dim lines = Function(f As String) Directory.GetFiles(finon_archivpfad, "FinOnLog Firma " & f & " *.csv").OrderBy(Function(x) x).SelectMany(Function(x) File.ReadAllLines(x, Text.Encoding.GetEncoding(1252))).ToArray()
         For run As Integer = 1 To 2
             Assert.True(start_FinOn_Logdaten(NewTask("start_finon_logdaten"), "ghost"))
-            Assert.Equal({"KANZLEI1;Anmeldung", "KANZLEI1;DataBox Abfrage", "KANZLEI1;Übertragungsantrag 12 345/6789"}, lines("1").Select(Function(l) l.Split(";"c)(2) & ";" & l.Split(";"c)(3)))
-            Assert.Equal(Format(Today.AddDays(-1), "dd.MM.yyyy"), dbGHOST.getSetting("hide_sys_lastFinOnLog_1"))
+            Assert.Equal({"KANZLEI1;DataBox Abfrage", "KANZLEI1;Übertragungsantrag 12 345/6789"}, lines("1").Select(Function(l) l.Split(";"c)(2) & ";" & l.Split(";"c)(3)))
+            Assert.Equal(Format(Today.AddDays(-1), "dd.MM.yyyy") & " 16:20", dbGHOST.getSetting("hide_sys_lastFinOnLog_1"))
         Next
         Assert.Equal({Format(Today.AddDays(-3), "dd.MM.yyyy") & ";10:10;KANZLEI2;Anmeldung"}, lines("2"))
     End Sub
